@@ -1,0 +1,84 @@
+Option Compare Text
+
+Imports Mellaria.SAF
+Imports Mellaria.SAF.DataManagement
+
+Imports Mellaria.SAF.SAFTypeLibNET
+Imports Mellaria.SAF.SAFParamsTypeLib
+Imports Mellaria.SAF.ServFunctions
+
+
+Partial Public Class VDVoucher
+    Implements ISAFObject, ISAFCallback
+
+    Private Function ComFil(ByVal FieldName As String,
+                            ByVal Alias_Renamed As String,
+                            ByVal ReportFilter As String,
+                            ByVal UserFilter As String,
+                            Optional ByVal ExclFilter As Boolean = False
+                            ) As String
+
+        Dim num As String
+
+        If ReportFilter = "0" Then
+            ReportFilter = ""
+        End If
+
+        If ReportFilter <> "" And UserFilter <> "" Then
+            num = Alias_Renamed & "." & FieldName & " IN (" & ReportFilter & ") AND " & Alias_Renamed & "." & FieldName & " IN (" & UserFilter & ")"
+        Else
+            If ReportFilter <> "" Then
+                num = Alias_Renamed & "." & FieldName & " IN (" & ReportFilter & ")"
+            Else
+                If UserFilter <> "" Then
+                    If ExclFilter Then
+                        num = "(" & Alias_Renamed & "." & FieldName & " IS NULL OR " & Alias_Renamed & "." & FieldName & " IN (" & UserFilter & "))"
+                    Else
+                        num = Alias_Renamed & "." & FieldName & " IN (" & UserFilter & ")"
+                    End If
+                Else
+                    num = "1=1"
+                End If
+            End If
+        End If
+
+        Return num
+
+    End Function
+
+    Private Function CreateAPInvoice(ByRef params As ISAFParams) As Object
+
+    End Function
+
+    Private Function ISAFObject_Execute(ByVal name As String, Optional ByRef params As ISAFParams = Nothing, Optional ByVal pID As Integer = Nothing) As Object Implements ISAFObject.Execute
+
+
+        If params Is Nothing Then
+
+            params = mSAFConnect.Parent.newISAFParams
+
+            If pID <> Nothing Then
+
+                ParamsValue(params, New String() {"ID", "1"}) = pID
+
+            End If
+
+        End If
+
+        Select Case name
+
+            Case "AfterUpdate" : Return AfterUpdate(params)
+            Case "ConvertSettlement" : Return ConvertSettlement(params)
+            Case "CreateBookingOrder" : Return CreateBookingOrder(params)
+            Case "CreateVoucher" : Return CreateVoucher(params)
+            Case "MakePaymentReport" : Return MakePaymentReport(params)
+            Case "UpdateTableStruc" : Return UpdateTableStruc(params)
+            Case "CreateAPInvoice" : Return CreateAPInvoice(params)
+
+            Case Else : Return mData.Execute(name, params, 0)
+
+        End Select
+
+    End Function
+
+End Class
