@@ -109,7 +109,7 @@ Partial Public Class VDVoucher
             '-------- New Code
             rs = mSAFConnect.Parent.InitObject("SELECT IDGRCurrency FROM " & mOptName & " WHERE ID=" & NewCurrencyID)
             If Not rs.EOF Then NewCurrency = CInt(rs.Field("IDGRCurrency"))
-            rs.Attributes(SAFRecordSet_DestroyOnDisconnectSet) = True
+            rs.Attributes(ISAFObjectAttributeEnum.SAFRecordSet_DestroyOnDisconnectSet) = True
             rs = Nothing
             If NewCurrency = 0 Then NewCurrency = CInt(mSAFConnect.GetOption(0, "GRCurrency", "BaseCurrency", 0))
             '-------- New Code
@@ -162,7 +162,7 @@ Partial Public Class VDVoucher
                     mNewRate = CDec(rs.Field("FixedRate"))
                 End If
             End If
-            rs.Attributes(SAFRecordSet_DestroyOnDisconnectSet) = True
+            rs.Attributes(ISAFObjectAttributeEnum.SAFRecordSet_DestroyOnDisconnectSet) = True
             rs = Nothing
             ' The rate can be edited only for a floating currency that differs from both the base
             ' and the old currency.
@@ -200,7 +200,7 @@ Partial Public Class VDVoucher
                 mSAFConnect.ExecuteSQL("UPDATE " & mTempTable & " SET TAmountBase=TAmount*" & SQLDouble(NewRate) & " WHERE IDGRCurrency=" & rs.Field("ID"))
                 rs.NextRec()
             End While
-            rs.Attributes(SAFRecordSet_DestroyOnDisconnectSet) = True
+            rs.Attributes(ISAFObjectAttributeEnum.SAFRecordSet_DestroyOnDisconnectSet) = True
             rs = Nothing
         End If
 
@@ -215,7 +215,7 @@ Partial Public Class VDVoucher
                     mNewCurrency = CInt(rs.Field("IDGRCurrency"))
                     mNewRate = CDec(rs.Field("ExchangeRate"))
                 End If
-                rs.Attributes(SAFRecordSet_DestroyOnDisconnectSet) = True
+                rs.Attributes(ISAFObjectAttributeEnum.SAFRecordSet_DestroyOnDisconnectSet) = True
                 rs = Nothing
             Else
                 rs = mSAFConnect.Parent.InitObject("SELECT C.ID, C.FixedRate, C.DivThreshold, (SELECT MAX(V.ConversionRate) FROM GRCurValue V WHERE V.IDGRCurrency=C.ID AND V.ChangeDate=" & SQLDate(NewDate) & ") AS CRate" & vbCrLf & "FROM GRCurrency C" & vbCrLf & "WHERE C.ID=" & NewCurrency)
@@ -231,7 +231,7 @@ Partial Public Class VDVoucher
                     ' An unknown currency falls back to rate 1.
                     mNewRate = 1
                 End If
-                rs.Attributes(SAFRecordSet_DestroyOnDisconnectSet) = True
+                rs.Attributes(ISAFObjectAttributeEnum.SAFRecordSet_DestroyOnDisconnectSet) = True
                 rs = Nothing
             End If
             If mReverseRate And Not mNewRate = 0 Then
@@ -293,7 +293,7 @@ Partial Public Class VDVoucher
                 ' 195.58 / 1.95583 = 100.00.
                 i = Round(CDec(rs.Field("AmountBase")) / mNewRate, 2)
             End If
-            rs.Attributes(SAFRecordSet_DestroyOnDisconnectSet) = True
+            rs.Attributes(ISAFObjectAttributeEnum.SAFRecordSet_DestroyOnDisconnectSet) = True
             rs = Nothing
         ElseIf mConvertSettlement Then
             If mNewRate = 0 Then

@@ -98,7 +98,7 @@ Partial Public Class VDVoucher
 		' On a failed DocUpdate the edits are cancelled, OldStateFlag is cleared and nothing is
 		' saved.
 		If Not CBool(GDocNode.Execute("DocUpdate", p)) Then
-			ISAFObject_CancelUpdate()
+			_CancelUpdate()
 			mData.let_Attributes(ISAFObjectAttributeEnum.OldStateFlag, False)
 			Return False
 		End If

@@ -618,11 +618,11 @@ Public Class VPBalanceDebt
         End Get
         Set(ByVal value As Object)
             ' Objects other than String go through the reference setter (COM property putref).
-            ' Value types and strings go through LetAttributes (COM property put).
+            ' Value types and strings go through let_Attributes (COM property put).
             If IsReference(value) AndAlso Not TypeOf (value) Is String Then
                 mData.Attributes(index) = value
             Else
-                mData.LetAttributes(index) = value
+                mData.let_Attributes(index, value)
             End If
         End Set
     End Property

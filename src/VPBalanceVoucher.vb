@@ -401,7 +401,7 @@ Public Class VPBalanceVoucher
         End Get
     End Property
 
-    Default Public Property Item(ByVal pIndex As String) As Object Implements SAFTypeLibNET.ISAFObject.Item
+    Default Public Property Item(ByVal pIndex As String) As Object Implements SAFTypeLibNET.ISAFObject.Field
 #Disable Warning BC42016 ' Conversie van Type Object na Type String
         Get
             Return mData.Field(pIndex)

@@ -634,13 +634,13 @@ Public Class VPIBalanceDoc
         End Get
     End Property
 
-    Private Property ISAFObject_Item(ByVal pIndex As String) As Object Implements ISAFObject.Item
+    Private Property ISAFObject_Item(ByVal pIndex As String) As Object Implements ISAFObject.Field
         Get
             Return mData.Field(pIndex)
         End Get
         Set(ByVal value As Object)
             ' Object references other than strings are assigned with Field, and plain values with
-            ' LetField. This keeps reference assignment apart from value assignment across the COM
+            ' let_Field. This keeps reference assignment apart from value assignment across the COM
             ' boundary.
             If IsReference(value) AndAlso Not TypeOf value Is String Then
                 mData.Field(pIndex) = value
@@ -660,7 +660,7 @@ Public Class VPIBalanceDoc
                         .Field(Mid(pIndex, pDot + 1)) = value
                     End With
                 Else
-                    mData.LetField(pIndex) = value
+                    mData.let_Field(pIndex, value)
                 End If
             End If
         End Set
@@ -779,7 +779,7 @@ Public Class VPIBalanceDoc
             If IsReference(value) AndAlso Not TypeOf value Is String Then
                 mData.Attributes(index) = value
             Else
-                mData.LetAttributes(index) = value
+                mData.let_Attributes(index, value)
             End If
         End Set
     End Property

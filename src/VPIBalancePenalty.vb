@@ -353,7 +353,7 @@ Public Class VPIBalancePenalty : Implements ISAFObject
     End Get
   End Property
 
-  Private Property ISAFObject_Item(ByVal pIndex As String) As Object Implements ISAFObject.Item
+  Private Property ISAFObject_Item(ByVal pIndex As String) As Object Implements ISAFObject.Field
     Get
       ISAFObject_Item = mData.Field(pIndex)
     End Get

@@ -364,7 +364,7 @@ Imports Mellaria.SAF.ServFunctions
 		End Get
 	End Property
 	
-	Private Property IObject_Item(ByVal pIndex As String) As Object Implements ISAFObject.Item
+	Private Property IObject_Item(ByVal pIndex As String) As Object Implements ISAFObject.Field
 		Get
 			IObject_Item = mData.Field(pIndex)
 		End Get

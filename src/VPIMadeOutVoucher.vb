@@ -477,7 +477,7 @@ Public Class VPIMadeOutVoucher
     ''' <summary>
     ''' Field values are read and written through this indexer by field name.
     ''' </summary>
-    Private Property Item(ByVal pIndex As String) As Object Implements ISAFObject.Item
+    Private Property Item(ByVal pIndex As String) As Object Implements ISAFObject.Field
         Get
             Return mData.Field(pIndex)
         End Get
@@ -569,7 +569,7 @@ Public Class VPIMadeOutVoucher
     ''' Attribute indexer. The listed attributes are answered here, and all others are forwarded to
     ''' mData.
     ''' </summary>
-    Private Property Item(ByVal index As Mellaria.SAF.SAFTypeLibNET.ISAFObjectAttributeEnum) As Object Implements ISAFObject.Item
+    Private Property Item(ByVal index As Mellaria.SAF.SAFTypeLibNET.ISAFObjectAttributeEnum) As Object Implements ISAFObject.Attributes
         Get
             Dim params As ISAFParams
             Select Case index

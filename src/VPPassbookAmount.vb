@@ -330,9 +330,9 @@ Public Class VPPassbookAmount
         End Get
         Set(ByVal Value As Object)
             ' Strings are reference types in .NET, so they are excluded here to reach the plain
-            ' path. Other objects go straight to set_Field, even under a dotted name.
+            ' path. Other objects are assigned to Field directly, even under a dotted name.
             If IsReference(Value) AndAlso Not TypeOf Value Is String Then
-                mData.set_Field(pIndex, Value)
+                mData.Field(pIndex) = Value
             Else
                 ' A dotted name sets a field on the object held in another field. For example,
                 ' with "VPPASSBOOK.NAME" the dot is at p = 11, so the field "NAME" is set on the
@@ -343,7 +343,7 @@ Public Class VPPassbookAmount
                     mData.Attributes(ISAFObjectAttributeEnum.oaReference) = True
                     Dim p As Integer = InStr(1, pIndex, ".")
                     Dim F As SAFTypeLibNET.ISAFObject = mData.Field(Left(pIndex, p - 1))
-                    F.set_Field(Mid(pIndex, p + 1), Value)
+                    F.Field(Mid(pIndex, p + 1)) = Value
                 Else
                     mData.Field(pIndex) = Value
                 End If
@@ -456,10 +456,10 @@ Public Class VPPassbookAmount
             End Select
         End Get
         Set(ByVal Value As Object)
-            ' This uses the same split as the Field setter: objects other than strings go through
-            ' set_Attributes.
+            ' This uses the same split as the Field setter: objects other than strings are
+            ' assigned to Attributes directly.
             If IsReference(Value) AndAlso Not TypeOf Value Is String Then
-                mData.set_Attributes(index, Value)
+                mData.Attributes(index) = Value
             Else
                 mData.Attributes(index) = Value
             End If

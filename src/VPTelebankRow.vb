@@ -26,7 +26,7 @@ Public Class VPTelebankRow
 	Private Function Execute(ByVal name As String, Optional ByRef params As ISAFParams = Nothing, Optional ByVal pID As Integer = 0) As Object Implements ISAFObject.Execute
 		If params Is Nothing Then
 			params = mSAFConnect.Parent.newISAFParams
-			If pID <> 0 Then SAFServFunctions.set_ParamsValue(params, New String() {"ID", "1"}, pID)
+			If pID <> 0 Then SAFServFunctions.ParamsValue(params, New String() {"ID", "1"}) = pID
 		End If
 
 		Dim sName As String = name
@@ -405,13 +405,13 @@ Public Class VPTelebankRow
 				' IDGRCURRENCY has no index there, so it is absent here too.
 				Case ISAFObjectAttributeEnum.safObjAttrParamsForAddNew
 					lParams = mSAFConnect.Parent.newISAFParams
-					SAFServFunctions.set_ParamsValue(lParams, New String() {"Clustered"}, "ID")
-					SAFServFunctions.set_ParamsValue(lParams, New String() {"Primary"}, "ID")
-					SAFServFunctions.set_ParamsValue(lParams, New String() {"I_VPTelebankRow_IDVPTELEBANK", "Field_1"}, "IDVPTELEBANK")
-					SAFServFunctions.set_ParamsValue(lParams, New String() {"I_VPTelebankRow_IDSAFBTRANSACTION", "Field_1"}, "IDSAFBTRANSACTION")
-					SAFServFunctions.set_ParamsValue(lParams, New String() {"I_VPTelebankRow_IDGRBANKACCOUNT", "Field_1"}, "IDGRBANKACCOUNT")
-					SAFServFunctions.set_ParamsValue(lParams, New String() {"I_VPTelebankRow_IDGRCOMPANY", "Field_1"}, "IDGRCOMPANY")
-					SAFServFunctions.set_ParamsValue(lParams, New String() {"I_VPTelebankRow_IDGDOCUMENT", "Field_1"}, "IDGDOCUMENT")
+					SAFServFunctions.ParamsValue(lParams, New String() {"Clustered"}) = "ID"
+					SAFServFunctions.ParamsValue(lParams, New String() {"Primary"}) = "ID"
+					SAFServFunctions.ParamsValue(lParams, New String() {"I_VPTelebankRow_IDVPTELEBANK", "Field_1"}) = "IDVPTELEBANK"
+					SAFServFunctions.ParamsValue(lParams, New String() {"I_VPTelebankRow_IDSAFBTRANSACTION", "Field_1"}) = "IDSAFBTRANSACTION"
+					SAFServFunctions.ParamsValue(lParams, New String() {"I_VPTelebankRow_IDGRBANKACCOUNT", "Field_1"}) = "IDGRBANKACCOUNT"
+					SAFServFunctions.ParamsValue(lParams, New String() {"I_VPTelebankRow_IDGRCOMPANY", "Field_1"}) = "IDGRCOMPANY"
+					SAFServFunctions.ParamsValue(lParams, New String() {"I_VPTelebankRow_IDGDOCUMENT", "Field_1"}) = "IDGDOCUMENT"
 					Return lParams
 				Case ISAFObjectAttributeEnum.safObjAttrErrorDescription
 					Return mErrorDescription

@@ -105,6 +105,87 @@ Namespace Mellaria.SAF.ServFunctions
             Return ""
         End Function
 
+        ''' <summary>A date as a SQL literal ('yyyy-mm-dd', with the time where it has one); a number is an OLE date.</summary>
+        Public Function SQLDate(ByVal Value As Object, Optional ByVal WithTime As Boolean = False, Optional ByVal DateOnly As Boolean = False) As String
+            If Value Is Nothing OrElse IsDBNull(Value) Then Return "NULL"
+            Dim d = If(IsNumeric(Value) AndAlso Not TypeOf Value Is Date, Date.FromOADate(CDbl(Value)), CDate(Value))
+            Return "'" & DataManagement.SQLAdapter.DateText(If(DateOnly, d.Date, d)) & "'"
+        End Function
+
+        ''' <summary>A number as a SQL literal, with a point for decimals; 0 for no value.</summary>
+        Public Function SQLDouble(ByVal Value As Object) As String
+            If Value Is Nothing OrElse IsDBNull(Value) Then Return "0"
+            Return CDec(Value).ToString(Globalization.CultureInfo.InvariantCulture)
+        End Function
+
+        ''' <summary>Rounds half away from zero, as money is rounded.</summary>
+        Public Function Round(ByVal Value As Object, ByVal Digits As Integer) As Decimal
+            Return Math.Round(CDec(Value), Digits, MidpointRounding.AwayFromZero)
+        End Function
+
+        ''' <summary>Sets the ID fields (ID...) of the current record that hold 0 to no value.</summary>
+        Public Sub CheckIDFields(ByVal Data As ISAFObject)
+            For Each f As ISAFField In Data.Fields
+                If f.Name.StartsWith("ID", StringComparison.OrdinalIgnoreCase) AndAlso f.Name.Length > 2 AndAlso CType(f, DataManagement.SAFField).IsWhole Then
+                    Dim v = Data.Field(f.Name)
+                    If Not IsDBNull(v) AndAlso IsNumeric(v) AndAlso CDbl(v) = 0 Then Data.Field(f.Name) = DBNull.Value
+                End If
+            Next
+        End Sub
+
+        ''' <summary>Stored-procedure parameter Index of the call that Params describes: its value, type, direction and size.</summary>
+        Public Sub AddSPParams(ByVal Params As ISAFParams, ByVal Index As Integer, ByVal DataType As Integer, ByVal Direction As Integer, ByVal Value As Object, ByVal Size As Integer)
+            ParamsValue(Params, "SPParams", Index, "Value") = If(Value, DBNull.Value)
+            ParamsValue(Params, "SPParams", Index, "Type") = DataType
+            ParamsValue(Params, "SPParams", Index, "Direction") = Direction
+            ParamsValue(Params, "SPParams", Index, "Size") = Size
+        End Sub
+
+        ''' <summary>The employee (EREmployee) of the connection's user, or 0.</summary>
+        Public Function GetEmployeeID(ByVal Connect As ISAFConnect) As Integer
+            Dim rs = Connect.Parent.InitObject("SELECT ID FROM EREmployee WHERE IDSAFUser=" & Connect.UserID)
+            Return If(rs.EOF, 0, CInt(rs.Field("ID")))
+        End Function
+
+        ''' <summary>The penalty on Amount for the days from FromDate to ToDate at Percent a day.</summary>
+        Public Function ComputePenalty(ByVal Amount As Double, ByVal ToDate As Date, ByVal FromDate As Date, ByVal Percent As Double, Optional ByVal Mode As Integer = 0, Optional ByVal Extra As Object = Nothing) As Decimal
+            Return CDec(Amount * Percent / 100 * (ToDate.Date - FromDate.Date).TotalDays)
+        End Function
+
+        Public Function ExistsTable(ByVal Connect As ISAFConnect, ByVal Name As String) As Boolean
+            Return Not Connect.Parent.InitObject("SELECT name FROM sqlite_master WHERE type='table' AND name=" & DataManagement.SQLAdapter.Literal(Name)).EOF
+        End Function
+
+        ''' <summary>Runs the statement; False where it fails.</summary>
+        Public Function RunQuery(ByVal Connect As ISAFConnect, ByVal SQL As String) As Boolean
+            Return CBool(Connect.ExecuteSQL(SQL, SQLExecuteEnum.SQLSuppressErrors))
+        End Function
+
+        ''' <summary>Sets a field as the plug-ins' Field setters do: "Link.Field" writes into the linked object.</summary>
+        Public Sub SetFld(ByVal Data As ISAFObject, ByVal Name As String, ByVal Value As Object)
+            Dim dot = Name.IndexOf("."c)
+            If dot > 0 AndAlso Not (IsReference(Value) AndAlso Not TypeOf Value Is String) Then
+                CType(Data.Field(Name.Substring(0, dot)), ISAFObject).Field(Name.Substring(dot + 1)) = Value
+            Else
+                Data.Field(Name) = Value
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' Switches the base and reference currency amounts of a report table's rows that fit the
+        ''' filter: every column ...BASE trades its value with its ...REF twin.
+        ''' </summary>
+        Public Function SwitchCurFields(ByVal Connect As ISAFConnect, ByVal Table As String, ByVal Params As ISAFParams, ByVal Filter As String) As Boolean
+            Dim cols = CType(Connect, DataManagement.SAFConnect).TableColumns(Table)
+            Dim pairs = cols.Where(Function(c) c.EndsWith("BASE", StringComparison.OrdinalIgnoreCase) AndAlso
+                cols.Contains(c.Substring(0, c.Length - 4) & "REF", StringComparer.OrdinalIgnoreCase)).ToList()
+            If pairs.Count = 0 Then Return True
+            Return CBool(Connect.ExecuteSQL("UPDATE " & Table & " SET " & String.Join(", ", pairs.Select(Function(c)
+                Dim twin = c.Substring(0, c.Length - 4) & "REF"
+                Return c & "=" & twin & ", " & twin & "=" & c
+            End Function)) & " WHERE " & Filter))
+        End Function
+
     End Module
 
 End Namespace

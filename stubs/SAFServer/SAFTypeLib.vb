@@ -2,6 +2,7 @@
 ' repository): the interfaces the plug-ins implement and call, written from their callers in src/.
 Imports System.Runtime.CompilerServices
 Imports Mellaria.SAF.SAFParamsTypeLib
+Imports Mellaria.SAF.SAFTypeLibNET
 
 Namespace Mellaria.SAF.SAFTypeLibNET
 
@@ -26,7 +27,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         ReadOnly Property LinkProperty As ISAFProperty
         Function GetRows(Optional ByVal rows As Integer = -1, Optional ByVal start As Object = Nothing, Optional ByVal fields As Object = Nothing, Optional ByVal includeBookmarks As Boolean = True) As Object
         ReadOnly Property Fields As ISAFFields
-        Property Field(ByVal pIndex As String) As Object
+        Default Property Field(ByVal pIndex As String) As Object
         Property Order As String
         Property Filter As String
         Property Query As String
@@ -38,19 +39,6 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         Property SAFConnect As ISAFConnect
         Property Parent As ISAFObject
     End Interface
-
-    ''' <summary>The value-assigning (Let) forms of ISAFObject's parameterised properties.</summary>
-    Public Module ISAFObjectLet
-        <Extension()>
-        Public Sub let_Field(ByVal obj As ISAFObject, ByVal pIndex As String, ByVal Value As Object)
-            obj.Field(pIndex) = Value
-        End Sub
-
-        <Extension()>
-        Public Sub let_Attributes(ByVal obj As ISAFObject, ByVal index As ISAFObjectAttributeEnum, ByVal Value As Object)
-            obj.Attributes(index) = Value
-        End Sub
-    End Module
 
     Public Interface ISAFConnect
         ReadOnly Property Parent As ISAFServer
@@ -111,5 +99,22 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         Function Notify(ByVal callerID As Integer, ByVal eNotify As enuSAFNotifies, Optional ByVal sMessage As String = "", Optional ByVal vParam As Object = Nothing) As Boolean
         Function AfterUpdate(ByRef Params As ISAFParams) As Object
     End Interface
+
+End Namespace
+
+Namespace Mellaria.SAF
+
+    ''' <summary>The value-assigning (Let) forms of ISAFObject's parameterised properties.</summary>
+    Public Module ISAFObjectLet
+        <Extension()>
+        Public Sub let_Field(ByVal obj As ISAFObject, ByVal pIndex As String, ByVal Value As Object)
+            obj.Field(pIndex) = Value
+        End Sub
+
+        <Extension()>
+        Public Sub let_Attributes(ByVal obj As ISAFObject, ByVal index As ISAFObjectAttributeEnum, ByVal Value As Object)
+            obj.Attributes(index) = Value
+        End Sub
+    End Module
 
 End Namespace

@@ -50,9 +50,9 @@ Namespace Mellaria.SAF.DataManagement
         Public Function ColumnType(ByVal f As SAFField) As String
             Select Case CInt(f.FType)
                 Case 1, 2, 3, 4 : Return "INTEGER"
-                Case 5, 6 : Return "REAL"
+                Case 5, 6, 20 : Return "REAL"
                 Case 8 : Return "DATETIME"
-                Case 10, 12 : Return "TEXT"
+                Case 10, 12, 15 : Return "TEXT"
             End Select
             Return ""
         End Function
