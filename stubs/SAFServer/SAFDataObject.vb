@@ -48,15 +48,44 @@ Namespace Mellaria.SAF.DataManagement
             End Get
         End Property
 
-        ''' <summary>The table that Update writes: the Table attribute, else the first name after FROM in the query.</summary>
+        ''' <summary>The view SQL of a document class (its Query attribute), else "".</summary>
+        Private ReadOnly Property DocumentQuery As String
+            Get
+                Return CStr(If(Attributes(ISAFObjectAttributeEnum.Query), ""))
+            End Get
+        End Property
+
+        Private Shared Function FromName(ByVal SQL As String) As String
+            Dim m = Text.RegularExpressions.Regex.Match(SQL, "\bFROM\s+([\w\.]+)", Text.RegularExpressions.RegexOptions.IgnoreCase)
+            Return If(m.Success, m.Groups(1).Value, "")
+        End Function
+
+        ''' <summary>
+        ''' The table that Update writes: the Table attribute; for a kind of another document class
+        ''' (its Query attribute reading that class), that class's table; else the first name
+        ''' after FROM in the query.
+        ''' </summary>
         Public ReadOnly Property Table As String
             Get
                 Dim t = CStr(If(Attributes(ISAFObjectAttributeEnum.Table), ""))
                 If t <> "" Then Return t
-                Dim m = Text.RegularExpressions.Regex.Match(mQuery, "\bFROM\s+([\w\.]+)", Text.RegularExpressions.RegexOptions.IgnoreCase)
-                Return If(m.Success, m.Groups(1).Value, mType)
+                If DocumentQuery <> "" Then
+                    t = CStr(If(mConnect.Parent.NewObject(FromName(DocumentQuery)).Attributes(ISAFObjectAttributeEnum.Table), ""))
+                    If t <> "" Then Return t
+                End If
+                Return If(FromName(mQuery) <> "", FromName(mQuery), mType)
             End Get
         End Property
+
+        ''' <summary>
+        ''' Where a record is stored: (table, key column, columns). A document keeps its header in
+        ''' GDocument (key ID) and its own columns in its table, keyed by IDREF = ID.
+        ''' </summary>
+        Private Function StorageParts() As List(Of (Table As String, Key As String, Columns As List(Of String)))
+            Dim own = mConnect.TableColumns(Table)
+            If DocumentQuery = "" Then Return New List(Of (String, String, List(Of String))) From {(Table, "ID", own)}
+            Return New List(Of (String, String, List(Of String))) From {("GDocument", "ID", mConnect.TableColumns("GDocument")), (Table, "IDREF", own)}
+        End Function
 
         Public Function Execute(ByVal name As String, Optional ByRef params As ISAFParams = Nothing, Optional ByVal pID As Integer = 0) As Object Implements ISAFObject.Execute
             Select Case name
@@ -66,17 +95,25 @@ Namespace Mellaria.SAF.DataManagement
             Return Nothing
         End Function
 
-        ''' <summary>Makes the table from the stored fields, or adds the columns it lacks.</summary>
+        ''' <summary>
+        ''' Makes the table from the stored fields, or adds the columns it lacks; a document class
+        ''' leaves GDocument's columns to GDocument, and gets its view (its Query attribute).
+        ''' </summary>
         Private Function UpdateTableStruc() As Boolean
             Dim have = mConnect.TableColumns(Table)
-            Dim cols = mFields.OfType(Of SAFField).Where(Function(f) f.Stored AndAlso Not have.Contains(f.Name, StringComparer.OrdinalIgnoreCase)).ToList()
+            Dim header = If(DocumentQuery = "", New List(Of String), mConnect.TableColumns("GDocument"))
+            Dim cols = mFields.OfType(Of SAFField).Where(Function(f) f.Stored AndAlso Not have.Contains(f.Name, StringComparer.OrdinalIgnoreCase) AndAlso
+                                                                  Not header.Contains(f.Name, StringComparer.OrdinalIgnoreCase)).ToList()
             If have.Count = 0 Then
-                If cols.Count = 0 Then Return True
-                mConnect.ExecuteSQL("CREATE TABLE " & Table & " (" & String.Join(", ", cols.Select(Function(f) f.Name & " " & f.SQLType & If(String.Equals(f.Name, "ID", StringComparison.OrdinalIgnoreCase), " PRIMARY KEY", ""))) & ")")
+                If cols.Count > 0 Then mConnect.ExecuteSQL("CREATE TABLE " & Table & " (" & String.Join(", ", cols.Select(Function(f) f.Name & " " & f.SQLType & If(String.Equals(f.Name, "ID", StringComparison.OrdinalIgnoreCase), " PRIMARY KEY", ""))) & ")")
             Else
                 For Each f In cols
                     mConnect.ExecuteSQL("ALTER TABLE " & Table & " ADD COLUMN " & f.Name & " " & f.SQLType)
                 Next
+            End If
+            If DocumentQuery <> "" Then
+                mConnect.ExecuteSQL("DROP VIEW IF EXISTS " & FromName(mQuery))
+                mConnect.ExecuteSQL("CREATE VIEW " & FromName(mQuery) & " AS " & DocumentQuery)
             End If
             Return True
         End Function
@@ -109,43 +146,53 @@ Namespace Mellaria.SAF.DataManagement
 
         Public Function Update() As Boolean Implements ISAFObject.Update
             If mEdit Is Nothing Then Return True
-            Dim cols = mConnect.TableColumns(Table)
-            Dim values = mEdit.Where(Function(kv) cols.Contains(kv.Key, StringComparer.OrdinalIgnoreCase)).ToList()
             Try
-                If mIsNew Then
-                    If IsDBNull(If(mEdit.GetValueOrDefault("ID"), DBNull.Value)) OrElse CLng(mEdit("ID")) = 0 Then mEdit("ID") = mConnect.NewID(Table)
-                    values = mEdit.Where(Function(kv) cols.Contains(kv.Key, StringComparer.OrdinalIgnoreCase)).ToList()
-                    Using c = mConnect.Command("INSERT INTO " & Table & " (" & String.Join(", ", values.Select(Function(kv) kv.Key)) & ") VALUES (" &
-                                               String.Join(", ", values.Select(Function(kv, i) "$p" & i)) & ")", values.Select(Function(kv) StoreValue(kv.Key, kv.Value)).ToArray())
-                        c.ExecuteNonQuery()
-                    End Using
-                ElseIf values.Count > 0 Then
-                    Dim args = values.Select(Function(kv) StoreValue(kv.Key, kv.Value)).Append(CurrentValue("ID")).ToArray()
-                    Using c = mConnect.Command("UPDATE " & Table & " SET " & String.Join(", ", values.Select(Function(kv, i) kv.Key & "=$p" & i)) & " WHERE ID=$p" & values.Count, args)
-                        c.ExecuteNonQuery()
-                    End Using
-                End If
+                If mIsNew AndAlso (IsDBNull(If(mEdit.GetValueOrDefault("ID"), DBNull.Value)) OrElse CLng(mEdit("ID")) = 0) Then mEdit("ID") = mConnect.NewID(StorageParts()(0).Table)
+                Dim id = If(mIsNew, mEdit("ID"), CurrentValue("ID"))
+                For Each part In StorageParts()
+                    Dim values = mEdit.Where(Function(kv) part.Columns.Contains(kv.Key, StringComparer.OrdinalIgnoreCase) AndAlso
+                                                 Not String.Equals(kv.Key, part.Key, StringComparison.OrdinalIgnoreCase)).ToList()
+                    Dim args = values.Select(Function(kv) StoreValue(kv.Key, kv.Value)).Append(id).ToArray()
+                    If mIsNew Then
+                        Using c = mConnect.Command("INSERT INTO " & part.Table & " (" & String.Join("", values.Select(Function(kv) kv.Key & ", ")) & part.Key & ") VALUES (" &
+                                                   String.Join("", values.Select(Function(kv, i) "$p" & i & ", ")) & "$p" & values.Count & ")", args)
+                            c.ExecuteNonQuery()
+                        End Using
+                    ElseIf values.Count > 0 Then
+                        Using c = mConnect.Command("UPDATE " & part.Table & " SET " & String.Join(", ", values.Select(Function(kv, i) kv.Key & "=$p" & i)) & " WHERE " & part.Key & "=$p" & values.Count, args)
+                            c.ExecuteNonQuery()
+                        End Using
+                    End If
+                Next
+                mEdit = Nothing
+                mIsNew = False
+                ReadBack(id)
             Catch ex As Microsoft.Data.Sqlite.SqliteException
                 ErrorText = ex.Message
                 Return False
             End Try
-            Dim id = mEdit.GetValueOrDefault("ID", If(mIsNew, Nothing, CurrentValue("ID")))
-            mEdit = Nothing
-            mIsNew = False
-            ' The row is read back, so that the object stands on what was stored.
-            Dim cs As List(Of String) = Nothing
-            Dim fresh = mConnect.Rows("SELECT * FROM " & Table & " WHERE ID=$p0", cs, id)
-            If fresh.Count > 0 Then
-                Dim row = mColumns.Select(Function(c) If(cs.Contains(c, StringComparer.OrdinalIgnoreCase), fresh(0)(cs.FindIndex(Function(x) String.Equals(x, c, StringComparison.OrdinalIgnoreCase))), CType(DBNull.Value, Object))).ToArray()
-                If mColumns.Count = 0 Then
-                    mColumns = cs
-                    row = fresh(0)
-                End If
-                If mPos < mRows.Count AndAlso Equals(RowValue(mRows(mPos), "ID"), fresh(0)(cs.IndexOf("ID"))) Then mRows(mPos) = row Else mRows.Add(row) : mPos = mRows.Count - 1
-            End If
             ErrorText = ""
             Return True
         End Function
+
+        ''' <summary>Reads the stored record back, so that the object stands on what was stored.</summary>
+        Private Sub ReadBack(ByVal ID As Object)
+            Dim cs As List(Of String) = Nothing
+            Dim fresh = mConnect.Rows("SELECT * FROM " & If(FromName(mQuery) <> "", FromName(mQuery), Table) & " WHERE ID=$p0", cs, ID)
+            If fresh.Count = 0 Then Return
+            Dim row = fresh(0)
+            If mColumns.Count = 0 Then
+                mColumns = cs
+            Else
+                row = mColumns.Select(Function(c) If(cs.Contains(c, StringComparer.OrdinalIgnoreCase), fresh(0)(cs.FindIndex(Function(x) String.Equals(x, c, StringComparison.OrdinalIgnoreCase))), CType(DBNull.Value, Object))).ToArray()
+            End If
+            If mPos >= 0 AndAlso mPos < mRows.Count AndAlso Equals(RowValue(mRows(mPos), "ID"), ID) Then
+                mRows(mPos) = row
+            Else
+                mRows.Add(row)
+                mPos = mRows.Count - 1
+            End If
+        End Sub
 
         Private Function StoreValue(ByVal Name As String, ByVal Value As Object) As Object
             Dim f = mFields.Find(Name)
@@ -161,9 +208,12 @@ Namespace Mellaria.SAF.DataManagement
 
         Public Function Delete() As Boolean Implements ISAFObject.Delete
             If EOF Then Return False
-            Using c = mConnect.Command("DELETE FROM " & Table & " WHERE ID=$p0", CurrentValue("ID"))
-                c.ExecuteNonQuery()
-            End Using
+            Dim id = CurrentValue("ID")
+            For Each part In Enumerable.Reverse(StorageParts())
+                Using c = mConnect.Command("DELETE FROM " & part.Table & " WHERE " & part.Key & "=$p0", id)
+                    c.ExecuteNonQuery()
+                End Using
+            Next
             mRows.RemoveAt(mPos)
             mEdit = Nothing
             Return True
