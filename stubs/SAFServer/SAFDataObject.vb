@@ -301,9 +301,9 @@ Namespace Mellaria.SAF.DataManagement
             Return If(EOF OrElse BOF, Nothing, RowValue(mRows(mPos), Name))
         End Function
 
-        ''' <summary>A stored value as the field's type: dates as Date, whole numbers as Integer where they fit.</summary>
+        ''' <summary>A stored value as the field's type: dates as Date, whole numbers as Integer where they fit, no value as Nothing.</summary>
         Private Function FromDb(ByVal Name As String, ByVal Value As Object) As Object
-            If Value Is Nothing OrElse IsDBNull(Value) Then Return DBNull.Value
+            If Value Is Nothing OrElse IsDBNull(Value) Then Return Nothing
             Dim f = mFields.Find(Name)
             If TypeOf Value Is Long Then
                 If f IsNot Nothing AndAlso f.IsBoolean Then Return CLng(Value) <> 0

@@ -107,7 +107,7 @@ Namespace Mellaria.SAF.ServFunctions
 
         ''' <summary>A date as a SQL literal ('yyyy-mm-dd', with the time where it has one); a number is an OLE date.</summary>
         Public Function SQLDate(ByVal Value As Object, Optional ByVal WithTime As Boolean = False, Optional ByVal DateOnly As Boolean = False) As String
-            If Value Is Nothing OrElse IsDBNull(Value) Then Return "NULL"
+            If IsDBNull(Value) Then Return "NULL"
             Dim d = If(IsNumeric(Value) AndAlso Not TypeOf Value Is Date, Date.FromOADate(CDbl(Value)), CDate(Value))
             Return "'" & DataManagement.SQLAdapter.DateText(If(DateOnly, d.Date, d)) & "'"
         End Function
