@@ -91,6 +91,8 @@ Namespace Mellaria.SAF.DataManagement
             Select Case name
                 Case "UpdateTableStruc" : Return UpdateTableStruc()
             End Select
+            Dim result As Object = Nothing
+            If ModuleCommands.TryExecute(Me, name, params, result) Then Return result
             Err.Raise(vbObjectError + 2, "SAFServer", "Unknown command " & name & " of " & SAFType)
             Return Nothing
         End Function
@@ -323,9 +325,9 @@ Namespace Mellaria.SAF.DataManagement
                 If mEdit IsNot Nothing AndAlso mEdit.TryGetValue(pIndex, v) Then Return v
                 Dim f = mFields.Find(pIndex)
                 If f IsNot Nothing AndAlso f.IsLink Then Return LinkedObject(f)
-                If mIsNew Then Return If(f Is Nothing, DBNull.Value, f.NewValue)
+                If mIsNew Then Return If(f Is Nothing, Nothing, f.NewValue)
                 If Not mColumns.Contains(pIndex, StringComparer.OrdinalIgnoreCase) Then
-                    If f IsNot Nothing Then Return DBNull.Value
+                    If f IsNot Nothing Then Return Nothing
                     Err.Raise(vbObjectError + 3, "SAFServer", "Field " & pIndex & " not found in " & SAFType)
                 End If
                 If EOF OrElse BOF Then Err.Raise(vbObjectError + 4, "SAFServer", "No current record in " & SAFType)
@@ -534,7 +536,7 @@ Namespace Mellaria.SAF.DataManagement
             End Get
         End Property
 
-        ''' <summary>A new record's value: the default, else "" for text and 0 for numbers.</summary>
+        ''' <summary>A new record's value: the default, else "" for text, 0 for numbers, Nothing for others.</summary>
         Public ReadOnly Property NewValue As Object
             Get
                 If DefaultValue IsNot Nothing Then Return DefaultValue
@@ -543,7 +545,7 @@ Namespace Mellaria.SAF.DataManagement
                     Case "INTEGER" : Return If(IsBoolean, CObj(False), 0)
                     Case "REAL" : Return 0.0
                 End Select
-                Return DBNull.Value
+                Return Nothing
             End Get
         End Property
     End Class

@@ -7,6 +7,7 @@ Imports System.Reflection
 Imports Microsoft.Data.Sqlite
 Imports Mellaria.SAF.SAFTypeLibNET
 Imports Mellaria.SAF.SAFParamsTypeLib
+Imports Mellaria.SAF.ServFunctions.SAFServFunctions
 
 Namespace Mellaria.SAF.DataManagement
 
@@ -69,6 +70,11 @@ Namespace Mellaria.SAF.DataManagement
             Else
                 o = New SAFDataObject(Name)
                 o.Query = "SELECT * FROM " & Name
+                ' Another module's document (L_<Name> beside GDocument) is stored as the vouchers are.
+                If Connection.TableColumns("L_" & Name).Count > 0 Then
+                    o.Attributes(ISAFObjectAttributeEnum.Table) = "L_" & Name
+                    o.Attributes(ISAFObjectAttributeEnum.Query) = "SELECT * FROM L_" & Name & " INNER JOIN GDocument ON L_" & Name & ".IDRef = GDocument.ID"
+                End If
             End If
             o.SAFConnect = Connection
             Return o
@@ -194,11 +200,37 @@ Namespace Mellaria.SAF.DataManagement
             Return True
         End Function
 
+        ''' <summary>
+        ''' The connection's commands: ExecuteSP (a stored procedure, see StoredProcedures), CreateView
+        ''' (Name, Select), Lock and UnLock (the records SAFType / ID(i) for this user).
+        ''' </summary>
         Public Function Execute(ByVal name As String, Optional ByRef params As ISAFParams = Nothing) As Object Implements ISAFConnect.Execute
+            Select Case name
+                Case "ExecuteSP"
+                    Return StoredProcedures.Run(Me, params)
+                Case "CreateView"
+                    ExecuteSQL("DROP VIEW IF EXISTS " & CStr(ParamsValue(params, "Name")))
+                    Return ExecuteSQL("CREATE VIEW " & CStr(ParamsValue(params, "Name")) & " AS " & CStr(ParamsValue(params, "Select")))
+                Case "Lock", "UnLock"
+                    Dim type = CStr(ParamsValue(params, "SAFType"))
+                    For Each item As ISAFParams In ParamsObject(params, "ID")
+                        If name = "UnLock" Then
+                            Using c = Command("DELETE FROM SAF_LOCK WHERE SAFType=$p0 AND IDObject=$p1 AND IDUser=$p2", type, item.Value, UserID)
+                                c.ExecuteNonQuery()
+                            End Using
+                        ElseIf CLng(Scalar("SELECT COUNT(*) FROM SAF_LOCK WHERE SAFType=$p0 AND IDObject=$p1 AND IDUser<>$p2", type, item.Value, UserID)) > 0 Then
+                            Return False
+                        Else
+                            Using c = Command("INSERT INTO SAF_LOCK (SAFType, IDObject, IDUser) SELECT $p0, $p1, $p2 WHERE NOT EXISTS (SELECT * FROM SAF_LOCK WHERE SAFType=$p0 AND IDObject=$p1)", type, item.Value, UserID)
+                                c.ExecuteNonQuery()
+                            End Using
+                        End If
+                    Next
+                    Return True
+            End Select
             Err.Raise(vbObjectError + 1, "SAFServer", "Unknown connection command " & name)
             Return Nothing
         End Function
-
         Public Function BeginTrans(Optional ByVal kind As SAFTransactionType = 0) As Boolean Implements ISAFConnect.BeginTrans
             If mServer.TransactionLevel = 0 Then mServer.Transaction = mServer.Db.BeginTransaction()
             mServer.TransactionLevel += 1
