@@ -47,7 +47,10 @@ Partial Public Class VDVoucher
     End Function
 
     Private Function CreateAPInvoice(ByRef params As ISAFParams) As Object
-
+        ' VDBank and VDCash hold the command: it goes to the kind of the first voucher named.
+        Dim rs As ISAFObject = mSAFConnect.Parent.InitObject("SELECT DocName FROM VDVoucher WHERE ID=" & CLng(Val(CStr(ParamsValue(params, "ID", "1")))), "", "", "", SAFRecordSetType.SAFForwardOnly)
+        If rs.EOF Then Return Nothing
+        Return mSAFConnect.Parent.NewObject(CStr(rs.Field("DocName"))).Execute("CreateAPInvoice", params)
     End Function
 
     Private Function ISAFObject_Execute(ByVal name As String, Optional ByRef params As ISAFParams = Nothing, Optional ByVal pID As Integer = Nothing) As Object Implements ISAFObject.Execute

@@ -39,15 +39,7 @@ Public Class VDVoucherAddEntry
 
 #Region " Standard Generic Object Methods "
 
-    ''' <summary>
-    ''' The voucher ID is copied from the linked voucher row before mData.AddNew runs. Reading
-    ''' VDVoucherRow resolves the link through IDVDVOUCHERROW, so that column must already hold a
-    ''' row ID. If the link yields no object, the access fails and AddNew is never reached.
-    ''' </summary>
     Private Function AddNew() As Boolean Implements SAFTypeLibNET.ISAFObject.AddNew
-
-        mData.Field("IDVDVoucher") = _
-                CType(mData.Field("VDVoucherRow"), SAFTypeLibNET.ISAFObject).Field("IDVDVoucher")
 
         Dim lRes As Boolean = mData.AddNew
 
@@ -934,7 +926,15 @@ Public Class VDVoucherAddEntry
         Return mData.Init()
     End Function
 
+    ''' <summary>
+    ''' The voucher ID is copied from the linked voucher row before mData.Update runs. Reading
+    ''' VDVoucherRow resolves the link through IDVDVOUCHERROW, so that column must already hold a
+    ''' row ID. If the link yields no object, the access fails and Update is never reached.
+    ''' </summary>
     Private Function Update() As Boolean Implements ISAFObject.Update
+
+        mData.Field("IDVDVoucher") = _
+                CType(mData.Field("VDVoucherRow"), SAFTypeLibNET.ISAFObject).Field("IDVDVoucher")
 
         Dim lRes As Boolean = mData.Update
         Return lRes
