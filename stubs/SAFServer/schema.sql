@@ -281,3 +281,4 @@ CREATE VIEW SDInvoice AS SELECT * FROM L_SDInvoice INNER JOIN GDocument ON L_SDI
 CREATE VIEW PDInvoice AS SELECT * FROM L_PDInvoice INNER JOIN GDocument ON L_PDInvoice.IDRef = GDocument.ID;
 CREATE VIEW BDBookingO AS SELECT * FROM L_BDBookingO INNER JOIN GDocument ON L_BDBookingO.IDRef = GDocument.ID;
 CREATE VIEW Q_SAFBTransaction AS SELECT ID, IDGRBankAccount, IDGRCurrency FROM SAFBTransaction;
+INSERT INTO SAF_OPTION (IDUser, Section, Name, Value) VALUES (0, 'StoredProcs', 'VPIBalance_MakeReport', 0);
