@@ -14,6 +14,7 @@ Module Program
             Console.Error.WriteLine("usage: SAFHost <database.sqlite> [script]")
             Return 2
         End If
+        If Environment.GetEnvironmentVariable("SAF_TRACE") = "1" Then AddHandler AppDomain.CurrentDomain.FirstChanceException, Sub(s, e) Console.Error.WriteLine("TRACE " & e.Exception.GetType().Name & ": " & e.Exception.Message & " @ " & New Diagnostics.StackTrace(1, True).GetFrames().Select(Function(f) f.GetMethod()?.Name & ":" & f.GetFileLineNumber()).Take(4).Aggregate(Function(a, b) a & " < " & b))
         Dim server As New SAFServer(args(0), GetType(Mellaria.SAF.SAFPayments.VRCashDesk).Assembly)
         Dim runner As New ScriptRunner(server, Console.Out)
         Using reader As TextReader = If(args.Length > 1, New StreamReader(args(1)), Console.In)
@@ -131,6 +132,7 @@ Public Class ScriptRunner
         If v Is Nothing Then Return "Nothing"
         If IsDBNull(v) Then Return "NULL"
         If TypeOf v Is Date Then Return SQLAdapter.DateText(CDate(v))
+        If TypeOf v Is Array Then Return "[" & String.Join("; ", CType(v, Array).Cast(Of Object).Select(Function(x) Show(x))) & "]"
         If TypeOf v Is Double OrElse TypeOf v Is Decimal OrElse TypeOf v Is Single Then Return CDbl(v).ToString("0.######", Globalization.CultureInfo.InvariantCulture)
         Return CStr(If(TypeOf v Is ISAFObject OrElse TypeOf v Is ISAFParams, v.GetType().Name, v))
     End Function
@@ -177,8 +179,18 @@ Public Class ConsoleCallback
 
     Public Function InputBox(ByVal callerID As Integer, ByRef Params As ISAFParams, Optional ByVal Buttons As SAFMsgBoxStyle = SAFMsgBoxStyle.OKCancel, Optional ByVal Title As String = "") As Boolean Implements ISAFCallback.InputBox
         mOut.WriteLine("dialog: " & String.Join(", ", Params.Cast(Of ISAFParams).Select(Function(p) p.Name & "=" & ScriptRunner.Show(p.Value))))
+        ' A list shows its default entry (else its first); a typed answer replaces it, and the
+        ' dialog's own callback hears of each change.
+        For Each p As ISAFParams In Params
+            If TypeOf p.Value Is Array Then
+                Dim items = CType(p.Value, Array)
+                p.Value = If(ParamsValue(p, "DefaultValue"), If(items.Length > 0, items.GetValue(0), ""))
+            End If
+        Next
+        Dim dialogCallback = TryCast(ParamsValue(Params, "Callback"), ISAFCallback)
         For Each a In Answers
             ParamsValue(Params, a.Key) = a.Value
+            If dialogCallback IsNot Nothing Then dialogCallback.Notify(callerID, CType(0, enuSAFNotifies), a.Key, Params)
         Next
         Answers = New List(Of KeyValuePair(Of String, Object))
         Return True
