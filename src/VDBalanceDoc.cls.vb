@@ -333,7 +333,7 @@ ErrLabel:
 
         ' Holds one row per pair to offset. DocID holds the earlier document of the relation and
         ' CreditDocID the later one.
-        mSAFConnect.ExecuteSQL("CREATE TABLE " & tmpInvoiceTable & " (DocID int, CreditDocID int)", CType(4, SQLExecuteEnum))
+        mSAFConnect.ExecuteSQL("CREATE TABLE " & tmpInvoiceTable & " (DocID int, CreditDocID int, SumToSet decimal(19,5))", CType(4, SQLExecuteEnum))
 
         For Each prmA In ParamsObject(pParams, "ID")
             ' Entries whose value is 0 are skipped.
@@ -401,18 +401,18 @@ ErrLabel:
             ' into CreditDocID.
             If CInt(A.Field("VRows")) = 0 And CInt(A.Field("CreditDocsCount")) = 1 And CDec(A.Field("TotalAmount")) <> 0 And CDec(A.Field("CreditTotal")) <> 0 Then
                 'One Credit Document
-                mSAFConnect.ExecuteSQL("INSERT INTO " & tmpInvoiceTable & " (DocID, CreditDocID) VALUES(" & ToClose & ", " & A.Field("CreditDocID") & ")", CType(0, SQLExecuteEnum))
                 ' The offset is the smaller of the two magnitudes. TotalAmount 100 with
                 ' CreditTotal -60 gives 60; TotalAmount 40 with CreditTotal -60 gives 40.
                 SumToSet = Math.Abs(If(Math.Abs(CDec(A.Field("TotalAmount"))) < Math.Abs(CDec(A.Field("CreditTotal"))), CDec(A.Field("TotalAmount")), -CDec(A.Field("CreditTotal"))))
+                mSAFConnect.ExecuteSQL("INSERT INTO " & tmpInvoiceTable & " (DocID, CreditDocID, SumToSet) VALUES(" & ToClose & ", " & A.Field("CreditDocID") & ", " & SQLDouble(SumToSet) & ")", CType(0, SQLExecuteEnum))
             ElseIf CInt(A.Field("VRows")) = 0 And CInt(A.Field("SourceDocsCount")) = 1 And CDec(A.Field("TotalAmount")) <> 0 And CDec(A.Field("SourceTotal")) <> 0 Then
                 'One Source Document
-                mSAFConnect.ExecuteSQL("INSERT INTO " & tmpInvoiceTable & " (DocID, CreditDocID) VALUES(" & A.Field("SourceDocID") & ", " & ToClose & ")", CType(0, SQLExecuteEnum))
                 ' Source side: the source document fills DocID and the closed one fills
                 ' CreditDocID, so DocID keeps holding the earlier document of the relation. The
                 ' offset is again the smaller magnitude: TotalAmount -30 against SourceTotal 50
                 ' gives 30.
                 SumToSet = Math.Abs(If(Math.Abs(CDec(A.Field("TotalAmount"))) < Math.Abs(CDec(A.Field("SourceTotal"))), CDec(A.Field("TotalAmount")), -CDec(A.Field("SourceTotal"))))
+                mSAFConnect.ExecuteSQL("INSERT INTO " & tmpInvoiceTable & " (DocID, CreditDocID, SumToSet) VALUES(" & A.Field("SourceDocID") & ", " & ToClose & ", " & SQLDouble(SumToSet) & ")", CType(0, SQLExecuteEnum))
             ElseIf Found And CInt(A.Field("VRows")) <> 0 Then
                 'This document is already closed
                 sMsg = Replace(mSAFConnect.Parent.Translate("Mes_VoucherExists", CType(2, SAFLanguageEnum), CType(1, SAFLanguageEnum)), ":", "!")
@@ -486,17 +486,23 @@ CloseContinue:
                 End If
             End If
 
+            ' Only the pairs of this voucher's group: the currency, rates, partner and date of
+            ' objRef's row, read from the pair's DocID document P and its credit document C.
+            Dim sGroup As String = vbNewLine & vbTab & "INNER JOIN GDocument P ON P.ID=T.DocID INNER JOIN GDocument C ON C.ID=T.CreditDocID" & vbNewLine & _
+                "WHERE P.IDGRCurrency=" & objRef.Field("IDGRCurrency") & " AND P.ExchangeRate=" & SQLDouble(objRef.Field("ExchangeRate")) & " AND P.ExchangeRateRef=" & SQLDouble(objRef.Field("ExchangeRateRef")) & _
+                " AND P.IDPartner=" & objRef.Field("IDPartner") & " AND case when P.DocDate>C.DocDate then P.DocDate else C.DocDate end=" & SQLDate(objRef.Field("DocDate"), False, False)
+
             ' Rows for the DocID side. Each row takes the sign of its own document's TotalAmount
-            ' times SumToSet. An invoice of 100 gets +60 and its credit note of -60 gets -60, so
-            ' the pair sums to zero as IsValid requires.
+            ' times its pair's SumToSet. An invoice of 100 gets +60 and its credit note of -60 gets
+            ' -60, so the pair sums to zero as IsValid requires.
             mSAFConnect.ExecuteSQL("INSERT INTO VDVoucherRow (IDVDVoucher, IDSourceDoc, IDGRCurrency, IDGRCompany, DocAmount, Amount)" & vbNewLine & _
-                "SELECT " & iBase.Field("ID") & ", D.ID, D.IDGRCurrency, D.IDPartner, case when D.TotalAmount<0 then -1.00 else 1.00 end*" & SQLDouble(SumToSet) & ", case when D.TotalAmount<0 then -1.00 else 1.00 end*" & SQLDouble(SumToSet) & vbNewLine & _
-                "FROM " & RefType & " D INNER JOIN " & tmpInvoiceTable & " T ON D.ID=T.DocID", CType(0, SQLExecuteEnum))
+                "SELECT " & iBase.Field("ID") & ", D.ID, D.IDGRCurrency, D.IDPartner, case when D.TotalAmount<0 then -1.00 else 1.00 end*T.SumToSet, case when D.TotalAmount<0 then -1.00 else 1.00 end*T.SumToSet" & vbNewLine & _
+                "FROM " & RefType & " D INNER JOIN " & tmpInvoiceTable & " T ON D.ID=T.DocID" & sGroup, CType(0, SQLExecuteEnum))
 
             ' Rows for the CreditDocID side, built the same way as the rows above.
             mSAFConnect.ExecuteSQL("INSERT INTO VDVoucherRow (IDVDVoucher, IDSourceDoc, IDGRCurrency, IDGRCompany, DocAmount, Amount)" & vbNewLine & _
-                " SELECT " & iBase.Field("ID") & ", D.ID, D.IDGRCurrency, D.IDPartner, case when D.TotalAmount<0 then -1.00 else 1.00 end*" & SQLDouble(SumToSet) & ", case when D.TotalAmount<0 then -1.00 else 1.00 end*" & SQLDouble(SumToSet) & vbNewLine & _
-                "FROM " & RefType & " D INNER JOIN " & tmpInvoiceTable & " T ON D.ID=T.CreditDocID", CType(4, SQLExecuteEnum))
+                " SELECT " & iBase.Field("ID") & ", D.ID, D.IDGRCurrency, D.IDPartner, case when D.TotalAmount<0 then -1.00 else 1.00 end*T.SumToSet, case when D.TotalAmount<0 then -1.00 else 1.00 end*T.SumToSet" & vbNewLine & _
+                "FROM " & RefType & " D INNER JOIN " & tmpInvoiceTable & " T ON D.ID=T.CreditDocID" & sGroup, CType(4, SQLExecuteEnum))
 
             objRef.NextRec()
         End While
