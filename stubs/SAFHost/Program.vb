@@ -79,11 +79,12 @@ Public Class ScriptRunner
             Dim p = Pair(a)
             o.Field(p.Key) = p.Value
         Next
-        If o.IsValid AndAlso o.Update() Then
+        Dim valid = o.IsValid
+        If valid AndAlso o.Update() Then
             mOut.WriteLine("saved " & o.SAFType & " " & CStr(o.Field("ID")))
         Else
-            If Not o.IsValid Then o.CancelUpdate()
             mOut.WriteLine("error: " & ErrorText(o))
+            If Not valid Then o.CancelUpdate()
         End If
     End Sub
 
