@@ -32,7 +32,7 @@ Public Class VPBalanceDebt
             If mData.EOF Then Return True
             ' IsDBNull is tested first and OrElse stops there, so a DBNull value is never compared
             ' with "".
-            If IsDBNull(mData.Field("EndDate")) OrElse mData.Field("EndDate") = "" Then
+            If IsDBNull(mData.Field("EndDate")) OrElse CStr(mData.Field("EndDate")) = "" Then
                 ' The translated field name and the error text are joined with no separator added
                 ' here.
                 mErrorDescription = mSAFConnect.Parent.Translate("EndDate", SAFLib.SAFLanguageEnum.sldObjectPropertyName, SAFLib.SAFLanguageEnum.sldLanguageId) & _

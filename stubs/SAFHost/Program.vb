@@ -204,7 +204,7 @@ Public Class ConsoleCallback
 
     Public Function Notify(ByVal callerID As Integer, ByVal eNotify As enuSAFNotifies, Optional ByVal sMessage As String = "", Optional ByVal vParam As Object = Nothing) As Boolean Implements ISAFCallback.Notify
         If sMessage <> "" Then mOut.WriteLine("notify: " & sMessage)
-        Return False
+        Return True
     End Function
 
     Public Function AfterUpdate(ByRef Params As ISAFParams) As Object Implements ISAFCallback.AfterUpdate

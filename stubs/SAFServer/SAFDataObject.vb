@@ -148,6 +148,13 @@ Namespace Mellaria.SAF.DataManagement
 
         Public Function Update() As Boolean Implements ISAFObject.Update
             If mEdit Is Nothing Then Return True
+            ' Another module's document (BDBookingO, SDInvoice: L_(type) beside GDocument) is checked
+            ' and numbered by GDocument's DocUpdate before its save, as the document classes do.
+            If mParent Is Nothing AndAlso String.Equals(CStr(If(Attributes(ISAFObjectAttributeEnum.Table), "")), "L_" & mType, StringComparison.OrdinalIgnoreCase) Then
+                Dim p As ISAFParams = New SAFParams.SAFParams()
+                p.Child("DocObj", True).Value = Me
+                If Not GDocumentCommands.DocUpdate(mConnect, p) Then Return False
+            End If
             Try
                 If mIsNew AndAlso (IsDBNull(If(mEdit.GetValueOrDefault("ID"), DBNull.Value)) OrElse CLng(mEdit("ID")) = 0) Then mEdit("ID") = mConnect.NewID(StorageParts()(0).Table)
                 Dim id = If(mIsNew, mEdit("ID"), CurrentValue("ID"))
@@ -326,6 +333,13 @@ Namespace Mellaria.SAF.DataManagement
                 Dim f = mFields.Find(pIndex)
                 If f IsNot Nothing AndAlso f.IsLink Then Return LinkedObject(f)
                 If mIsNew Then Return If(f Is Nothing, Nothing, f.NewValue)
+                ' "Link.Field" (VDBank's "GRDocSeries.Formula") reads a field of the linked record,
+                ' Nothing when there is none.
+                Dim dot = pIndex.IndexOf("."c)
+                If f Is Nothing AndAlso dot > 0 AndAlso If(mFields.Find(pIndex.Substring(0, dot))?.IsLink, False) Then
+                    Dim linked = LinkedObject(mFields.Find(pIndex.Substring(0, dot)))
+                    Return If(linked.EOF, Nothing, linked.Field(pIndex.Substring(dot + 1)))
+                End If
                 If Not mColumns.Contains(pIndex, StringComparer.OrdinalIgnoreCase) Then
                     If f IsNot Nothing Then Return Nothing
                     Err.Raise(vbObjectError + 3, "SAFServer", "Field " & pIndex & " not found in " & SAFType)
@@ -345,7 +359,7 @@ Namespace Mellaria.SAF.DataManagement
         ''' <summary>A link field: the linked type's rows that fit the link query, "<?>" taking the key field's value.</summary>
         Private Function LinkedObject(ByVal f As SAFField) As ISAFObject
             Dim key = Field(CStr(f.LinkProperty.Value))
-            Dim filter = f.LinkQuery.Replace("<?>", If(IsDBNull(key), "NULL", SQLAdapter.Literal(key)))
+            Dim filter = f.LinkQuery.Replace("<?>", If(key Is Nothing OrElse IsDBNull(key), "NULL", SQLAdapter.Literal(key)))
             Return mConnect.Parent.InitObject(f.LinkObject, "", filter, "", 0)
         End Function
 

@@ -18,7 +18,6 @@ Namespace Mellaria.SAF.DataManagement
         Friend Transaction As SqliteTransaction
         Friend TransactionLevel As Integer
         Private ReadOnly mPlugins As New List(Of Type)
-        Private ReadOnly mAttributes As New Dictionary(Of Integer, Object)
         Public ReadOnly Property Connection As SAFConnect
 
         ''' <summary>Opens (or makes) the database file and loads the plug-in classes of the given assemblies.</summary>
@@ -105,14 +104,14 @@ Namespace Mellaria.SAF.DataManagement
             Return If(v Is Nothing OrElse IsDBNull(v), Key, CStr(v))
         End Function
 
-        Public Property Attributes(ByVal index As SAFServerAttributeEnum) As Object Implements ISAFServer.Attributes
+        ''' <summary>
+        ''' Which modules the server has enabled: that follows the server's licence, which the
+        ''' stand-in does not have, so no module counts as enabled.
+        ''' </summary>
+        Public ReadOnly Property Attributes(ByVal index As SAFServerAttributeEnum) As Object Implements ISAFServer.Attributes
             Get
-                Dim v As Object = Nothing
-                Return If(mAttributes.TryGetValue(index, v), v, Nothing)
+                Return Nothing
             End Get
-            Set(ByVal value As Object)
-                mAttributes(index) = value
-            End Set
         End Property
     End Class
 
@@ -213,9 +212,17 @@ Namespace Mellaria.SAF.DataManagement
                     Return ExecuteSQL("CREATE VIEW " & CStr(ParamsValue(params, "Name")) & " AS " & CStr(ParamsValue(params, "Select")))
                 Case "Lock", "UnLock"
                     Dim type = CStr(ParamsValue(params, "SAFType"))
+                    ' UnLock without SAFType frees the IDs whatever their type, and without IDs every
+                    ' lock of the user (IDSAFUser, else this user): the callers' cleanup passes only
+                    ' the user (VDVoucher.6.vb:783, VPIMadeOutDoc.vb:511).
+                    If name = "UnLock" AndAlso ParamsObject(params, "ID").Count = 0 Then
+                        Using c = Command("DELETE FROM SAF_LOCK WHERE ($p0='' OR SAFType=$p0) AND IDUser=$p1", type, If(ParamsValue(params, "IDSAFUser"), UserID))
+                            c.ExecuteNonQuery()
+                        End Using
+                    End If
                     For Each item As ISAFParams In ParamsObject(params, "ID")
                         If name = "UnLock" Then
-                            Using c = Command("DELETE FROM SAF_LOCK WHERE SAFType=$p0 AND IDObject=$p1 AND IDUser=$p2", type, item.Value, UserID)
+                            Using c = Command("DELETE FROM SAF_LOCK WHERE ($p0='' OR SAFType=$p0) AND IDObject=$p1 AND IDUser=$p2", type, item.Value, If(ParamsValue(params, "IDSAFUser"), UserID))
                                 c.ExecuteNonQuery()
                             End Using
                         ElseIf CLng(Scalar("SELECT COUNT(*) FROM SAF_LOCK WHERE SAFType=$p0 AND IDObject=$p1 AND IDUser<>$p2", type, item.Value, UserID)) > 0 Then

@@ -62,7 +62,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         Function InitObject(Optional ByVal Name As String = "", Optional ByVal Fields As String = "", Optional ByVal Filter As String = "", Optional ByVal Order As String = "", Optional ByVal RecordSetType As SAFRecordSetType = 0) As ISAFObject
         Function NewObject(ByVal Name As String) As ISAFObject
         Function Translate(ByVal Key As String, Optional ByVal FromLanguage As SAFLanguageEnum = 0, Optional ByVal Kind As SAFLanguageEnum = 0) As String
-        Property Attributes(ByVal index As SAFServerAttributeEnum) As Object
+        ReadOnly Property Attributes(ByVal index As SAFServerAttributeEnum) As Object
     End Interface
 
     Public Interface ISAFFields
