@@ -61,4 +61,35 @@ Public Class BankCashTests
         End Using
     End Sub
 
+    ''' <summary>Two sales invoices of a partner, the second a credit note of the first (GDocRel).</summary>
+    Private Shared Sub Pair(ByVal db As TestDb, ByVal ID As Integer, ByVal Partner As Integer, ByVal Amount As Integer, ByVal Credit As Integer, ByVal CreditDate As String)
+        db.Sql("INSERT INTO GRCompany (ID, Name) VALUES (" & Partner & ", 'P" & Partner & "')")
+        db.Sql("INSERT INTO GDocument (ID, DocName, DocDate, IDGRCurrency, ExchangeRate, ExchangeRateRef, IDPartner, TotalAmount, TotalAmountBase) VALUES (" &
+               ID & ", 'SDInvoice', '2026-01-02', 1, 1, 0.5, " & Partner & ", " & Amount & ", " & Amount & "), (" &
+               ID + 1 & ", 'SDInvoice', '" & CreditDate & "', 1, 1, 0.5, " & Partner & ", " & Credit & ", " & Credit & ")")
+        db.Sql("INSERT INTO L_SDInvoice (IDRef) VALUES (" & ID & "), (" & ID + 1 & ")")
+        db.Sql("INSERT INTO GDocRel (IDPrevDoc, IDNextDoc, PrevDocName, NextDocName) VALUES (" & ID & ", " & ID + 1 & ", 'SDInvoice', 'SDInvoice')")
+    End Sub
+
+    <Fact>
+    Public Sub CreateVDBalanceDocPairsInvoicesWithTheirCreditNotesPerGroup()
+        Using db As New TestDb
+            Pair(db, 501, 7, 100, -60, "2026-01-04")
+            Pair(db, 503, 8, 50, -20, "2026-01-06")
+            Dim p = db.Server.newISAFParams()
+            ParamsValue(p, "RefType") = "SDInvoice"
+            ParamsValue(p, "ID", "1") = 501
+            ParamsValue(p, "ID", "2") = 503
+            ' Without the document type and series options nothing is made.
+            db.Server.NewObject("VDBalanceDoc").Execute("CreateVDBalanceDoc", p)
+            Assert.Equal(0L, CLng(db.Value("SELECT COUNT(*) FROM VDBALANCEDOC")))
+            db.Sql("INSERT INTO SAF_OPTION (IDUser, Section, Name, Value) VALUES (0, 'VDBalanceDoc', 'GRDocType', 1), (0, 'VDBalanceDoc', 'GRDocSeries', 1)")
+            Assert.True(CBool(db.Server.NewObject("VDBalanceDoc").Execute("CreateVDBalanceDoc", p)))
+            Dim first = CInt(ParamsValue(p, "TargetID", "1")), second = CInt(ParamsValue(p, "TargetID", "2"))
+            Assert.Equal("501:60 502:-60", CStr(db.Value("SELECT GROUP_CONCAT(IDSourceDoc || ':' || CAST(Amount AS INTEGER), ' ') FROM (SELECT * FROM VDVoucherRow WHERE IDVDVoucher=" & first & " ORDER BY IDSourceDoc)")))
+            Assert.Equal("503:20 504:-20", CStr(db.Value("SELECT GROUP_CONCAT(IDSourceDoc || ':' || CAST(Amount AS INTEGER), ' ') FROM (SELECT * FROM VDVoucherRow WHERE IDVDVoucher=" & second & " ORDER BY IDSourceDoc)")))
+            Assert.Equal("2026-01-06|8", CStr(db.Value("SELECT DocDate || '|' || IDPartner FROM VDBALANCEDOC WHERE ID=" & second)))
+        End Using
+    End Sub
+
 End Class
