@@ -84,7 +84,8 @@ Partial Public Class VDVoucher
                 "where (S.IDRef is not null or PD.IDRef is not null) and D.DocDate<=" & E & DocFilter)
         End If
 
-        ' Prepayments: vouchers with rows tied to no document dated up to the voucher's own date.
+        ' Prepayments: vouchers with rows tied to no other document dated up to the voucher's own
+        ' date (a row naming the voucher itself is a prepayment row).
         ' The part of those rows still tied to nothing at EndDate (K=1), less what voucher rows
         ' naming the voucher itself as their source took of it, is what is left of the prepayment.
         If Prepay Then
@@ -94,12 +95,12 @@ Partial Public Class VDVoucher
                 "   , sum(A.A*A.K), sum(A.ABase*A.K), sum(A.ARef*A.K), 0, 0, 0" & vbCrLf &
                 "from VDVoucher D with (nolock) inner join (" & vbCrLf &
                 "       select R.IDVDVoucher as ID, R.Amount as A, R.AmountBase as ABase, R.AmountRef as ARef, 1 as F" & vbCrLf &
-                "           , case when exists(select * from GDocument X with (nolock) where X.ID=R.IDSourceDoc and X.DocDate<=" & E & ") then 0 else 1 end as K" & vbCrLf &
+                "           , case when exists(select * from GDocument X with (nolock) where X.ID=R.IDSourceDoc and X.ID<>R.IDVDVoucher and X.DocDate<=" & E & ") then 0 else 1 end as K" & vbCrLf &
                 "       from VDVoucherRow R with (nolock) inner join GDocument V with (nolock) on V.ID=R.IDVDVoucher" & vbCrLf &
-                "       where not exists(select * from GDocument X with (nolock) where X.ID=R.IDSourceDoc and X.DocDate<=V.DocDate)" & PreFilter & PayFilter & vbCrLf &
+                "       where not exists(select * from GDocument X with (nolock) where X.ID=R.IDSourceDoc and X.ID<>R.IDVDVoucher and X.DocDate<=V.DocDate)" & PreFilter & PayFilter & vbCrLf &
                 "       union all select R.IDSourceDoc, R.DocAmount, " & PaidBase & ", " & PaidRef & ", 0, -1" & vbCrLf &
                 "       from VDVoucherRow R with (nolock) inner join GDocument V with (nolock) on V.ID=R.IDVDVoucher" & vbCrLf &
-                "       where V.DocDate<=" & E & " and exists(select * from L_VDVoucher X with (nolock) where X.IDRef=R.IDSourceDoc)" & vbCrLf &
+                "       where V.DocDate<=" & E & " and R.IDSourceDoc<>R.IDVDVoucher and exists(select * from L_VDVoucher X with (nolock) where X.IDRef=R.IDSourceDoc)" & vbCrLf &
                 "   ) A on A.ID=D.ID" & vbCrLf &
                 "where D.DocDate<=" & E & Companies & vbCrLf &
                 "group by D.ID, D.IDPartner, D.IDGRCurrency, D.IsOutgo, D.DocNo, D.DocDate, D.SourceDocNo" & vbCrLf &

@@ -5,6 +5,8 @@ Public Class TestDb
     Implements IDisposable
 
     Public ReadOnly Server As SAFServer
+    ''' <summary>The user at the other end of every Exec: the messages shown and the dialog answers.</summary>
+    Public ReadOnly Callback As New TestCallback
     Private ReadOnly mFile As String = IO.Path.Combine(IO.Path.GetTempPath(), "safpayments-" & Guid.NewGuid().ToString("N") & ".sqlite")
 
     Public Sub New()
@@ -37,8 +39,58 @@ Public Class TestDb
         Return Save(o, Fields)
     End Function
 
+    ''' <summary>
+    ''' Execute(Command) on a new object of the type, with the callback and the values given as
+    ''' name/value pairs ("ID/1" is the first value of ID); the parameters afterwards.
+    ''' </summary>
+    Public Function Exec(ByVal TypeName As String, ByVal Command As String, ByVal ParamArray Values() As Object) As ISAFParams
+        Dim p = Server.newISAFParams()
+        For i = 0 To Values.Length - 1 Step 2
+            ParamsValue(p, CStr(Values(i)).Split("/"c)) = Values(i + 1)
+        Next
+        ParamsValue(p, "CallBack") = Callback
+        ParamsValue(p, "Result") = Server.NewObject(TypeName).Execute(Command, p)
+        Return p
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Server.Close()
         IO.File.Delete(mFile)
     End Sub
+End Class
+
+''' <summary>Records what a command shows, answers dialogs with Answers (lists take their default entry), goes on at every step.</summary>
+Public Class TestCallback
+    Implements ISAFCallback
+
+    Public ReadOnly Messages As New List(Of String)
+    Public ReadOnly Answers As New Dictionary(Of String, Object)
+
+    Public Function CallBack(ByVal callerID As Integer, ByVal sCommand As String, Optional ByVal sMessage As String = "", Optional ByVal vParam As Object = Nothing) As Object Implements ISAFCallback.CallBack
+        Return Nothing
+    End Function
+
+    Public Function InputBox(ByVal callerID As Integer, ByRef Params As ISAFParams, Optional ByVal Buttons As SAFMsgBoxStyle = SAFMsgBoxStyle.OKCancel, Optional ByVal Title As String = "") As Boolean Implements ISAFCallback.InputBox
+        For Each p As ISAFParams In Params
+            If TypeOf p.Value Is Array Then p.Value = If(ParamsValue(p, "DefaultValue"), If(CType(p.Value, Array).Length > 0, CType(p.Value, Array).GetValue(0), ""))
+        Next
+        For Each a In Answers
+            ParamsValue(Params, a.Key) = a.Value
+            TryCast(ParamsValue(Params, "Callback"), ISAFCallback)?.Notify(callerID, CType(0, enuSAFNotifies), a.Key, Params)
+        Next
+        Return True
+    End Function
+
+    Public Function MsgBox(ByVal callerID As Integer, ByVal Prompt As String, Optional ByVal Buttons As SAFMsgBoxStyle = SAFMsgBoxStyle.OK, Optional ByVal Title As String = "", Optional ByVal Helpfile As String = "", Optional ByVal Context As Integer = 0) As SAFMsgBoxResult Implements ISAFCallback.MsgBox
+        Messages.Add(Prompt)
+        Return SAFMsgBoxResult.OK
+    End Function
+
+    Public Function Notify(ByVal callerID As Integer, ByVal eNotify As enuSAFNotifies, Optional ByVal sMessage As String = "", Optional ByVal vParam As Object = Nothing) As Boolean Implements ISAFCallback.Notify
+        Return True
+    End Function
+
+    Public Function AfterUpdate(ByRef Params As ISAFParams) As Object Implements ISAFCallback.AfterUpdate
+        Return Nothing
+    End Function
 End Class
