@@ -67,7 +67,7 @@ Public Class VPFlow
 
         ' Existing rows for this flow are removed before the inputs are checked. A run that stops
         ' later still leaves the flow without its old rows.
-        mSAFConnect.ExecuteSQL("delete from VPFlowRow where IDVPFlow=" & FromID, SQLExecuteEnum.SQLNonquery)
+        mSAFConnect.ExecuteSQL("delete from VPFlowDoc where IDVPFlow=" & FromID & ";delete from VPFlowRow where IDVPFlow=" & FromID, SQLExecuteEnum.SQLNonquery)
         If Not action Is Nothing Then
             If Not action.Notify(1001, enuSAFNotifies.SAFNotifyNextProgress, "", Nothing) Then GoTo m100
         End If
@@ -288,13 +288,13 @@ m100:
         PN = Nothing
         tmpS = Nothing
         ' A nonzero ID converts to True, so a snapshot that was never created (ID 0) is skipped.
-        ' Its documents are deleted before its header.
+        ' Its voucher rows and documents are deleted before its header.
         If inRes Then
-            mSAFConnect.ExecuteSQL("delete from VPIMadeOutDoc where IDVPInvoicesMadeOut=" & inRes & ";" & vbNewLine & _
+            mSAFConnect.ExecuteSQL("delete from VPIMadeOutVoucher where IDVPInvoicesMadeOut=" & inRes & ";delete from VPIMadeOutDoc where IDVPInvoicesMadeOut=" & inRes & ";" & vbNewLine & _
                 "delete from VPInvoicesMadeOut where ID=" & inRes, SQLExecuteEnum.SQLNonquery)
         End If
         If outRes Then
-            mSAFConnect.ExecuteSQL("delete from VPIMadeOutDoc where IDVPInvoicesMadeOut=" & outRes & ";" & vbNewLine & _
+            mSAFConnect.ExecuteSQL("delete from VPIMadeOutVoucher where IDVPInvoicesMadeOut=" & outRes & ";delete from VPIMadeOutDoc where IDVPInvoicesMadeOut=" & outRes & ";" & vbNewLine & _
                 "delete from VPInvoicesMadeOut where ID=" & outRes, SQLExecuteEnum.SQLNonquery)
         End If
         ' The progress dialog is always closed. The error message is shown only when the run did

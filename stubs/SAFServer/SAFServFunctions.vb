@@ -7,11 +7,17 @@ Namespace Mellaria.SAF.ServFunctions
 
     Public Module SAFServFunctions
 
-        ''' <summary>The node that the keys lead to from Params ("" stays on the node); made on the way when Create is set.</summary>
+        ''' <summary>
+        ''' The node that the keys lead to from Params ("" stays on the node); made on the way when
+        ''' Create is set. "Value" after the first key also stays on the node: it is an entry's own
+        ''' value, as a dialog's callback reads and sets a field (ParamsValue(p, "GRCurrency",
+        ''' "Value"), VDVoucher.2.vb) that the dialog's caller reads as ParamsValue(p, "GRCurrency").
+        ''' </summary>
         Private Function Node(ByVal Params As ISAFParams, ByVal Keys() As Object, ByVal Create As Boolean) As ISAFParams
-            For Each k In Keys
+            For i = 0 To Keys.Length - 1
                 If Params Is Nothing Then Return Nothing
-                If CStr(k) <> "" Then Params = Params.Child(CStr(k), Create)
+                If i > 0 AndAlso String.Equals(CStr(Keys(i)), "Value", StringComparison.OrdinalIgnoreCase) Then Continue For
+                If CStr(Keys(i)) <> "" Then Params = Params.Child(CStr(Keys(i)), Create)
             Next
             Return Params
         End Function
@@ -173,10 +179,20 @@ Namespace Mellaria.SAF.ServFunctions
 
         ''' <summary>
         ''' Switches the base and reference currency amounts of a report table's rows that fit the
-        ''' filter: every column ...BASE trades its value with its ...REF twin.
+        ''' filter: every column ...BASE trades its value with its ...REF twin. Only for a report in
+        ''' reference currency: Params("CurrencyMode"), else the CurrencyMode of the header that the
+        ''' filter names ("IDVPFlow=3"), starts with R. VPFlow and VPPassbook call it at the end of
+        ''' every MakeReport, where a report in base currency must stay as it was made.
         ''' </summary>
         Public Function SwitchCurFields(ByVal Connect As ISAFConnect, ByVal Table As String, ByVal Params As ISAFParams, ByVal Filter As String) As Boolean
-            Dim cols = CType(Connect, DataManagement.SAFConnect).TableColumns(Table)
+            Dim conn = CType(Connect, DataManagement.SAFConnect)
+            Dim mode = ParamsValue(Params, "CurrencyMode")
+            Dim owner = System.Text.RegularExpressions.Regex.Match(Filter, "^\s*ID(\w+)\s*=\s*(\d+)\s*$")
+            If (mode Is Nothing OrElse IsDBNull(mode)) AndAlso owner.Success AndAlso conn.TableColumns(owner.Groups(1).Value).Contains("CurrencyMode", StringComparer.OrdinalIgnoreCase) Then
+                mode = conn.Scalar("SELECT CurrencyMode FROM " & owner.Groups(1).Value & " WHERE ID=$p0", CInt(owner.Groups(2).Value))
+            End If
+            If Not (If(TypeOf mode Is String, CStr(mode), "")).Trim().StartsWith("R", StringComparison.OrdinalIgnoreCase) Then Return True
+            Dim cols = conn.TableColumns(Table)
             Dim pairs = cols.Where(Function(c) c.EndsWith("BASE", StringComparison.OrdinalIgnoreCase) AndAlso
                 cols.Contains(c.Substring(0, c.Length - 4) & "REF", StringComparer.OrdinalIgnoreCase)).ToList()
             If pairs.Count = 0 Then Return True

@@ -211,7 +211,7 @@ Namespace Mellaria.SAF.DataManagement
                     ExecuteSQL("DROP VIEW IF EXISTS " & CStr(ParamsValue(params, "Name")))
                     Return ExecuteSQL("CREATE VIEW " & CStr(ParamsValue(params, "Name")) & " AS " & CStr(ParamsValue(params, "Select")))
                 Case "Lock", "UnLock"
-                    Dim type = CStr(ParamsValue(params, "SAFType"))
+                    Dim type = If(CStr(ParamsValue(params, "SAFType")), "")
                     ' UnLock without SAFType frees the IDs whatever their type, and without IDs every
                     ' lock of the user (IDSAFUser, else this user): the callers' cleanup passes only
                     ' the user (VDVoucher.6.vb:783, VPIMadeOutDoc.vb:511).

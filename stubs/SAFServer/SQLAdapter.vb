@@ -17,6 +17,8 @@ Namespace Mellaria.SAF.DataManagement
             (New Regex("\bLEN\s*\(", Opts), "LENGTH("),
             (New Regex("\bSUBSTRING\s*\(", Opts), "SUBSTR("),
             (New Regex("\bDATE(ADD|DIFF)\s*\(\s*(day|dd|d)\s*,", Opts), "DATE$1('day',"),
+            (New Regex("\bDATEADD\s*\(\s*(month|mm|m)\s*,", Opts), "DATEADD('month',"),
+            (New Regex("(\bDATEADD\s*\((?>[^()]+|\((?<d>)|\)(?<-d>))*(?(d)(?!))\)|\b[\w\.]*Date\b)\s*-\s*(\d+)\b", Opts), "DATEADD('day',-$2,$1)"), ' a date less days (DocDate-1)
             (New Regex("IF\s+OBJECT_ID\s*\(\s*'([^']+)'\s*(,\s*'U'\s*)?\)\s+IS\s+NOT\s+NULL\s+DROP\s+TABLE\s+\S+", Opts), "DROP TABLE IF EXISTS $1")
         }
 
@@ -177,7 +179,8 @@ Namespace Mellaria.SAF.DataManagement
         ''' <summary>The SQL Server functions that SQLite lacks, on the connection.</summary>
         Public Sub Register(ByVal Db As SqliteConnection)
             Db.CreateFunction("GETDATE", Function() DateText(Now))
-            Db.CreateFunction("DATEADD", Function(part As String, n As Double, d As Object) If(IsDBNull(d), Nothing, DateText(ParseDate(d).AddDays(n))))
+            Db.CreateFunction("DATEADD", Function(part As String, n As Double, d As Object) If(IsDBNull(d), Nothing, DateText(If(part = "month", ParseDate(d).AddMonths(CInt(n)), ParseDate(d).AddDays(n)))))
+            Db.CreateFunction("DAY", Function(d As Object) If(IsDBNull(d), Nothing, CObj(CLng(ParseDate(d).Day))))
             Db.CreateFunction("DATEDIFF", Function(part As String, a As Object, b As Object) If(IsDBNull(a) OrElse IsDBNull(b), Nothing, CObj(CLng((ParseDate(b).Date - ParseDate(a).Date).TotalDays))))
         End Sub
     End Module

@@ -25,13 +25,15 @@ CREATE TABLE GDocRel (
   SortNo INTEGER
 );
 
+-- Registers' RECORD_STATE ('A' archived) is never NULL, as a register object's new text field
+-- is "": the lookups filter with RECORD_STATE<>'A' (VDVoucher.3.vb:334, VDVoucher.7.vb:22).
 -- ===================================================================== GRCurrency (table)
 CREATE TABLE GRCurrency (
   ID INTEGER PRIMARY KEY,
   Code TEXT,
   DivThreshold REAL,
   FixedRate REAL,
-  RECORD_STATE TEXT
+  RECORD_STATE TEXT DEFAULT ''
 );
 
 -- ===================================================================== GRCurValue (table)
@@ -64,7 +66,7 @@ CREATE TABLE GRBankAccount (
   IDGRCurrency INTEGER,
   IsDefault INTEGER,
   Name TEXT,
-  RECORD_STATE TEXT,
+  RECORD_STATE TEXT DEFAULT '',
   ReferenceNo TEXT
 );
 
