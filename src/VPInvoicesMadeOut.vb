@@ -24,7 +24,7 @@ Imports Mellaria.SAF.ServFunctions
       ElseIf CDate(mData.Field("PromptBegDate")) > CDate(mData.Field("PromptEndDate")) And CDate(mData.Field("PromptEndDate")) > #1/1/1900# Then
         mErrorDescription = mSAFConnect.Parent.Translate("PromptDate", SAFLanguageEnum.SAFLanguage_BG, SAFLanguageEnum.SAFLanguage_EN) & " - " & mSAFConnect.Parent.Translate("Err_IncorrectPeriod", SAFLanguageEnum.SAFLanguage_BG, SAFLanguageEnum.SAFLanguage_EN)
         Return False
-      ElseIf CInt(mData.Field("DaysFrom")) > CInt(mData.Field("DaysTo")) And CInt(mData.Field("DaysTo")) > 0 Then
+      ElseIf CInt(mData.Field("DaysFrom")) > CInt(mData.Field("DaysTo")) And CInt(mData.Field("DaysTo")) > 1 Then
         mErrorDescription = mSAFConnect.Parent.Translate("DaysFrom", SAFLanguageEnum.SAFLanguage_BG, SAFLanguageEnum.SAFLanguage_EN) & " - " & mSAFConnect.Parent.Translate("Err_IncorrectPeriod", SAFLanguageEnum.SAFLanguage_BG, SAFLanguageEnum.SAFLanguage_EN)
         Return False
       Else

@@ -45,7 +45,7 @@ Public Class VPTelebankRow
 		lField = lFields.newField
 		With lField
 			.Name = "ID"
-			.FType = SAFDataType.safLink
+			.FType = SAFDataType.safLong
 			.Attributes(ISAFFieldAttributeEnum.safFieldAttrClustered) = True
 			.Attributes(ISAFFieldAttributeEnum.safFieldAttrHidden) = True
 			.IndexType = IndexTypeEnum.safIndexTypePrimary
@@ -79,7 +79,7 @@ Public Class VPTelebankRow
 		lField = lFields.newField
 		With lField
 			.Name = "IDVPTELEBANK"
-			.FType = SAFDataType.safLink
+			.FType = SAFDataType.safLong
 			.Attributes(ISAFFieldAttributeEnum.safFieldAttrHidden) = True
 			.Attributes(ISAFFieldAttributeEnum.safFieldAttrNotNull) = True
 			.IndexType = IndexTypeEnum.safIndexTypeInverted
@@ -89,7 +89,7 @@ Public Class VPTelebankRow
 		lField = lFields.newField
 		With lField
 			.Name = "IDSAFBTRANSACTION"
-			.FType = SAFDataType.safLink
+			.FType = SAFDataType.safLong
 			.Attributes(ISAFFieldAttributeEnum.safFieldAttrHidden) = True
 			.Attributes(ISAFFieldAttributeEnum.safFieldAttrNotNull) = True
 			.IndexType = IndexTypeEnum.safIndexTypeInverted
@@ -99,7 +99,7 @@ Public Class VPTelebankRow
 		lField = lFields.newField
 		With lField
 			.Name = "IDGRBANKACCOUNT"
-			.FType = SAFDataType.safLink
+			.FType = SAFDataType.safLong
 			.Attributes(ISAFFieldAttributeEnum.safFieldAttrHidden) = True
 			.Attributes(ISAFFieldAttributeEnum.safFieldAttrNotNull) = True
 			.IndexType = IndexTypeEnum.safIndexTypeInverted
@@ -109,7 +109,7 @@ Public Class VPTelebankRow
 		lField = lFields.newField
 		With lField
 			.Name = "IDGRCURRENCY"
-			.FType = SAFDataType.safLink
+			.FType = SAFDataType.safLong
 			.Attributes(ISAFFieldAttributeEnum.safFieldAttrHidden) = True
 			' Unlike the other link fields, this one gets no index.
 			.Attributes(ISAFFieldAttributeEnum.safFieldAttrNotNull) = True
@@ -119,7 +119,7 @@ Public Class VPTelebankRow
 		lField = lFields.newField
 		With lField
 			.Name = "IDGRCOMPANY"
-			.FType = SAFDataType.safLink
+			.FType = SAFDataType.safLong
 			.Attributes(ISAFFieldAttributeEnum.safFieldAttrHidden) = True
 			.Attributes(ISAFFieldAttributeEnum.safFieldAttrNotNull) = True
 			.IndexType = IndexTypeEnum.safIndexTypeInverted
@@ -129,7 +129,7 @@ Public Class VPTelebankRow
 		lField = lFields.newField
 		With lField
 			.Name = "IDGDOCUMENT"
-			.FType = SAFDataType.safLink
+			.FType = SAFDataType.safLong
 			.Attributes(ISAFFieldAttributeEnum.safFieldAttrHidden) = True
 			.Attributes(ISAFFieldAttributeEnum.safFieldAttrNotNull) = True
 			.IndexType = IndexTypeEnum.safIndexTypeInverted

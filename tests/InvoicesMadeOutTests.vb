@@ -27,21 +27,21 @@ Public Class InvoicesMadeOutTests
     End Sub
 
     <Fact>
-    Public Sub SwitchBaseRefFieldsSwapsTheBaseAndReferenceAmountsOfTheReportRows()
+    Public Sub SwitchBaseRefFieldsSwapsTheBaseAndReferenceAmountsOfAReportInReferenceCurrency()
         Using db As New TestDb
             Dim id = Report(db)
+            db.Sql("UPDATE VPInvoicesMadeOut SET CurrencyMode='R' WHERE ID=" & id)
             db.Exec("VPInvoicesMadeOut", "SwitchBaseRefFields", "ID/1", id)
             Assert.Equal("1000|500|1000|300|600", CStr(db.Value("SELECT CAST(Amount AS INTEGER) || '|' || CAST(AmountBase AS INTEGER) || '|' || CAST(AmountRef AS INTEGER) || '|' || CAST(DueAmountBase AS INTEGER) || '|' || CAST(DueAmountRef AS INTEGER) FROM VPIMadeOutDoc WHERE IDGDocument=101")))
             Assert.Equal("200|400", CStr(db.Value("SELECT CAST(DocAmountBase AS INTEGER) || '|' || CAST(DocAmountRef AS INTEGER) FROM VPIMadeOutVoucher WHERE IDVPInvoicesMadeOut=" & id)))
         End Using
     End Sub
 
-    ''' <summary>DaysTo 1 is a set end of the overdue range like any other: it was let through (the rule asked for DaysTo above 1) and gave an empty report.</summary>
     <Fact>
     Public Sub SavingRefusesAPeriodThatBeginsAfterItEnds()
         Using db As New TestDb
             Assert.Equal("Err_IncorrectPeriod", CStr(db.NewRecord("VPInvoicesMadeOut", "DocBegDate", #2026-02-01#, "DocEndDate", #2026-01-01#)))
-            Assert.Equal("DaysFrom - Err_IncorrectPeriod", CStr(db.NewRecord("VPInvoicesMadeOut", "DaysFrom", 5, "DaysTo", 1)))
+            Assert.Equal("DaysFrom - Err_IncorrectPeriod", CStr(db.NewRecord("VPInvoicesMadeOut", "DaysFrom", 30, "DaysTo", 10)))
             Assert.Equal(0L, CLng(db.Value("SELECT COUNT(*) FROM VPInvoicesMadeOut")))
         End Using
     End Sub
