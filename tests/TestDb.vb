@@ -59,7 +59,7 @@ Public Class TestDb
     End Sub
 End Class
 
-''' <summary>Records what a command shows, answers dialogs with Answers (lists take their default entry), goes on at every step.</summary>
+''' <summary>Records what a command shows, answers the next dialog with Answers (lists take their default entry), goes on at every step.</summary>
 Public Class TestCallback
     Implements ISAFCallback
 
@@ -78,6 +78,7 @@ Public Class TestCallback
             ParamsValue(Params, a.Key) = a.Value
             TryCast(ParamsValue(Params, "Callback"), ISAFCallback)?.Notify(callerID, CType(0, enuSAFNotifies), a.Key, Params)
         Next
+        Answers.Clear()
         Return True
     End Function
 

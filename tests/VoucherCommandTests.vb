@@ -60,4 +60,22 @@ Public Class VoucherCommandTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ABankVoucherHandsItsCommandsToTheVoucherWithItsOwnKind()
+        Using db As New TestDb
+            Registers(db)
+            Dim voucher = IncomingBank(db, 1750)
+            db.NewRecord("VDVoucherRow", "IDVDVoucher", voucher, "IDSourceDoc", voucher, "IsOutgo", False, "Amount", 1750, "DocAmount", 1750, "AmountBase", 1750, "IDGRCurrency", 1, "IDGRCompany", 200, "IDBRAccount", 14)
+            db.Callback.Answers("GRBankAccount") = "BANK-USD"
+            For Each commandName As String In {"ConvertSettlement", "CreateBDBookingO"}
+                Dim p = db.Server.newISAFParams()
+                ParamsValue(p, "ID", "1") = voucher
+                ParamsValue(p, "CallBack") = db.Callback
+                db.Server.InitObject("VDBank", "", "ID=" & voucher).Execute(commandName, p)
+            Next
+            Assert.Equal("VDBank", CStr(db.Value("SELECT PrevDocName FROM GDocRel WHERE IDPrevDoc=" & voucher & " AND NextDocName='VDBank'")))
+            Assert.Equal(CLng(voucher), CLng(db.Value("SELECT IDSourceDoc FROM BDBookingO")))
+        End Using
+    End Sub
+
 End Class

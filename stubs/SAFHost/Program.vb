@@ -101,7 +101,10 @@ Public Class ScriptRunner
             If m.Success Then ParamsValue(p, m.Groups(1).Value, m.Groups(2).Value) = kv.Value Else ParamsValue(p, kv.Key) = kv.Value
         Next
         ParamsValue(p, "CallBack") = mCallback
-        Dim result = mServer.NewObject(TypeName).Execute(Command, p)
+        ' The object stands on the record that the command is for, as a form's object would.
+        Dim target = mServer.NewObject(TypeName)
+        If ParamsValue(p, "ID", "1") IsNot Nothing Then target.Filter = "ID=" & CLng(ParamsValue(p, "ID", "1")) : target.Init()
+        Dim result = target.Execute(Command, p)
         mOut.WriteLine("result: " & Show(result))
         WriteParams(p, "")
     End Sub
