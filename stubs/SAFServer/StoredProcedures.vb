@@ -313,12 +313,12 @@ Namespace Mellaria.SAF.DataManagement
         ''' Brings a voucher in line with its rows (VDVoucher_AfterUpdate, and each voucher that
         ''' VDVoucher_CreatePayments makes): rows get the voucher's direction and currency where
         ''' they have none, their base and reference amounts at the voucher's rates, their amount
-        ''' in the source document's currency (DocAmount) where missing; a source document left
+        ''' in the source document's currency (DocAmount) where missing or 0; a source document left
         ''' open by no more than the option VDVoucher/ApproxLimit (0: none) is closed by an
         ''' approximation on the voucher's last row for it (unless CalcApprox is 0); the rate
         ''' difference of each row against its source document (its base at the document's rate)
         ''' goes to RateDiffProfit or RateDiffLoss by the row's direction. The header gets the
-        ''' rows' totals, partners (PartnerIDs, IDPartner and names where one) and accounts
+        ''' rows' totals, partners (PartnerIDs, PartnerCodes, IDPartner and names where one) and accounts
         ''' (AccountIDs, AccountCodes); each source document becomes finished (DocState F) when
         ''' nothing of it is open, and loses F when something is. The message, "" when all is well.
         ''' </summary>
@@ -336,7 +336,7 @@ Namespace Mellaria.SAF.DataManagement
             SetBaseAmounts(Connect, ID, rate, refRate)
             Exec(Connect, "UPDATE VDVoucherRow SET DocAmount=IFNULL((SELECT CASE WHEN D.IDGRCurrency=VDVoucherRow.IDGRCurrency OR IFNULL(D.ExchangeRate,0)=0 THEN VDVoucherRow.Amount-VDVoucherRow.PAmount " &
                           "ELSE ROUND((VDVoucherRow.AmountBase-VDVoucherRow.PAmountBase+VDVoucherRow.ApproxDifferenceBase)/D.ExchangeRate,2) END FROM GDocument D WHERE D.ID=VDVoucherRow.IDSourceDoc), Amount-PAmount) " &
-                          "WHERE IDVDVoucher=$p0 AND DocAmount IS NULL", ID)
+                          "WHERE IDVDVoucher=$p0 AND IFNULL(DocAmount,0)=0", ID)
 
             ' Approximation: what is left open of a source document within the limit.
             Dim limit = Num(Connect.GetOption(0, "VDVoucher", "ApproxLimit", 0))
@@ -378,10 +378,12 @@ Namespace Mellaria.SAF.DataManagement
             Dim partners = Connect.Rows("SELECT DISTINCT IFNULL(R.IDGRCompany, D.IDPartner) AS P FROM VDVoucherRow R LEFT JOIN GDocument D ON D.ID=R.IDSourceDoc AND R.IDSourceDoc<>R.IDVDVoucher " &
                                         "WHERE R.IDVDVoucher=$p0 AND IFNULL(R.IDGRCompany, D.IDPartner) IS NOT NULL ORDER BY 1", cols, ID).Select(Function(r) CLng(r(0))).ToList()
             Dim accounts = Connect.Rows("SELECT DISTINCT R.IDBRAccount, A.Code FROM VDVoucherRow R LEFT JOIN BRAccount A ON A.ID=R.IDBRAccount WHERE R.IDVDVoucher=$p0 AND R.IDBRAccount IS NOT NULL ORDER BY 1", cols, ID)
-            Exec(Connect, "UPDATE L_VDVOUCHER SET PartnerIDs=$p1, AccountIDs=$p2, AccountCodes=$p3 WHERE IDREF=$p0", ID,
+            Dim codes = partners.Select(Function(p) Connect.Scalar("SELECT Code FROM GRCompany WHERE ID=$p0", p)).Where(Function(c) c IsNot Nothing AndAlso Not IsDBNull(c)).Select(Function(c) CStr(c)).ToList()
+            Exec(Connect, "UPDATE L_VDVOUCHER SET PartnerIDs=$p1, PartnerCodes=$p4, AccountIDs=$p2, AccountCodes=$p3 WHERE IDREF=$p0", ID,
                  If(partners.Count = 0, CObj(DBNull.Value), String.Join(",", partners)),
                  If(accounts.Count = 0, CObj(DBNull.Value), String.Join(",", accounts.Select(Function(a) CStr(a(0))))),
-                 If(accounts.Count = 0, CObj(DBNull.Value), String.Join(",", accounts.Where(Function(a) Not IsDBNull(a(1))).Select(Function(a) CStr(a(1))))))
+                 If(accounts.Count = 0, CObj(DBNull.Value), String.Join(",", accounts.Where(Function(a) Not IsDBNull(a(1))).Select(Function(a) CStr(a(1))))),
+                 If(codes.Count = 0, CObj(DBNull.Value), String.Join(",", codes)))
             If partners.Count = 1 Then
                 Exec(Connect, "UPDATE GDocument SET IDPartner=$p1 WHERE ID=$p0 AND IDPartner IS NULL", ID, partners(0))
                 Exec(Connect, "UPDATE L_VDVOUCHER SET PartnerName=IFNULL(NULLIF(PartnerName,''),(SELECT Name FROM GRCompany WHERE ID=$p1)), PartnerAddr=IFNULL(NULLIF(PartnerAddr,''),(SELECT LocationAddr FROM GRCompany WHERE ID=$p1)) WHERE IDREF=$p0", ID, partners(0))
