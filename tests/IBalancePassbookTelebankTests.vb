@@ -1,9 +1,5 @@
 Public Class IBalancePassbookTelebankTests
 
-    Private Shared Function Num(ByVal db As TestDb, ByVal Query As String) As Double
-        Return CDbl(db.Value(Query))
-    End Function
-
     <Fact>
     Public Sub IBalanceMakeReportSplitsInvoicesPaymentsAndPenaltiesIntoPeriods()
         Using db As New TestDb
