@@ -156,9 +156,10 @@ Namespace Mellaria.SAF.DataManagement
                 If Not GDocumentCommands.DocUpdate(mConnect, p) Then Return False
             End If
             Try
-                If mIsNew AndAlso (IsDBNull(If(mEdit.GetValueOrDefault("ID"), DBNull.Value)) OrElse CLng(mEdit("ID")) = 0) Then mEdit("ID") = mConnect.NewID(StorageParts()(0).Table)
+                Dim parts = StorageParts()
+                If mIsNew AndAlso (IsDBNull(If(mEdit.GetValueOrDefault("ID"), DBNull.Value)) OrElse CLng(mEdit("ID")) = 0) Then mEdit("ID") = mConnect.NewID(parts(0).Table)
                 Dim id = If(mIsNew, mEdit("ID"), CurrentValue("ID"))
-                For Each part In StorageParts()
+                For Each part In parts
                     Dim values = mEdit.Where(Function(kv) part.Columns.Contains(kv.Key, StringComparer.OrdinalIgnoreCase) AndAlso
                                                  Not String.Equals(kv.Key, part.Key, StringComparison.OrdinalIgnoreCase)).ToList()
                     Dim args = values.Select(Function(kv) StoreValue(kv.Key, kv.Value)).Append(id).ToArray()
