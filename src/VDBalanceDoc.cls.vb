@@ -84,8 +84,8 @@ Public Class VDBalanceDoc
 
     ''' <summary>
     ''' Deletes the voucher and then resets the state of the documents it was offsetting. The order
-    ''' is: read the referenced document IDs, detach rows that point back at the voucher itself, run
-    ''' the certified check, then delete the record.
+    ''' is: read the referenced document IDs, run the certified check, detach rows that point back
+    ''' at the voucher itself, then delete the record.
     ''' </summary>
     Private Function Delete() As Boolean Implements ISAFObject.Delete
         Dim pParams As ISAFParams
@@ -104,12 +104,10 @@ Public Class VDBalanceDoc
         End While
         iReference = Nothing
 
+        ' Raises for a certified voucher before the UPDATE below has run.
+        OnDelete()
         'Fix issue with vouchers created with sp
         mSAFConnect.ExecuteSQL("UPDATE VDVoucherRow SET IDSourceDoc=NULL WHERE IDVDVoucher=" & mData.Field("ID") & " AND IDVDVoucher=IDSourceDoc", CType(0, SQLExecuteEnum))
-
-        ' Raises for a certified voucher, but the query and the UPDATE above have already run by
-        ' then.
-        OnDelete()
         Delete = mData.Delete
         ' SetStateToEmpty is called only when at least one other document was referenced. A
         ' voucher with no such rows skips it.

@@ -108,7 +108,7 @@ Public Class VDBank
 
     ''' <summary>
     ''' The order matters. Source documents are collected while the rows still exist,
-    ''' self-references are cut, OnDelete may refuse, the record is deleted, and only then are the
+    ''' OnDelete may refuse, self-references are cut, the record is deleted, and only then are the
     ''' collected documents reset through SetStateToEmpty.
     ''' </summary>
     Private Function ISAFObject_Delete() As Boolean Implements ISAFObject.Delete
@@ -133,11 +133,10 @@ Public Class VDBank
         Loop
         SD = Nothing
 
+        'Siguron qe dokumenti nuk eshte i certifikuar.
+        OnDelete()
         'Executon e SQL per te qene po ne nje tabele
         mSAFConnect.ExecuteSQL("UPDATE VDVoucherRow SET IDSourceDoc=NULL WHERE IDVDVoucher=" & mData.Field("ID") & " AND IDVDVoucher=IDSourceDoc", [SQLExecuteEnum].CPYSQLEXECUTE_SELF)
-        'Siguron qe dokumenti nuk eshte i certifikuar.
-
-        OnDelete()
 
         Result = mData.Delete()
 

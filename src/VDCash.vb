@@ -93,7 +93,7 @@ Public Class VDCash
     End Property
     
     ''' <summary>
-    ''' Collects the other source documents, detaches self-references, runs the delete checks,
+    ''' Collects the other source documents, runs the delete checks, detaches self-references,
     ''' deletes the record, and then resets the collected source documents.
     ''' </summary>
     Private Function ISAFObject_Delete() As Boolean Implements ISAFObject.Delete
@@ -114,12 +114,12 @@ Public Class VDCash
             recs.NextRec()
         Loop
         recs = Nothing
+        ' OnDelete can raise for a certified voucher or for one used on a VDBalanceDoc. It runs
+        ' before the IDSourceDoc clearing below, so a refused delete changes nothing.
+        OnDelete()
         ' Rows whose source is this same voucher were left out of the list above. Clearing their
         ' IDSourceDoc leaves none of this voucher's own rows pointing back at it.
         mSAFConnect.ExecuteSQL("UPDATE VDVoucherRow SET IDSourceDoc=NULL WHERE IDVDVoucher=" & CStr(mData("ID")) & " AND IDVDVoucher=IDSourceDoc", SQLExecuteEnum.Normal)
-        ' OnDelete can raise for a certified voucher or for one used on a VDBalanceDoc. It runs
-        ' after the IDSourceDoc clearing above and before the record itself is deleted.
-        OnDelete()
         ok = mData.Delete()
         ' The collected source documents are passed to SetStateToEmpty whether or not mData.Delete
         ' returned True. Nothing is sent when no row referred to another document.

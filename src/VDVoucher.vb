@@ -66,10 +66,10 @@ Partial Public Class VDVoucher
 		Loop 
 		rsSrc = Nothing
 		
+		' Raises for certified vouchers, stopping before anything is changed.
+		OnDelete()
 		'Set source document to null to chech delete gdocument
 		mSAFConnect.ExecuteSQL("UPDATE VDVoucherRow SET IDSourceDoc=NULL WHERE IDVDVoucher=" & CStr(mData.Field("ID")) & " AND IDVDVoucher=IDSourceDoc", SQLExecuteEnum.SQLSuppressErrors)
-		' Raises for certified vouchers, stopping before mData.Delete.
-		OnDelete()
         ISAFObject_Delete = mData.Delete()
 		
 		' Source documents are reset to empty only after mData.Delete has run, whatever it

@@ -34,8 +34,14 @@ Public Class VoucherTests
         Using db As New TestDb
             Invoice(db, 501, "F")
             Dim certified = CInt(db.NewRecord("VDVoucher", "DocDate", #2026-01-05#, "IsCertified", True))
-            Dim ex = Assert.ThrowsAny(Of Exception)(Sub() db.Server.InitObject("VDVoucher", "", "ID=" & certified).Delete())
-            Assert.Equal("Err_DeleteCertifiedDoc", ex.Message)
+            ' Each kind refuses it before anything changes: the prepayment row keeps naming the voucher.
+            db.Sql("INSERT INTO VDVoucherRow (IDVDVoucher, IDSourceDoc, Amount) VALUES (" & certified & ", " & certified & ", 10)")
+            For Each kind In {"VDVoucher", "VDBank", "VDCash", "VDBalanceDoc"}
+                db.Sql("UPDATE GDocument SET DocName='" & kind & "' WHERE ID=" & certified)
+                Dim ex = Assert.ThrowsAny(Of Exception)(Sub() db.Server.InitObject(kind, "", "ID=" & certified).Delete())
+                Assert.Equal("Err_DeleteCertifiedDoc", ex.Message)
+                Assert.Equal(CLng(certified), CLng(db.Value("SELECT IDSourceDoc FROM VDVoucherRow WHERE IDVDVoucher=" & certified)))
+            Next
             Dim id = CInt(db.NewRecord("VDVoucher", "DocDate", #2026-01-05#))
             db.NewRecord("VDVoucherRow", "IDVDVoucher", id, "IDSourceDoc", 501, "Amount", 10)
             db.Sql("UPDATE GDocument SET DocState='F' WHERE ID=501")
