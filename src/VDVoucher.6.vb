@@ -381,9 +381,9 @@ Partial Public Class VDVoucher
             End If
         End If
 
-        ' A rate is required unless each booking copies currency and rate from its own source
-        ' document.
-        If ExRate = 0 And NewCurDefValue <> "FromSourceDoc" Then
+        ' A rate is required only for prepayments, the only bookings that use it, unless each
+        ' booking copies currency and rate from its own source document.
+        If IsPrepayment And ExRate = 0 And NewCurDefValue <> "FromSourceDoc" Then
             cError = rsSAFServer.Translate("ExchangeRate", SAFLanguageEnum.SFOLanguage, SAFLanguageEnum.SAFLanguage) & rsSAFServer.Translate("Err_MustHaveAValue", SAFLanguageEnum.SFOLanguage, SAFLanguageEnum.SAFLanguage)
             GoTo Exception
         End If

@@ -27,9 +27,12 @@ Public Class VoucherCommandTests
             Dim order = CLng(db.Value("SELECT ID FROM BDBookingO WHERE IDSourceDoc=" & voucher))
             Assert.Equal("600|13|10", CStr(db.Value("SELECT CAST(Amount AS INTEGER) || '|' || IDD_Account || '|' || IDC_Account FROM BDBookingORow WHERE IDBDBookingO=" & order)))
             db.Save(db.Server.InitObject("VDVoucherRow", "", "ID=" & row), "Amount", 250, "DocAmount", 250, "AmountBase", 250)
-            db.Exec("VDVoucher", "CreateBookingOrder", "ID/1", voucher, "SourceDoc", "VDBank")
-            Assert.Equal(1L, CLng(db.Value("SELECT COUNT(*) FROM BDBookingO")))
-            Assert.Equal(250.0, CDbl(db.Value("SELECT SUM(Amount) FROM BDBookingORow")))
+            ' A rerun for it and a second ordinary payment at once: its order rebuilt, one new for the other.
+            Dim second = IncomingBank(db, 300)
+            db.NewRecord("VDVoucherRow", "IDVDVoucher", second, "IDSourceDoc", 501, "IsOutgo", False, "Amount", 300, "DocAmount", 300, "AmountBase", 300, "IDGRCurrency", 1, "IDGRCompany", 200)
+            db.Exec("VDVoucher", "CreateBookingOrder", "ID/1", voucher, "ID/2", second, "SourceDoc", "VDBank")
+            Assert.Equal(2L, CLng(db.Value("SELECT COUNT(DISTINCT IDSourceDoc) FROM BDBookingO")))
+            Assert.Equal(550.0, CDbl(db.Value("SELECT SUM(Amount) FROM BDBookingORow")))
             Assert.Equal(0L, CLng(db.Value("SELECT COUNT(*) FROM SAF_LOCK")))
             Assert.Empty(db.Callback.Messages)
         End Using
