@@ -43,11 +43,15 @@ Public Class VoucherCommandTests
         Using db As New TestDb
             Registers(db)
             Dim voucher = IncomingBank(db, 1750)
-            db.NewRecord("VDVoucherRow", "IDVDVoucher", voucher, "IDSourceDoc", voucher, "IsOutgo", False, "Amount", 1750, "DocAmount", 1750, "AmountBase", 1750, "IDGRCurrency", 1, "IDGRCompany", 200, "IDBRAccount", 14)
+            For Each amount In {1050, 700}
+                db.NewRecord("VDVoucherRow", "IDVDVoucher", voucher, "IDSourceDoc", voucher, "IsOutgo", False, "Amount", amount, "DocAmount", amount, "AmountBase", amount, "IDGRCurrency", 1, "IDGRCompany", 200, "IDBRAccount", 14)
+            Next
             db.Callback.Answers("GRBankAccount") = "BANK-USD"
             Dim p = db.Exec("VDVoucher", "ConvertSettlement", "ID/1", voucher, "SourceDoc", "VDBank")
             Dim target = CLng(ParamsValue(p, "TargetID", "1"))
             Assert.Equal("1|3|52|1.75|1000", CStr(db.Value("SELECT IsOutgo || '|' || IDGRCurrency || '|' || IDOwnerBAcc || '|' || ExchangeRate || '|' || CAST(TotalAmount AS INTEGER) FROM VDVoucher WHERE ID=" & target)))
+            ' Each row takes its share of the new amount: 600 + 400, with no rate difference.
+            Assert.Equal("600|0", CStr(db.Value("SELECT CAST(MAX(Amount) AS INTEGER) || '|' || CAST(SUM(RateDiffLoss + RateDiffProfit) AS INTEGER) FROM VDVoucherRow WHERE IDVDVoucher=" & target)))
             Assert.Equal(CLng(voucher), CLng(db.Value("SELECT IDPrevDoc FROM GDocRel WHERE IDNextDoc=" & target)))
         End Using
     End Sub
