@@ -27,10 +27,11 @@ Public Class InvoicesMadeOutTests
     End Sub
 
     <Fact>
-    Public Sub SwitchBaseRefFieldsSwapsTheBaseAndReferenceAmountsOfAReportInReferenceCurrency()
+    Public Sub SwitchBaseRefFieldsGivesTheReferenceAmountsOnceToAReportSetToReferenceCurrency()
         Using db As New TestDb
             Dim id = Report(db)
             db.Sql("UPDATE VPInvoicesMadeOut SET CurrencyMode='R' WHERE ID=" & id)
+            db.Exec("VPInvoicesMadeOut", "SwitchBaseRefFields", "ID/1", id)
             db.Exec("VPInvoicesMadeOut", "SwitchBaseRefFields", "ID/1", id)
             Assert.Equal("1000|500|1000|300|600", CStr(db.Value("SELECT CAST(Amount AS INTEGER) || '|' || CAST(AmountBase AS INTEGER) || '|' || CAST(AmountRef AS INTEGER) || '|' || CAST(DueAmountBase AS INTEGER) || '|' || CAST(DueAmountRef AS INTEGER) FROM VPIMadeOutDoc WHERE IDGDocument=101")))
             Assert.Equal("200|400", CStr(db.Value("SELECT CAST(DocAmountBase AS INTEGER) || '|' || CAST(DocAmountRef AS INTEGER) FROM VPIMadeOutVoucher WHERE IDVPInvoicesMadeOut=" & id)))

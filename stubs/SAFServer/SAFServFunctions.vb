@@ -178,11 +178,12 @@ Namespace Mellaria.SAF.ServFunctions
         End Sub
 
         ''' <summary>
-        ''' Switches the base and reference currency amounts of a report table's rows that fit the
-        ''' filter: every column ...BASE trades its value with its ...REF twin. Only for a report in
-        ''' reference currency: Params("CurrencyMode"), else the CurrencyMode of the header that the
-        ''' filter names ("IDVPFlow=3"), starts with R. VPFlow and VPPassbook call it at the end of
-        ''' every MakeReport, where a report in base currency must stay as it was made.
+        ''' Brings a report table's rows that fit the filter to a currency mode: in mode R
+        ''' (Params("CurrencyMode"), else the CurrencyMode of the header that the filter names,
+        ''' "IDVPFlow=3") every column ...BASE holds the value of its ...REF twin and the twin the base
+        ''' value; in any other mode each holds its own. SAF_REFROWS lists the rows in mode R; a
+        ''' trigger takes a deleted row off it, so rows made anew are in base values. Rows already
+        ''' in the mode asked stay as they are.
         ''' </summary>
         Public Function SwitchCurFields(ByVal Connect As ISAFConnect, ByVal Table As String, ByVal Params As ISAFParams, ByVal Filter As String) As Boolean
             Dim conn = CType(Connect, DataManagement.SAFConnect)
@@ -191,15 +192,22 @@ Namespace Mellaria.SAF.ServFunctions
             If (mode Is Nothing OrElse IsDBNull(mode)) AndAlso owner.Success AndAlso conn.TableColumns(owner.Groups(1).Value).Contains("CurrencyMode", StringComparer.OrdinalIgnoreCase) Then
                 mode = conn.Scalar("SELECT CurrencyMode FROM " & owner.Groups(1).Value & " WHERE ID=$p0", CInt(owner.Groups(2).Value))
             End If
-            If Not (If(TypeOf mode Is String, CStr(mode), "")).Trim().StartsWith("R", StringComparison.OrdinalIgnoreCase) Then Return True
+            Dim toRef = (If(TypeOf mode Is String, CStr(mode), "")).Trim().StartsWith("R", StringComparison.OrdinalIgnoreCase)
             Dim cols = conn.TableColumns(Table)
             Dim pairs = cols.Where(Function(c) c.EndsWith("BASE", StringComparison.OrdinalIgnoreCase) AndAlso
                 cols.Contains(c.Substring(0, c.Length - 4) & "REF", StringComparer.OrdinalIgnoreCase)).ToList()
             If pairs.Count = 0 Then Return True
-            Return CBool(Connect.ExecuteSQL("UPDATE " & Table & " SET " & String.Join(", ", pairs.Select(Function(c)
+            Connect.ExecuteSQL("CREATE TRIGGER IF NOT EXISTS " & Table & "_REFROWS AFTER DELETE ON " & Table &
+                " BEGIN DELETE FROM SAF_REFROWS WHERE TableName=" & DataManagement.SQLAdapter.Literal(Table) & " AND ID=OLD.ID; END")
+            Using cmd = conn.Command("UPDATE " & Table & " SET " & String.Join(", ", pairs.Select(Function(c)
                 Dim twin = c.Substring(0, c.Length - 4) & "REF"
                 Return c & "=" & twin & ", " & twin & "=" & c
-            End Function)) & " WHERE " & Filter))
+            End Function)) & " WHERE (" & Filter & ") AND " & If(toRef, "NOT ", "") & "EXISTS (SELECT * FROM SAF_REFROWS M WHERE M.TableName=$p0 AND M.ID=" & Table & ".ID);" &
+                If(toRef, "INSERT OR IGNORE INTO SAF_REFROWS (TableName, ID) SELECT $p0, ID FROM " & Table & " WHERE " & Filter,
+                    "DELETE FROM SAF_REFROWS WHERE TableName=$p0 AND ID IN (SELECT ID FROM " & Table & " WHERE " & Filter & ")"), Table)
+                cmd.ExecuteNonQuery()
+            End Using
+            Return True
         End Function
 
     End Module
