@@ -193,6 +193,9 @@ Partial Public Class VDVoucher
             " and not exists(select * from " & V & " X where X.ID" & D & "=" & D & ".ID)")
         If P <> "" Then mSAFConnect.ExecuteSQL("delete from " & P & " where " & Key & "=" & ID & " and not exists(select * from " & D & " X where X.ID=" & P & ".ID" & D & ")")
 
+        ' The rows in the header's currency mode, switched as its SwitchBaseRefFields switches them.
+        SwitchCurFields(mSAFConnect, D, Params, Key & "=" & ID)
+        SwitchCurFields(mSAFConnect, V, Params, Key & "=" & ID)
         Return True
     End Function
 

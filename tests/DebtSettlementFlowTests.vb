@@ -79,20 +79,23 @@ Public Class DebtSettlementFlowTests
     End Sub
 
     <Fact>
-    Public Sub SwitchBaseRefFieldsTradesBaseAndRefOfBothDetailTablesInReferenceMode()
+    Public Sub ReportsComeOutInTheirHeadersCurrencyModeAndSwitchBaseRefFieldsBringsThemToIt()
         Using db As New TestDb
             Data(db)
             Dim debt = db.NewRecord("VPBalanceDebt", "CompOrder", "A", "EndDate", #2026-01-20#, "CurrencyMode", "R")
             Dim settl = db.NewRecord("VPSettlements", "EndDate", #2026-01-31#, "PaymentBegDate", #2026-01-12#, "CurrencyMode", "R")
-            Dim flow = NewFlow(db, False)
+            Dim flow = NewFlow(db, False, "R")
             For Each r In {("VPBalanceDebt", debt, "VPBalanceDoc", "VPBalanceVoucher"), ("VPSettlements", settl, "VPSettlDoc", "VPSettlVoucher"), ("VPFlow", flow, "VPFlowRow", "VPFlowDoc")}
-                db.Exec(r.Item1, "MakeReport", "ID/1", r.Item2)
-                ' The flow's header is in base currency: its MakeReport switched nothing; the command switches on request.
+                ' 0 for Check(1, 2) when the ...Base columns hold base values, for Check(2, 1) when they hold reference values.
                 Dim Check = Function(Base As Integer, Ref As Integer) CLng(db.Value("SELECT (SELECT COUNT(*) FROM " & r.Item3 & " WHERE " & If(r.Item1 = "VPFlow", "FBalanceBase*" & Base & "<>FBalanceRef*" & Ref, "DueTotalAmountBase*" & Base & "<>DueTotalAmountRef*" & Ref) &
                                                                                  ")+(SELECT COUNT(*) FROM " & r.Item4 & " WHERE AmountBase*" & Base & "<>AmountRef*" & Ref & ")+(SELECT COUNT(*)=0 FROM " & r.Item4 & ")"))
-                Assert.Equal(0L, Check(1, 2))
-                db.Exec(r.Item1, "SwitchBaseRefFields", "ID/1", r.Item2, "CurrencyMode", If(r.Item1 = "VPFlow", "R", Nothing))
+                db.Exec(r.Item1, "MakeReport", "ID/1", r.Item2)
                 Assert.Equal(0L, Check(2, 1))
+                db.Exec(r.Item1, "SwitchBaseRefFields", "ID/1", r.Item2)
+                Assert.Equal(0L, Check(2, 1))
+                db.Sql("UPDATE " & r.Item1 & " SET CurrencyMode='B' WHERE ID=" & r.Item2)
+                db.Exec(r.Item1, "SwitchBaseRefFields", "ID/1", r.Item2)
+                Assert.Equal(0L, Check(1, 2))
             Next
         End Using
     End Sub
