@@ -474,6 +474,11 @@ Exit_Renamed:
     End Function
 
     Public Function SwitchBaseRefFields(ByRef pParams As ISAFParams)
+        On Error Resume Next
+        Dim ID As Integer = ParamsValue(pParams, "ID", "1")
+        SwitchCurFields(mSAFConnect, "VPIBalanceRow", pParams, "IDVPIBalance=" & ID)
+        SwitchCurFields(mSAFConnect, "VPIBalanceDoc", pParams, "IDVPIBalance=" & ID)
+        SwitchCurFields(mSAFConnect, "VPIBalancePenalty", pParams, "IDVPIBalance=" & ID)
     End Function
 
     ''' <summary>

@@ -101,6 +101,23 @@ Public Class DebtSettlementFlowTests
     End Sub
 
     <Fact>
+    Public Sub IBalanceSwitchBaseRefFieldsBringsItsDetailTablesToTheHeadersCurrencyMode()
+        Using db As New TestDb
+            Dim id = CInt(db.NewRecord("VPIBalance", "CurrencyMode", "R"))
+            db.Sql("INSERT INTO VPIBalanceRow (IDVPIBalance, IAmountBase, IAmountRef) VALUES (" & id & ", 10, 5), (" & id + 1 & ", 10, 5)")
+            db.Sql("INSERT INTO VPIBalanceDoc (IDVPIBalance, AmountBase, AmountRef) VALUES (" & id & ", 20, 8)")
+            db.Sql("INSERT INTO VPIBalancePenalty (IDVPIBalance, PAmountBase, PAmountRef) VALUES (" & id & ", 3, 1)")
+            Dim Values = Function() Rows(db, "SELECT IDVPIBalance, IAmountBase, IAmountRef FROM VPIBalanceRow UNION ALL SELECT 'D', AmountBase, AmountRef FROM VPIBalanceDoc UNION ALL SELECT 'P', PAmountBase, PAmountRef FROM VPIBalancePenalty")
+            db.Exec("VPIBalance", "SwitchBaseRefFields", "ID/1", id)
+            db.Exec("VPIBalance", "SwitchBaseRefFields", "ID/1", id)
+            Assert.Equal(id & "|5|10;" & id + 1 & "|10|5;D|8|20;P|1|3", Values())
+            db.Sql("UPDATE VPIBalance SET CurrencyMode='B' WHERE ID=" & id)
+            db.Exec("VPIBalance", "SwitchBaseRefFields", "ID/1", id)
+            Assert.Equal(id & "|10|5;" & id + 1 & "|10|5;D|20|8;P|3|1", Values())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub FlowDropsRowsWithoutMovementUnlessShowNullFlowsAndStopsWithoutDates()
         Using db As New TestDb
             Data(db)
