@@ -79,21 +79,41 @@ Public Class DebtSettlementFlowTests
     End Sub
 
     <Fact>
-    Public Sub SwitchBaseRefFieldsTradesBaseAndRefOfBothDetailTablesInReferenceMode()
+    Public Sub ReportsComeOutInTheirHeadersCurrencyModeAndSwitchBaseRefFieldsBringsThemToIt()
         Using db As New TestDb
             Data(db)
             Dim debt = db.NewRecord("VPBalanceDebt", "CompOrder", "A", "EndDate", #2026-01-20#, "CurrencyMode", "R")
             Dim settl = db.NewRecord("VPSettlements", "EndDate", #2026-01-31#, "PaymentBegDate", #2026-01-12#, "CurrencyMode", "R")
-            Dim flow = NewFlow(db, False)
+            Dim flow = NewFlow(db, False, "R")
             For Each r In {("VPBalanceDebt", debt, "VPBalanceDoc", "VPBalanceVoucher"), ("VPSettlements", settl, "VPSettlDoc", "VPSettlVoucher"), ("VPFlow", flow, "VPFlowRow", "VPFlowDoc")}
-                db.Exec(r.Item1, "MakeReport", "ID/1", r.Item2)
-                ' The flow's header is in base currency: its MakeReport switched nothing; the command switches on request.
+                ' 0 for Check(1, 2) when the ...Base columns hold base values, for Check(2, 1) when they hold reference values.
                 Dim Check = Function(Base As Integer, Ref As Integer) CLng(db.Value("SELECT (SELECT COUNT(*) FROM " & r.Item3 & " WHERE " & If(r.Item1 = "VPFlow", "FBalanceBase*" & Base & "<>FBalanceRef*" & Ref, "DueTotalAmountBase*" & Base & "<>DueTotalAmountRef*" & Ref) &
                                                                                  ")+(SELECT COUNT(*) FROM " & r.Item4 & " WHERE AmountBase*" & Base & "<>AmountRef*" & Ref & ")+(SELECT COUNT(*)=0 FROM " & r.Item4 & ")"))
-                Assert.Equal(0L, Check(1, 2))
-                db.Exec(r.Item1, "SwitchBaseRefFields", "ID/1", r.Item2, "CurrencyMode", If(r.Item1 = "VPFlow", "R", Nothing))
+                db.Exec(r.Item1, "MakeReport", "ID/1", r.Item2)
                 Assert.Equal(0L, Check(2, 1))
+                db.Exec(r.Item1, "SwitchBaseRefFields", "ID/1", r.Item2)
+                Assert.Equal(0L, Check(2, 1))
+                db.Sql("UPDATE " & r.Item1 & " SET CurrencyMode='B' WHERE ID=" & r.Item2)
+                db.Exec(r.Item1, "SwitchBaseRefFields", "ID/1", r.Item2)
+                Assert.Equal(0L, Check(1, 2))
             Next
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub IBalanceSwitchBaseRefFieldsBringsItsDetailTablesToTheHeadersCurrencyMode()
+        Using db As New TestDb
+            Dim id = CInt(db.NewRecord("VPIBalance", "CurrencyMode", "R"))
+            db.Sql("INSERT INTO VPIBalanceRow (IDVPIBalance, IAmountBase, IAmountRef) VALUES (" & id & ", 10, 5), (" & id + 1 & ", 10, 5)")
+            db.Sql("INSERT INTO VPIBalanceDoc (IDVPIBalance, AmountBase, AmountRef) VALUES (" & id & ", 20, 8)")
+            db.Sql("INSERT INTO VPIBalancePenalty (IDVPIBalance, PAmountBase, PAmountRef) VALUES (" & id & ", 3, 1)")
+            Dim Values = Function() Rows(db, "SELECT IDVPIBalance, IAmountBase, IAmountRef FROM VPIBalanceRow UNION ALL SELECT 'D', AmountBase, AmountRef FROM VPIBalanceDoc UNION ALL SELECT 'P', PAmountBase, PAmountRef FROM VPIBalancePenalty")
+            db.Exec("VPIBalance", "SwitchBaseRefFields", "ID/1", id)
+            db.Exec("VPIBalance", "SwitchBaseRefFields", "ID/1", id)
+            Assert.Equal(id & "|5|10;" & id + 1 & "|10|5;D|8|20;P|1|3", Values())
+            db.Sql("UPDATE VPIBalance SET CurrencyMode='B' WHERE ID=" & id)
+            db.Exec("VPIBalance", "SwitchBaseRefFields", "ID/1", id)
+            Assert.Equal(id & "|10|5;" & id + 1 & "|10|5;D|20|8;P|3|1", Values())
         End Using
     End Sub
 
