@@ -224,6 +224,8 @@ Public Class VPIBalance
                         "FROM VPIBalanceDoc" & vbNewLine & _
                         "WHERE IDVPIBalance=" & ID & " AND cast(PromptDate as int)>2 AND PenaltyPercent>0 AND Amount>0" _
                     , "", "", "", SAFRecordSetType.ssDynamic)
+                ' An empty set of VPIBalancePenalty, to add the penalty rows to.
+                Dim Penalties As ISAFObject = mSAFConnect.Parent.InitObject("VPIBalancePenalty", "", "0=1", "", SAFRecordSetType.ssDynamic)
 
                 With SDInvoices
                     Do Until .EOF
@@ -261,27 +263,28 @@ Public Class VPIBalance
                         ' PeriodEnd, the day before the invoice and the invoice date itself. The
                         ' markers split the penalty at each period boundary even when no payment
                         ' falls there. GROUP BY merges a payment with a marker on the same date,
-                        ' and MAX(A.ID) then keeps the real row ID because markers carry 0.
-                        Dim VPIBalanceRows As ISAFObject = mSAFConnect.Parent.InitObject("SELECT MAX(A.ID) AS ID, MAX(A.IDGDocument), SUM(A.VAmount) AS VAmount, SUM(A.VAmountBase) AS VAmountBase, SUM(A.VAmountRef) AS VAmountRef, A.VDate" & vbNewLine & _
-                                "FROM (SELECT ID, IDGDocument, VAmount, VAmountBase, VAmountRef, DocDate AS VDate" & vbNewLine & _
+                        ' and MAX(A.ID) then keeps the real row ID because markers carry 0. The
+                        ' penalty paid on a date is the sum of the payment rows' PaidPAmount.
+                        Dim VPIBalanceRows As ISAFObject = mSAFConnect.Parent.InitObject("SELECT MAX(A.ID) AS ID, MAX(A.IDGDocument), SUM(A.VAmount) AS VAmount, SUM(A.VAmountBase) AS VAmountBase, SUM(A.VAmountRef) AS VAmountRef, A.VDate, SUM(A.PaidPAmount) AS PaidPAmount, SUM(A.PaidPAmountBase) AS PaidPAmountBase, SUM(A.PaidPAmountRef) AS PaidPAmountRef" & vbNewLine & _
+                                "FROM (SELECT ID, IDGDocument, VAmount, VAmountBase, VAmountRef, DocDate AS VDate, PaidPAmount, PaidPAmountBase, PaidPAmountRef" & vbNewLine & _
                                     "		FROM VPIBalanceDoc" & vbNewLine & _
                                     "		WHERE IDVPIBalance=" & ID & " AND IDSDInvoice=" & .Field("IDSDInvoice") & " AND IDSourceDoc=" & .Field("IDGDocument") & vbNewLine & _
-                                    "		UNION ALL SELECT 0, 0, 0, 0, 0, " & SQLDate(CDate(.Field("PeriodBegin")).AddDays(-1), False, False) & " AS VDate" & vbNewLine & _
+                                    "		UNION ALL SELECT 0, 0, 0, 0, 0, " & SQLDate(CDate(.Field("PeriodBegin")).AddDays(-1), False, False) & " AS VDate, 0, 0, 0" & vbNewLine & _
                                     "		FROM VPIBalance WHERE ID=" & ID & vbNewLine & _
-                                    "		UNION ALL SELECT 0, 0, 0, 0, 0, " & SQLDate(CDate(.Field("PeriodEnd")).AddDays(-1), False, False) & " AS VDate" & vbNewLine & _
+                                    "		UNION ALL SELECT 0, 0, 0, 0, 0, " & SQLDate(CDate(.Field("PeriodEnd")).AddDays(-1), False, False) & " AS VDate, 0, 0, 0" & vbNewLine & _
                                     "		FROM VPIBalance WHERE ID=" & ID & vbNewLine & _
-                                    "		UNION ALL SELECT 0, 0, 0, 0, 0, " & SQLDate(InvoiceDate.AddDays(-1), False, False) & " AS VDate" & vbNewLine & _
+                                    "		UNION ALL SELECT 0, 0, 0, 0, 0, " & SQLDate(InvoiceDate.AddDays(-1), False, False) & " AS VDate, 0, 0, 0" & vbNewLine & _
                                     "		FROM VPIBalance WHERE ID=" & ID & vbNewLine & _
-                                    "		UNION ALL SELECT 0, 0, 0, 0, 0, " & SQLDate(InvoiceDate, False, False) & " AS VDate" & vbNewLine & _
+                                    "		UNION ALL SELECT 0, 0, 0, 0, 0, " & SQLDate(InvoiceDate, False, False) & " AS VDate, 0, 0, 0" & vbNewLine & _
                                     "		FROM VPIBalance WHERE ID=" & ID & _
                                     ") A" & vbNewLine & _
                                 "GROUP BY A.VDate" & vbNewLine & _
                                 "ORDER BY A.VDate" _
                             , "", "", "", SAFRecordSetType.ssStatic)
 
-                        ' Stops at the end of the timeline or when the document balance is exactly
-                        ' zero; the test is an exact comparison on a Double.
-                        Do Until VPIBalanceRows.EOF Or AmountLeft = 0
+                        ' Stops at the end of the timeline or once nothing of the document
+                        ' balance is due, so an overpaid balance is never charged.
+                        Do Until VPIBalanceRows.EOF Or AmountLeft <= 0
                             PrevDate = VPIBalanceRows.Field("VDate")
 
                             VoucherAmount = VPIBalanceRows.Field("VAmount")
@@ -297,7 +300,7 @@ Public Class VPIBalance
                                 ' Automation zero date, so the first query reaches back over all
                                 ' earlier charges.
                                 If PrevDate >= ProcessPenaltyDate Then
-                                    Dim BalancePenalty As ISAFObject = mSAFConnect.Parent.InitObject("SELECT SUM(Amount) AS A, SUM(AmountBase) AS ABase, SUM(Amount) AS ARef, MAX(EndPeriod) AS EndPenalty" & vbNewLine & _
+                                    Dim BalancePenalty As ISAFObject = mSAFConnect.Parent.InitObject("SELECT SUM(Amount) AS A, SUM(AmountBase) AS ABase, SUM(AmountRef) AS ARef, MAX(EndPeriod) AS EndPenalty" & vbNewLine & _
                                                 "FROM SDInvoiceRowPenalty" & vbNewLine & _
                                                 "WHERE IDSourceDoc=" & .Field("IDGDocument") & vbNewLine & _
                                             "	AND EndPeriod BETWEEN " & SQLDate(ProcessPenaltyDate, False, False) & " AND " & SQLDate(PrevDate, False, False) _
@@ -355,6 +358,21 @@ Public Class VPIBalance
                                 LPAmountRef = LPAmountRef + bAmountRef - aAmountRef
                             End If
 
+                            ' Each charged segment gets its VPIBalancePenalty row: the days from
+                            ' PromptDate to PrevDate, the balance due in them, the penalty, the
+                            ' penalty paid on PrevDate, and as Amount what the segment adds to the
+                            ' bucket (the penalty less any already charged).
+                            If PrevDate > PromptDate Then
+                                Penalties.AddNew()
+                                Penalties.Field("IDVPIBalance") = ID : Penalties.Field("IDVPIBalanceDoc") = .Field("ID")
+                                Penalties.Field("BeginPeriod") = PromptDate : Penalties.Field("EndPeriod") = PrevDate : Penalties.Field("VoucherDate") = PrevDate
+                                Penalties.Field("DueAmount") = AmountLeft : Penalties.Field("DueAmountBase") = AmountBaseLeft : Penalties.Field("DueAmountRef") = AmountRefLeft
+                                Penalties.Field("PAmount") = bAmount : Penalties.Field("PAmountBase") = bAmountBase : Penalties.Field("PAmountRef") = bAmountRef
+                                Penalties.Field("PaidPAmount") = VPIBalanceRows.Field("PaidPAmount") : Penalties.Field("PaidPAmountBase") = VPIBalanceRows.Field("PaidPAmountBase") : Penalties.Field("PaidPAmountRef") = VPIBalanceRows.Field("PaidPAmountRef")
+                                Penalties.Field("Amount") = bAmount - aAmount : Penalties.Field("AmountBase") = bAmountBase - aAmountBase : Penalties.Field("AmountRef") = bAmountRef - aAmountRef
+                                Penalties.Update()
+                            End If
+
                             ' Rows with a real payment (nonzero ID, kept by the MAX in the
                             ' timeline query) record the penalty window they close, from the
                             ' current accrual start to their date.
@@ -402,24 +420,25 @@ Public Class VPIBalance
             ' Writes one summary row per invoice and partner; IDGDocument here stores the
             ' IDSDInvoice. Prev* sums the B and P rows, Last* the L rows, and the unprefixed
             ' columns the L and C rows together, each with its penalty bucket. This must follow
-            ' the penalty loop, which fills BPAmount, PPAmount, LPAmount and CPAmount.
+            ' the penalty loop, which fills BPAmount, PPAmount, LPAmount and CPAmount; a bucket
+            ' it never wrote (ComputePenalties off) counts as 0.
             mSAFConnect.ExecuteSQL("INSERT INTO VPIBalanceRow (IDVPIBalance, IDGDocument, IDGRCompany" & vbNewLine & _
                                             "	, PrevBAmount, PrevBAmountBase, PrevBAmountRef" & vbNewLine & _
                                             "	, PrevIAmount, PrevIAmountBase, PrevIAmountRef, PrevPAmount, PrevPAmountBase, PrevPAmountRef, PrevVAmount, PrevVAmountBase, PrevVAmountRef" & vbNewLine & _
                                             "	, LastIAmount, LastIAmountBase, LastIAmountRef, LastPAmount, LastPAmountBase, LastPAmountRef, LastVAmount, LastVAmountBase, LastVAmountRef" & vbNewLine & _
                                             "	, IAmount, IAmountBase, IAmountRef, PAmount, PAmountBase, PAmountRef, VAmount, VAmountBase, VAmountRef)" & vbNewLine & _
                                             "SELECT " & ID & ", T.IDSDInvoice, T.IDGRCompany" & vbNewLine & _
-                                            "	, SUM(case when T.Type=N'B' then T.Amount else 0 end)+SUM(T.BPAmount)-SUM(case when T.Type=N'B' then T.VAmount else 0 end)" & vbNewLine & _
-                                            "	, SUM(case when T.Type=N'B' then T.AmountBase else 0 end)+SUM(T.BPAmountBase)-SUM(case when T.Type=N'B' then T.VAmountBase else 0 end)" & vbNewLine & _
-                                            "	, SUM(case when T.Type=N'B' then T.AmountRef else 0 end)+SUM(T.BPAmountRef)-SUM(case when T.Type=N'B' then T.VAmountRef else 0 end)" & vbNewLine & _
+                                            "	, SUM(case when T.Type=N'B' then T.Amount else 0 end)+SUM(ISNULL(T.BPAmount,0))-SUM(case when T.Type=N'B' then T.VAmount else 0 end)" & vbNewLine & _
+                                            "	, SUM(case when T.Type=N'B' then T.AmountBase else 0 end)+SUM(ISNULL(T.BPAmountBase,0))-SUM(case when T.Type=N'B' then T.VAmountBase else 0 end)" & vbNewLine & _
+                                            "	, SUM(case when T.Type=N'B' then T.AmountRef else 0 end)+SUM(ISNULL(T.BPAmountRef,0))-SUM(case when T.Type=N'B' then T.VAmountRef else 0 end)" & vbNewLine & _
                                             "	, SUM(case when T.Type=N'P' then T.Amount else 0 end), SUM(case when T.Type=N'P' then T.AmountBase else 0 end), SUM(case when T.Type=N'P' then T.AmountRef else 0 end)" & vbNewLine & _
-                                            "	, SUM(T.PPAmount), SUM(T.PPAmountBase), SUM(T.PPAmountRef)" & vbNewLine & _
+                                            "	, SUM(ISNULL(T.PPAmount,0)), SUM(ISNULL(T.PPAmountBase,0)), SUM(ISNULL(T.PPAmountRef,0))" & vbNewLine & _
                                             "	, SUM(case when T.Type=N'P' then T.VAmount else 0 end), SUM(case when T.Type=N'P' then T.VAmountBase else 0 end), SUM(case when T.Type=N'P' then T.VAmountRef else 0 end)" & vbNewLine & _
                                             "	, SUM(case when T.Type=N'L' then T.Amount else 0 end), SUM(case when T.Type=N'L' then T.AmountBase else 0 end), SUM(case when T.Type=N'L' then T.AmountRef else 0 end)" & vbNewLine & _
-                                            "	, SUM(T.LPAmount), SUM(T.LPAmountBase), SUM(T.LPAmountRef)" & vbNewLine & _
+                                            "	, SUM(ISNULL(T.LPAmount,0)), SUM(ISNULL(T.LPAmountBase,0)), SUM(ISNULL(T.LPAmountRef,0))" & vbNewLine & _
                                             "	, SUM(case when T.Type=N'L' then T.VAmount else 0 end), SUM(case when T.Type=N'L' then T.VAmountBase else 0 end), SUM(case when T.Type=N'L' then T.VAmountRef else 0 end)" & vbNewLine & _
                                             "	, SUM(case when T.Type=N'L' or T.Type=N'C' then T.Amount else 0 end), SUM(case when T.Type=N'L' or T.Type=N'C' then T.AmountBase else 0 end), SUM(case when T.Type=N'L' or T.Type=N'C' then T.AmountRef else 0 end)" & vbNewLine & _
-                                            "	, SUM(T.CPAmount), SUM(T.CPAmountBase), SUM(T.CPAmountRef)" & vbNewLine & _
+                                            "	, SUM(ISNULL(T.CPAmount,0)), SUM(ISNULL(T.CPAmountBase,0)), SUM(ISNULL(T.CPAmountRef,0))" & vbNewLine & _
                                             "	, SUM(case when T.Type=N'L' or T.Type=N'C' then T.VAmount else 0 end), SUM(case when T.Type=N'L' or T.Type=N'C' then T.VAmountBase else 0 end), SUM(case when T.Type=N'L' or T.Type=N'C' then T.VAmountRef else 0 end)" & vbNewLine & _
                                             "FROM VPIBalanceDoc T" & vbNewLine & _
                                             "WHERE T.IDVPIBalance=" & ID & vbNewLine & _

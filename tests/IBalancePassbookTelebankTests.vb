@@ -32,6 +32,47 @@ Public Class IBalancePassbookTelebankTests
     End Sub
 
     <Fact>
+    Public Sub IBalancePenaltiesNetTheChargedOneStopWhenOverpaidAndFillTheDetail()
+        Using db As New TestDb
+            ' Invoice 201 (1000, ref 500) has a penalty of 4 (ref 2) charged to 02-15; 203 (300) is
+            ' paid 450 with a penalty of 5 on 03-10, overpaid by 150. 0.1 % a day, reported on 202.
+            db.Sql("INSERT INTO GDocument (ID, DocName, DocDate, DocState, IDPartner, PromptDate, PenaltyPercent, TotalAmount, TotalAmountBase, TotalAmountRef) VALUES " &
+                   "(201, 'SDInvoice', '2026-01-10', '', 5, '2026-01-20', 0.1, 1000, 1000, 500), (202, 'SDInvoice', '2026-03-15', '', 5, '2026-03-25', 0.1, 200, 200, 100), " &
+                   "(203, 'SDInvoice', '2026-01-05', '', 5, '2026-01-15', 0.1, 300, 300, 150), (301, 'VDBank', '2026-03-10', '', 5, NULL, NULL, NULL, NULL, NULL)")
+            db.Sql("INSERT INTO L_SDInvoice (IDRef) VALUES (201), (202), (203)")
+            db.Sql("INSERT INTO L_VDVOUCHER (IDREF, IsOutgo) VALUES (301, 0)")
+            db.Sql("INSERT INTO VDVoucherRow (IDVDVoucher, IDSourceDoc, IsOutgo, DocAmount, AmountBase, AmountRef, ApproxDifferenceBase, ApproxDifferenceRef, PAmount, PAmountBase, PAmountRef, RateDiffProfit, RateDiffLoss, RateDiffProfitRef, RateDiffLossRef) VALUES " &
+                   "(301, 203, 0, 450, 450, 225, 0, 0, 5, 5, 2.5, 0, 0, 0, 0)")
+            db.Sql("INSERT INTO SDInvoiceRowPenalty (IDSourceDoc, EndPeriod, Amount, AmountBase, AmountRef) VALUES (201, '2026-02-15', 4, 4, 2)")
+            db.Sql("INSERT INTO SAF_OPTION (IDUser, Section, Name, Value) VALUES (0, 'SDInvoice', 'CountFineExaction', 1)")
+            Dim id = db.NewRecord("VPIBalance", "SDInvoiceIDs", "202", "ComputePenalties", True)
+            db.Exec("VPIBalance", "MakeReport", "ID/1", id)
+
+            ' 1000 (ref 500) x 28 days to 02-28, less the penalty charged in them.
+            Assert.Equal("24.0|12.0", CStr(db.Value("SELECT PPAmount || '|' || PPAmountRef FROM VPIBalanceDoc WHERE IDGDocument=201 AND DocName='SDInvoice'")))
+            ' 300 x 10 days to 03-10, then nothing more once overpaid.
+            Assert.Equal("3.0|0.0", CStr(db.Value("SELECT CPAmount || '|' || LPAmount FROM VPIBalanceDoc WHERE IDGDocument=203 AND DocName='SDInvoice'")))
+            ' One penalty row per charged period: begin, end, due, penalty, penalty paid, what it adds.
+            Assert.Equal("201 2026-01-20 2026-01-31 1000.0 11.0 0.0 11.0|201 2026-01-31 2026-02-28 1000.0 28.0 0.0 24.0|201 2026-02-28 2026-03-14 1000.0 14.0 0.0 14.0|201 2026-03-14 2026-03-15 1000.0 1.0 0.0 1.0|" &
+                         "203 2026-01-15 2026-01-31 300.0 4.8 0.0 4.8|203 2026-01-31 2026-02-28 300.0 8.4 0.0 8.4|203 2026-02-28 2026-03-10 300.0 3.0 5.0 3.0",
+                         CStr(db.Value("SELECT group_concat(S, '|') FROM (SELECT D.IDGDocument || ' ' || P.BeginPeriod || ' ' || P.EndPeriod || ' ' || P.DueAmount || ' ' || P.PAmount || ' ' || P.PaidPAmount || ' ' || P.Amount AS S " &
+                                       "FROM VPIBalancePenalty P JOIN VPIBalanceDoc D ON D.ID=P.IDVPIBalanceDoc WHERE P.IDVPIBalance=" & CStr(id) & " ORDER BY D.IDGDocument, P.EndPeriod)")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub IBalanceWithoutPenaltiesSumsTheBalancesWithNone()
+        Using db As New TestDb
+            db.Sql("INSERT INTO GDocument (ID, DocName, DocDate, DocState, IDPartner, PromptDate, PenaltyPercent, TotalAmount, TotalAmountBase, TotalAmountRef) VALUES (401, 'SDInvoice', '2026-03-10', '', 7, '2026-03-20', 0.1, 100, 100, 50)")
+            db.Sql("INSERT INTO L_SDInvoice (IDRef) VALUES (401)")
+            Dim id = db.NewRecord("VPIBalance", "SDInvoiceIDs", "401", "ComputePenalties", False)
+            db.Exec("VPIBalance", "MakeReport", "ID/1", id)
+
+            Assert.Equal("0.0|0.0|0.0|100.0|50.0|100.0", CStr(db.Value("SELECT PrevBAmount || '|' || PrevPAmount || '|' || PAmount || '|' || FAmount || '|' || FAmountRef || '|' || LastFAmount FROM VPIBalanceRow WHERE IDVPIBalance=" & CStr(id))))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub PassbookMakeReportAddsVouchersAfterTheSnapshotPerDateAndCurrency()
         Using db As New TestDb
             db.Sql("INSERT INTO GDocument (ID, DocName, DocDate, DocState, IDGRCurrency, IDOwnerBAcc, TotalAmount, TotalAmountBase, TotalAmountRef) VALUES " &
