@@ -118,6 +118,8 @@ Public Class VPTelebank
 37:                         If Not btCallback.Notify(1001, enuSAFNotifies.enuProgress, "", Nothing) Then GoTo CancelReport
 38:                     End If
 
+                    ' The rows of an earlier run go first, so a rerun lists each transaction once.
+                    mSAFConnect.ExecuteSQL("delete from VPTelebankRow where IDVPTelebank=" & pID, SQLExecuteEnum.enuSAFSQLExecute)
 39:                     mSAFConnect.ExecuteSQL("insert into VPTelebankRow (IDVPTelebank, IDGRCurrency, IDGRBankAccount, IDSAFBTransaction)" & vbCrLf &
                                          "select " & pID & ", Q.IDGRCurrency, Q.IDGRBankAccount, T.ID" & vbCrLf &
                                          "from SAFBTransaction T" & vbCrLf &

@@ -101,6 +101,8 @@ Public Class IBalancePassbookTelebankTests
             db.Sql("INSERT INTO SAFBTransaction (ID, BookingDate, IDGDocument, IDGRBankAccount, IDGRCurrency) VALUES (1,'2026-02-01',NULL,10,1), (2,'2026-02-05',500,10,1), " &
                    "(3,'2026-02-10',NULL,11,1), (4,'2026-02-10',NULL,12,1), (5,'2026-03-01',NULL,10,1), (6,'2026-01-31',NULL,10,1), (7,'2026-02-15',NULL,10,2)")
             Dim id = db.NewRecord("VPTelebank", "BeginDate", #2026-02-01#, "EndDate", #2026-02-28#, "IDGRCurrency", 1, "GRBankAccountIDs", "10, 11", "ReportFilter", "P")
+            db.Exec("VPTelebank", "MakeReport", "ID/1", id)
+            ' A rerun replaces the rows of the run before.
             Dim p = db.Exec("VPTelebank", "MakeReport", "ID/1", id)
 
             Assert.True(CBool(ParamsValue(p, "Result")))
