@@ -364,12 +364,23 @@ Public Class VPIBalance
                             ' bucket (the penalty less any already charged).
                             If PrevDate > PromptDate Then
                                 Penalties.AddNew()
-                                Penalties.Field("IDVPIBalance") = ID : Penalties.Field("IDVPIBalanceDoc") = .Field("ID")
-                                Penalties.Field("BeginPeriod") = PromptDate : Penalties.Field("EndPeriod") = PrevDate : Penalties.Field("VoucherDate") = PrevDate
-                                Penalties.Field("DueAmount") = AmountLeft : Penalties.Field("DueAmountBase") = AmountBaseLeft : Penalties.Field("DueAmountRef") = AmountRefLeft
-                                Penalties.Field("PAmount") = bAmount : Penalties.Field("PAmountBase") = bAmountBase : Penalties.Field("PAmountRef") = bAmountRef
-                                Penalties.Field("PaidPAmount") = VPIBalanceRows.Field("PaidPAmount") : Penalties.Field("PaidPAmountBase") = VPIBalanceRows.Field("PaidPAmountBase") : Penalties.Field("PaidPAmountRef") = VPIBalanceRows.Field("PaidPAmountRef")
-                                Penalties.Field("Amount") = bAmount - aAmount : Penalties.Field("AmountBase") = bAmountBase - aAmountBase : Penalties.Field("AmountRef") = bAmountRef - aAmountRef
+                                Penalties.Field("IDVPIBalance") = ID
+                                Penalties.Field("IDVPIBalanceDoc") = .Field("ID")
+                                Penalties.Field("BeginPeriod") = PromptDate
+                                Penalties.Field("EndPeriod") = PrevDate
+                                Penalties.Field("VoucherDate") = PrevDate
+                                Penalties.Field("DueAmount") = AmountLeft
+                                Penalties.Field("DueAmountBase") = AmountBaseLeft
+                                Penalties.Field("DueAmountRef") = AmountRefLeft
+                                Penalties.Field("PAmount") = bAmount
+                                Penalties.Field("PAmountBase") = bAmountBase
+                                Penalties.Field("PAmountRef") = bAmountRef
+                                Penalties.Field("PaidPAmount") = VPIBalanceRows.Field("PaidPAmount")
+                                Penalties.Field("PaidPAmountBase") = VPIBalanceRows.Field("PaidPAmountBase")
+                                Penalties.Field("PaidPAmountRef") = VPIBalanceRows.Field("PaidPAmountRef")
+                                Penalties.Field("Amount") = bAmount - aAmount
+                                Penalties.Field("AmountBase") = bAmountBase - aAmountBase
+                                Penalties.Field("AmountRef") = bAmountRef - aAmountRef
                                 Penalties.Update()
                             End If
 
