@@ -23,10 +23,14 @@ Partial Public Class VDVoucher
     Private Function MakePaymentReport(ByRef Params As ISAFParams) As Object
         Dim Obj As ISAFObject = ParamsValue(Params, "Obj")
         Dim ID As Integer = ParamsValue(Params, "ID", "1")
-        Dim Fld = Function(Name As String) If(IsDBNull(Obj.Field(Name)), Nothing, Obj.Field(Name))
+        Dim Fld = Function(Name As String) If(Obj.Fields(Name) Is Nothing OrElse IsDBNull(Obj.Field(Name)), Nothing, Obj.Field(Name))
+        ' " and" the header's list <Name>IDs and its category ID<Name>Cat (the rows of the register whose
+        ' ID<Register>Cat it is) on the column A.Col; fields the header lacks read as Nothing.
+        Dim Cat = Function(Name As String, Register As String) If(Val("" & Fld("ID" & Name & "Cat")) = 0, "", "select X.ID from " & Register & " X with (nolock) where X.ID" & Register & "Cat=" & CLng(Fld("ID" & Name & "Cat")))
+        Dim Fil = Function(A As String, Col As String, Name As String, Register As String) " and " & ComFil(Col, A, SQLIDs(Fld(Name & "IDs")), "") & " and " & ComFil(Col, A, Cat(Name, Register), "")
         Dim D As String, V As String, P As String = "", Key As String = "ID" & Obj.SAFType
         Dim ShowPaid, Prepay, PrepayOnly, FineExaction As Boolean, CurFrom As Date = Date.MinValue
-        Dim DocFilter As String = "", PreFilter As String = "", PayFilter As String = "", Limits As String = "", InvoiceAccounts As String = "BRAccountIDs"
+        Dim DocFilter As String = "", PreFilter As String = "", PayFilter As String = "", Limits As String = "", InvoiceAccounts As String = "BRAccount"
         Dim EndDate As Date = Today
         If TypeOf Fld("EndDate") Is Date AndAlso CDate(Fld("EndDate")) > #1/1/1900# Then EndDate = Fld("EndDate")
         Dim E As String = SQLDate(EndDate)
@@ -42,7 +46,7 @@ Partial Public Class VDVoucher
                 DocFilter = SQLRange("D.DocDate", Fld("DocBegDate"), Fld("DocEndDate")) & SQLRange("D.DealDate", Fld("DealDateBegin"), Fld("DealDateEnd")) &
                     SQLRange("D.PromptDate", Fld("PromptBegDate"), Fld("PromptEndDate")) &
                     SQLRange("D.PromptDate", If(DaysTo > 0, EndDate.AddDays(-DaysTo), Nothing), If(DaysFrom > 0, EndDate.AddDays(-DaysFrom), Nothing))
-                PreFilter = " and " & ComFil("IDBRAccount", "R", SQLIDs(Fld("BRAccountIDs")), "")
+                PreFilter = Fil("R", "IDBRAccount", "BRAccount", "BRAccount")
                 Limits = SQLRange("Amount", Fld("DocAmountMin"), Fld("DocAmountMax")) & SQLRange("DueAmount", Fld("DueAmountMin"), Fld("DueAmountMax")) &
                     SQLRange("PAmount", Fld("PenaltyAmountMin"), Fld("PenaltyAmountMax"))
             Case "VPBalanceDebt"
@@ -51,16 +55,21 @@ Partial Public Class VDVoucher
                 Limits = SQLRange("TotalAmount", Fld("TotalAmountMin"), Fld("TotalAmountMax"))
             Case "VPSettlements"
                 ' The documents that voucher rows of the payment period settled, and the prepayments made in it.
-                D = "VPSettlDoc" : V = "VPSettlVoucher" : InvoiceAccounts = "InvoiceAccountIDs"
+                D = "VPSettlDoc" : V = "VPSettlVoucher" : InvoiceAccounts = "InvoiceAccount"
                 ShowPaid = True : Prepay = True : PrepayOnly = CBool(Fld("PrepaymentsOnly"))
                 Limits = SQLRange("TotalAmount", Fld("TotalAmountMin"), Fld("TotalAmountMax"))
                 PayFilter = SQLRange("V.DocDate", Fld("PaymentBegDate"), Fld("PaymentEndDate")) & SQLRange("R.Amount", Fld("PaymentAmountMin"), Fld("PaymentAmountMax")) &
-                    " and " & ComFil("IDBRAccount", "R", SQLIDs(Fld("BRAccountIDs")), "")
+                    Fil("R", "IDBRAccount", "BRAccount", "BRAccount")
             Case Else
                 Return Nothing
         End Select
-        Dim Companies As String = " and " & ComFil("IDPartner", "D", SQLIDs(Fld("GRCompanyIDs")), "")
-        DocFilter &= Companies & " and " & ComFil("IDGRDocType", "D", SQLIDs(Fld("GRDocTypeIDs")), "") & " and " & ComFil("IDBRAccount", "D", SQLIDs(Fld(InvoiceAccounts)), "")
+        ' The lists and categories on the document's columns (a worker is an employee), those of the
+        ' headers that have them.
+        Dim Common As String = Fil("D", "IDPartner", "GRCompany", "GRCompany")
+        For Each Name As String In Split("GRDepartment GRProject GARegister1 GARegister2 GARegister3 GARegister4 GARegister5 GBRegister1 GBRegister2 GBRegister3 GBRegister4 GBRegister5 EREmployee Worker")
+            Common &= Fil("D", "ID" & Name, Name, If(Name = "Worker", "EREmployee", Name))
+        Next
+        DocFilter &= Common & " and " & ComFil("IDGRDocType", "D", SQLIDs(Fld("GRDocTypeIDs")), "") & Fil("D", "IDBRAccount", InvoiceAccounts, "BRAccount")
 
         ' What a voucher row R pays of a document, in its base and reference value.
         Dim PaidBase As String = "(R.AmountBase+isnull(R.ApproxDifferenceBase,0)-isnull(R.PAmountBase,0)+case when R.IsOutgo=1 then isnull(R.RateDiffProfit,0)-isnull(R.RateDiffLoss,0) else isnull(R.RateDiffLoss,0)-isnull(R.RateDiffProfit,0) end)"
@@ -102,7 +111,7 @@ Partial Public Class VDVoucher
                 "       from VDVoucherRow R with (nolock) inner join GDocument V with (nolock) on V.ID=R.IDVDVoucher" & vbCrLf &
                 "       where V.DocDate<=" & E & " and R.IDSourceDoc<>R.IDVDVoucher and exists(select * from L_VDVoucher X with (nolock) where X.IDRef=R.IDSourceDoc)" & vbCrLf &
                 "   ) A on A.ID=D.ID" & vbCrLf &
-                "where D.DocDate<=" & E & Companies & vbCrLf &
+                "where D.DocDate<=" & E & Common & vbCrLf &
                 "group by D.ID, D.IDPartner, D.IDGRCurrency, D.IsOutgo, D.DocNo, D.DocDate, D.SourceDocNo" & vbCrLf &
                 "having max(A.F)=1")
         End If
