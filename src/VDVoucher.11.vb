@@ -30,7 +30,7 @@ Partial Public Class VDVoucher
         Dim Fil = Function(A As String, Col As String, Name As String, Register As String) " and " & ComFil(Col, A, SQLIDs(Fld(Name & "IDs")), "") & " and " & ComFil(Col, A, Cat(Name, Register), "")
         Dim D As String, V As String, P As String = "", Key As String = "ID" & Obj.SAFType
         Dim ShowPaid, Prepay, PrepayOnly, FineExaction As Boolean, CurFrom As Date = Date.MinValue
-        Dim DocFilter As String = "", PreFilter As String = "", PayFilter As String = "", Limits As String = "", InvoiceAccounts As String = "BRAccount"
+        Dim DocFilter As String = "", PreFilter As String = "", PayFilter As String = "", Limits As String = "", CLimits As String = "", InvoiceAccounts As String = "BRAccount"
         Dim EndDate As Date = Today
         If TypeOf Fld("EndDate") Is Date AndAlso CDate(Fld("EndDate")) > #1/1/1900# Then EndDate = Fld("EndDate")
         Dim E As String = SQLDate(EndDate)
@@ -49,6 +49,8 @@ Partial Public Class VDVoucher
                 PreFilter = Fil("R", "IDBRAccount", "BRAccount", "BRAccount")
                 Limits = SQLRange("Amount", Fld("DocAmountMin"), Fld("DocAmountMax")) & SQLRange("DueAmount", Fld("DueAmountMin"), Fld("DueAmountMax")) &
                     SQLRange("PAmount", Fld("PenaltyAmountMin"), Fld("PenaltyAmountMax"))
+                ' Limits of each partner's totals.
+                CLimits = SQLRange("sum(Amount)", Fld("CDocAmountMin"), Fld("CDocAmountMax")) & SQLRange("sum(DueAmount)", Fld("CDueAmountMin"), Fld("CDueAmountMax"))
             Case "VPBalanceDebt"
                 D = "VPBalanceDoc" : V = "VPBalanceVoucher"
                 ShowPaid = CBool(Fld("ShowPaidInvoices")) : FineExaction = CBool(Fld("CountFineExaction"))
@@ -59,17 +61,23 @@ Partial Public Class VDVoucher
                 ShowPaid = True : Prepay = True : PrepayOnly = CBool(Fld("PrepaymentsOnly"))
                 Limits = SQLRange("TotalAmount", Fld("TotalAmountMin"), Fld("TotalAmountMax"))
                 PayFilter = SQLRange("V.DocDate", Fld("PaymentBegDate"), Fld("PaymentEndDate")) & SQLRange("R.Amount", Fld("PaymentAmountMin"), Fld("PaymentAmountMax")) &
-                    Fil("R", "IDBRAccount", "BRAccount", "BRAccount")
+                    Fil("R", "IDBRAccount", "BRAccount", "BRAccount") & If(CBool(Fld("ShowBalanceDoc")), "", " and V.DocName<>N'VDBalanceDoc'")
             Case Else
                 Return Nothing
         End Select
         ' The lists and categories on the document's columns (a worker is an employee), those of the
-        ' headers that have them.
+        ' headers that have them; ReportType S keeps the sales side, P the purchase side.
         Dim Common As String = Fil("D", "IDPartner", "GRCompany", "GRCompany")
         For Each Name As String In Split("GRDepartment GRProject GARegister1 GARegister2 GARegister3 GARegister4 GARegister5 GBRegister1 GBRegister2 GBRegister3 GBRegister4 GBRegister5 EREmployee Worker")
             Common &= Fil("D", "ID" & Name, Name, If(Name = "Worker", "EREmployee", Name))
         Next
         DocFilter &= Common & " and " & ComFil("IDGRDocType", "D", SQLIDs(Fld("GRDocTypeIDs")), "") & Fil("D", "IDBRAccount", InvoiceAccounts, "BRAccount")
+        Select Case "" & Fld("ReportType")
+            Case "S" : Limits &= " and (DocType=N'SDInvoice' or DocType=N'Income')"
+            Case "P" : Limits &= " and (DocType=N'PDInvoice' or DocType=N'Outgo')"
+        End Select
+        ' Rows of vouchers half done (state H) are payments only with CountHalfPayments.
+        Dim Half As String = If(CBool(Fld("CountHalfPayments")), "", " and isnull(V.DocState,N'')<>N'H'")
 
         ' What a voucher row R pays of a document, in its base and reference value.
         Dim PaidBase As String = "(R.AmountBase+isnull(R.ApproxDifferenceBase,0)-isnull(R.PAmountBase,0)+case when R.IsOutgo=1 then isnull(R.RateDiffProfit,0)-isnull(R.RateDiffLoss,0) else isnull(R.RateDiffLoss,0)-isnull(R.RateDiffProfit,0) end)"
@@ -88,7 +96,7 @@ Partial Public Class VDVoucher
                 "from GDocument D with (nolock) left join L_SDInvoice S with (nolock) on S.IDRef=D.ID left join L_PDInvoice PD with (nolock) on PD.IDRef=D.ID" & vbCrLf &
                 "   left join (select R.IDSourceDoc, sum(R.DocAmount) as A, sum(" & PaidBase & ") as ABase, sum(" & PaidRef & ") as ARef" & vbCrLf &
                 "       from VDVoucherRow R with (nolock) inner join GDocument V with (nolock) on V.ID=R.IDVDVoucher" & vbCrLf &
-                "       where V.DocDate<=" & E & vbCrLf &
+                "       where V.DocDate<=" & E & Half & vbCrLf &
                 "       group by R.IDSourceDoc) A on A.IDSourceDoc=D.ID" & vbCrLf &
                 "where (S.IDRef is not null or PD.IDRef is not null) and D.DocDate<=" & E & DocFilter)
         End If
@@ -106,10 +114,10 @@ Partial Public Class VDVoucher
                 "       select R.IDVDVoucher as ID, R.Amount as A, R.AmountBase as ABase, R.AmountRef as ARef, 1 as F" & vbCrLf &
                 "           , case when exists(select * from GDocument X with (nolock) where X.ID=R.IDSourceDoc and X.ID<>R.IDVDVoucher and X.DocDate<=" & E & ") then 0 else 1 end as K" & vbCrLf &
                 "       from VDVoucherRow R with (nolock) inner join GDocument V with (nolock) on V.ID=R.IDVDVoucher" & vbCrLf &
-                "       where not exists(select * from GDocument X with (nolock) where X.ID=R.IDSourceDoc and X.ID<>R.IDVDVoucher and X.DocDate<=V.DocDate)" & PreFilter & PayFilter & vbCrLf &
+                "       where not exists(select * from GDocument X with (nolock) where X.ID=R.IDSourceDoc and X.ID<>R.IDVDVoucher and X.DocDate<=V.DocDate)" & PreFilter & PayFilter & Half & vbCrLf &
                 "       union all select R.IDSourceDoc, R.DocAmount, " & PaidBase & ", " & PaidRef & ", 0, -1" & vbCrLf &
                 "       from VDVoucherRow R with (nolock) inner join GDocument V with (nolock) on V.ID=R.IDVDVoucher" & vbCrLf &
-                "       where V.DocDate<=" & E & " and R.IDSourceDoc<>R.IDVDVoucher and exists(select * from L_VDVoucher X with (nolock) where X.IDRef=R.IDSourceDoc)" & vbCrLf &
+                "       where V.DocDate<=" & E & " and R.IDSourceDoc<>R.IDVDVoucher and exists(select * from L_VDVoucher X with (nolock) where X.IDRef=R.IDSourceDoc)" & Half & vbCrLf &
                 "   ) A on A.ID=D.ID" & vbCrLf &
                 "where D.DocDate<=" & E & Common & vbCrLf &
                 "group by D.ID, D.IDPartner, D.IDGRCurrency, D.IsOutgo, D.DocNo, D.DocDate, D.SourceDocNo" & vbCrLf &
@@ -130,7 +138,7 @@ Partial Public Class VDVoucher
                 Dim Pays As ISAFObject = mSAFConnect.Parent.InitObject("select V.DocDate, max(V.ID) as IDVDVoucher, sum(R.DocAmount) as A, sum(" & PaidBase & ") as ABase, sum(" & PaidRef & ") as ARef" & vbCrLf &
                     "   , sum(isnull(R.PAmount,0)) as PA, sum(isnull(R.PAmountBase,0)) as PABase, sum(isnull(R.PAmountRef,0)) as PARef" & vbCrLf &
                     "from VDVoucherRow R with (nolock) inner join GDocument V with (nolock) on V.ID=R.IDVDVoucher" & vbCrLf &
-                    "where R.IDSourceDoc=" & Docs.Field("IDGDocument") & " and V.DocDate<=" & E & vbCrLf &
+                    "where R.IDSourceDoc=" & Docs.Field("IDGDocument") & " and V.DocDate<=" & E & Half & vbCrLf &
                     "group by V.DocDate order by V.DocDate", "", "", "", SAFRecordSetType.SAFForwardOnly)
                 Dim Inv As ISAFObject = Nothing
                 If FineExaction Then Inv = mSAFConnect.Parent.InitObject("select EndPeriod, Amount, AmountBase, AmountRef from SDInvoiceRowPenalty where IDSourceDoc=" & Docs.Field("IDGDocument"), "", "", "", SAFRecordSetType.enuSAFDynamicset)
@@ -178,16 +186,19 @@ Partial Public Class VDVoucher
             Loop
         End If
 
-        ' Totals and what is due, then the rows that are paid or out of the amount limits go.
-        Dim Totals As String = ""
+        ' State (and account) of the document, totals and what is due, then the rows that are paid or
+        ' out of the limits go, and those of partners whose totals are out of theirs.
+        Dim Totals As String = Replace(", DocState=(select X.DocState from GDocument X with (nolock) where X.ID=#.IDGDocument)" &
+            If(P <> "", ", IDBRAccount=(select X.IDBRAccount from GDocument X with (nolock) where X.ID=#.IDGDocument)", ""), "#", D)
         For Each c As String In {"", "Base", "Ref"}
             Totals &= Replace(", PAmount#=isnull(PAmount#,0), PaidPAmount#=isnull(PaidPAmount#,0), DuePAmount#=round(isnull(PAmount#,0)-isnull(PaidPAmount#,0),2)" &
                 ", TotalAmount#=Amount#+isnull(PAmount#,0), PaidTotalAmount#=PaidAmount#+isnull(PaidPAmount#,0), DueAmount#=round(Amount#-PaidAmount#,2)" &
                 ", DueTotalAmount#=round(Amount#-PaidAmount#+isnull(PAmount#,0)-isnull(PaidPAmount#,0),2)*(case when DocType=N'PDInvoice' or DocType=N'Income' then -1 else 1 end)", "#", c)
-            If P <> "" Then Totals &= Replace(", CurPAmount#=isnull(CurPAmount#,0), CurPaidPAmount#=isnull(CurPaidPAmount#,0), CurDuePAmount#=round(isnull(CurPAmount#,0)-isnull(CurPaidPAmount#,0),2)", "#", c)
+            If P <> "" Then Totals &= Replace(", CurPAmount#=isnull(CurPAmount#,0), CurPaidPAmount#=isnull(CurPaidPAmount#,0), CurDuePAmount#=round(isnull(CurPAmount#,0)-isnull(CurPaidPAmount#,0),2), CurTotalAmount#=Amount#+isnull(CurPAmount#,0)", "#", c)
         Next
         mSAFConnect.ExecuteSQL("update " & D & " set " & Mid(Totals, 3) & " where " & Key & "=" & ID)
         mSAFConnect.ExecuteSQL("delete from " & D & " where " & Key & "=" & ID & " and (" & If(ShowPaid, "1=0", "(DueTotalAmount=0 and DueTotalAmountBase=0)") & " or not (1=1" & Limits & "))")
+        If CLimits <> "" Then mSAFConnect.ExecuteSQL("delete from " & D & " where " & Key & "=" & ID & " and IDGRCompany in (select IDGRCompany from " & D & " where " & Key & "=" & ID & " group by IDGRCompany having not (1=1" & CLimits & "))")
 
         ' The voucher rows dated up to EndDate that pay the invoices listed.
         mSAFConnect.ExecuteSQL("insert into " & V & " (" & Key & ", ID" & D & ", IDGDocument, IDVDVoucher, IDVDVoucherRow, IDGRCompany, IDGRCurrency, VoucherNo, VoucherSourceNo, VoucherDate, IsOutgo" & vbCrLf &
@@ -196,7 +207,7 @@ Partial Public Class VDVoucher
             "   , R.Amount, R.AmountBase, R.AmountRef, R.DocAmount, " & PaidBase & ", " & PaidRef & vbCrLf &
             "from " & D & " P inner join VDVoucherRow R with (nolock) on R.IDSourceDoc=P.IDGDocument" & vbCrLf &
             "   inner join GDocument V with (nolock) on V.ID=R.IDVDVoucher" & vbCrLf &
-            "where P." & Key & "=" & ID & " and (P.DocType=N'SDInvoice' or P.DocType=N'PDInvoice') and V.DocDate<=" & E & PayFilter)
+            "where P." & Key & "=" & ID & " and (P.DocType=N'SDInvoice' or P.DocType=N'PDInvoice') and V.DocDate<=" & E & PayFilter & Half)
         ' Settlements list only the invoices that a voucher row of the payment period settled.
         If PayFilter <> "" Then mSAFConnect.ExecuteSQL("delete from " & D & " where " & Key & "=" & ID & " and (DocType=N'SDInvoice' or DocType=N'PDInvoice')" &
             " and not exists(select * from " & V & " X where X.ID" & D & "=" & D & ".ID)")

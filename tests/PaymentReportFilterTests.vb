@@ -55,4 +55,21 @@ Public Class PaymentReportFilterTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub HalfPaymentsBalancingDocumentsSidePartnerTotalsAndTheDocumentsColumns()
+        Using db As New TestDb
+            Data(db)
+            Assert.Equal("101|100.0", Docs(db, "VPInvoicesMadeOut", "ReportType=S GRCompanyIDs=1", "IDGDocument,PaidAmount"))
+            Assert.Equal("101|500.0", Docs(db, "VPInvoicesMadeOut", "ReportType=S GRCompanyIDs=1 CountHalfPayments=1", "IDGDocument,PaidAmount"))
+            Assert.Equal("205", Docs(db, "VPSettlements", "GRCompanyIDs=2"))
+            Assert.Equal("102;205", Docs(db, "VPSettlements", "ShowBalanceDoc=1 GRCompanyIDs=2"))
+            Assert.Equal("101;102;204", Docs(db, "VPInvoicesMadeOut", "ShowPaidInvoices=1 CountPrepayments=1 ReportType=S"))
+            Assert.Equal("103;205", Docs(db, "VPInvoicesMadeOut", "ShowPaidInvoices=1 CountPrepayments=1 ReportType=P"))
+            ' Alpha's total is 1150, due 1050; Beta's 880, due 380.
+            Assert.Equal("101;204", Docs(db, "VPInvoicesMadeOut", "ShowPaidInvoices=1 CountPrepayments=1 CDocAmountMin=1000"))
+            Assert.Equal("102;103;205", Docs(db, "VPInvoicesMadeOut", "ShowPaidInvoices=1 CountPrepayments=1 CDocAmountMin=800 CDueAmountMax=1000"))
+            Assert.Equal("101|411|K|1000.0|1010.1", Docs(db, "VPInvoicesMadeOut", "ComputePenalties=1 PenaltyBegin=2026-01-21 GRCompanyIDs=1", "IDGDocument,IDBRAccount,DocState,Amount,CurTotalAmount"))
+        End Using
+    End Sub
+
 End Class
