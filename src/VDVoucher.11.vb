@@ -76,8 +76,8 @@ Partial Public Class VDVoucher
             Case "S" : Limits &= " and (DocType=N'SDInvoice' or DocType=N'Income')"
             Case "P" : Limits &= " and (DocType=N'PDInvoice' or DocType=N'Outgo')"
         End Select
-        ' Rows of vouchers half done (state H) are payments only with CountHalfPayments.
-        Dim Half As String = If(CBool(Fld("CountHalfPayments")), "", " and isnull(V.DocState,N'')<>N'H'")
+        ' Rows of vouchers half done (state H) are payments only with CountHalfPayments, in the headers that have it.
+        Dim Half As String = If(Obj.Fields("CountHalfPayments") Is Nothing OrElse CBool(Fld("CountHalfPayments")), "", " and isnull(V.DocState,N'')<>N'H'")
 
         ' What a voucher row R pays of a document, in its base and reference value.
         Dim PaidBase As String = "(R.AmountBase+isnull(R.ApproxDifferenceBase,0)-isnull(R.PAmountBase,0)+case when R.IsOutgo=1 then isnull(R.RateDiffProfit,0)-isnull(R.RateDiffLoss,0) else isnull(R.RateDiffLoss,0)-isnull(R.RateDiffProfit,0) end)"
