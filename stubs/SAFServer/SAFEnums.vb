@@ -780,11 +780,9 @@ Namespace Mellaria.SAF.SAFTypeLibNET
     ''' <summary>Options of ISAFConnect.ExecuteSQL (second argument).</summary>
     <System.Flags>
     Public Enum SQLExecuteEnum
-        ' Default execution; errors are suppressed/ignored (the UPDATE before OnDelete and the clean-up deletes of created documents). CType(0, SQLExecuteEnum).
+        ' Default execution (the UPDATE before OnDelete and the clean-up deletes of created documents). CType(0, SQLExecuteEnum).
         Normal = 0
         CPYSQLEXECUTE_SELF = 0
-        SQLSuppressErrors = 0
-        SQLQueryAndIgnoreErrors = 0
         SAF_sqeNoCheck = 0
         enuSQLDefault = 0
         saftDefault = 0
@@ -796,6 +794,9 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         ' In (its own) transaction / committed: single-row UPDATE of L_VDVoucher. CType(1, SQLExecuteEnum).
         CPYSQLEXECUTE_SINGLEROW = 1
         SQLCommit = 1
+        ' Errors suppressed: a failing statement gives False instead of raising (RunQuery's column test, VDVoucher.5.vb:17).
+        SQLSuppressErrors = 2
+        SQLQueryAndIgnoreErrors = 2
         ' Non-query, no record set, outside the open transaction: temp-table CREATE/DROP/INSERT and clearing UPDATEs. CType(4, SQLExecuteEnum).
         NoRecords = 4
         CPYSQLEXECUTE_CASCADE = 4
@@ -1022,10 +1023,11 @@ End Namespace
 ' Summary of meanings (from uses in src; "guess" = not fixed by a literal or a same-place use)
 '
 ' SQLExecuteEnum (flags):
-'   suppress/ignore errors: 0, the default. SQLSuppressErrors (VDVoucher.Delete) stands where
-'     VDBalanceDoc passes CType(0), VDBank CPYSQLEXECUTE_SELF and VDCash Normal;
-'     SQLQueryAndIgnoreErrors, enuSQLRemoteNoLog, SAFExecuteSQL and saftDefault stand where
-'     VDBalanceDoc passes 0 for clean-up deletes of created documents. SAF_sqeNoCheck: guess.
+'   default: 0. VDBalanceDoc passes CType(0), VDBank CPYSQLEXECUTE_SELF and VDCash Normal where
+'     VDVoucher.Delete passes SQLSuppressErrors; enuSQLRemoteNoLog, SAFExecuteSQL and saftDefault
+'     stand where VDBalanceDoc passes 0 for clean-up deletes of created documents. SAF_sqeNoCheck: guess.
+'   suppress errors: 2 (SQLSuppressErrors, SQLQueryAndIgnoreErrors), a flag of its own, so that a
+'     failing statement gives False (RunQuery tests a column this way, VDVoucher.5.vb:17).
 '   non-query (no record set returned): 4 (NoRecords, SQLNonquery, SAFExecuteNonQuery, efOnlyExecute).
 '   no transaction: 4 (guess). SQLExecuteNoTransaction (VPPassbook temp table) and enuSQLRemote
 '     (VDVoucher.3 temp table) match VDBalanceDoc's CType(4) CREATE/DROP of its temp table.
