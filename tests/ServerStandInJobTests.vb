@@ -2,6 +2,21 @@
 Public Class ServerStandInJobTests
 
     <Fact>
+    Public Sub DeletingABankVoucherDeletesItsRowsSoTheInvoiceCanBePaidAgain()
+        Using db As New TestDb
+            db.Sql("INSERT INTO GRBankAccount (ID, IDGRCompany, IDGRCurrency, IsDefault, Name) VALUES (3, 5, 1, 1, 'BANK1')")
+            db.Sql("INSERT INTO SAF_OPTION (IDUser, Section, Name, Value) VALUES (0, 'Owner', 'GRCompany', 5), (0, 'VDBankIn', 'GRDocType', 1), (0, 'VDBankIn', 'GRDocSeries', 2)")
+            db.Sql("INSERT INTO GDocument (ID, DocName, DocDate, IDPartner, IDGRCurrency, ExchangeRate, TotalAmount, TotalAmountBase, DocState) VALUES (100, 'SDInvoice', '2026-01-10', 10, 1, 1, 1000, 1000, '')")
+            db.Sql("INSERT INTO L_SDInvoice (IDRef) VALUES (100)")
+            Dim voucher = ParamsValue(db.Exec("VDVoucher", "CreateVoucher", "VTypeName", "VDBankIn", "ID/1", 100), "TargetID", "1")
+            Assert.True(db.Server.InitObject("VDBank", "", "ID=" & CStr(voucher)).Delete())
+            db.Exec("VDVoucher", "CreateVoucher", "VTypeName", "VDBankIn", "ID/1", 100)
+            Assert.Empty(db.Callback.Messages)
+            Assert.Equal("1000|F", CStr(db.Value("SELECT group_concat(CAST(R.Amount AS INTEGER) || '|' || D.DocState) FROM VDVoucherRow R, GDocument D WHERE D.ID=R.IDSourceDoc")))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub UpdateTableStrucOfAnOldDatabaseWithoutPayerNameAddsTheMissingColumns()
         Using db As New TestDb
             db.Sql("INSERT INTO SAF_OPTION (IDUser, Section, Name, Value) VALUES (0, 'Database', 'LastStrucChange', 30000)")

@@ -219,6 +219,12 @@ Namespace Mellaria.SAF.DataManagement
         Public Function Delete() As Boolean Implements ISAFObject.Delete
             If EOF Then Return False
             Dim id = CurrentValue("ID")
+            ' The records of the links that delete with this one (CascadeDelete) go first, each
+            ' through its own object; a link to a type with no table here has nothing to delete.
+            For Each f In mFields.OfType(Of SAFField).Where(Function(x) x.IsLink AndAlso (x.LinkAttributes And LinkAttributeEnum.CascadeDelete) <> 0 AndAlso mConnect.TableColumns(x.LinkObject).Count > 0).ToList()
+                Dim linked = LinkedObject(f)
+                Do While Not linked.EOF AndAlso linked.Delete() : Loop
+            Next
             For Each part In Enumerable.Reverse(StorageParts())
                 Using c = mConnect.Command("DELETE FROM " & part.Table & " WHERE " & part.Key & "=$p0", id)
                     c.ExecuteNonQuery()
