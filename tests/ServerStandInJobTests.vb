@@ -26,4 +26,12 @@ Public Class ServerStandInJobTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ACashDeskCodeIsUniqueWithoutCase()
+        Using db As New TestDb
+            db.NewRecord("VRCashDesk", "Code", "K1")
+            Assert.Contains("Err_NotUnique", CStr(db.NewRecord("VRCashDesk", "Code", "k1")))
+        End Using
+    End Sub
+
 End Class

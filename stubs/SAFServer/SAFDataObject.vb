@@ -107,10 +107,10 @@ Namespace Mellaria.SAF.DataManagement
             Dim cols = mFields.OfType(Of SAFField).Where(Function(f) f.Stored AndAlso Not have.Contains(f.Name, StringComparer.OrdinalIgnoreCase) AndAlso
                                                                   Not header.Contains(f.Name, StringComparer.OrdinalIgnoreCase)).ToList()
             If have.Count = 0 Then
-                If cols.Count > 0 Then mConnect.ExecuteSQL("CREATE TABLE " & Table & " (" & String.Join(", ", cols.Select(Function(f) f.Name & " " & f.SQLType & If(String.Equals(f.Name, "ID", StringComparison.OrdinalIgnoreCase), " PRIMARY KEY", ""))) & ")")
+                If cols.Count > 0 Then mConnect.ExecuteSQL("CREATE TABLE " & Table & " (" & String.Join(", ", cols.Select(Function(f) f.Name & " " & ColumnDefinition(f) & If(String.Equals(f.Name, "ID", StringComparison.OrdinalIgnoreCase), " PRIMARY KEY", ""))) & ")")
             Else
                 For Each f In cols
-                    mConnect.ExecuteSQL("ALTER TABLE " & Table & " ADD COLUMN " & f.Name & " " & f.SQLType)
+                    mConnect.ExecuteSQL("ALTER TABLE " & Table & " ADD COLUMN " & f.Name & " " & ColumnDefinition(f))
                 Next
             End If
             If DocumentQuery <> "" Then
@@ -118,6 +118,11 @@ Namespace Mellaria.SAF.DataManagement
                 mConnect.ExecuteSQL("CREATE VIEW " & FromName(mQuery) & " AS " & DocumentQuery)
             End If
             Return True
+        End Function
+
+        ''' <summary>A column's type; text compares without case, as in the server's database.</summary>
+        Private Shared Function ColumnDefinition(ByVal f As SAFField) As String
+            Return f.SQLType & If(f.SQLType = "TEXT", " COLLATE NOCASE", "")
         End Function
 
         Public Function Init() As Boolean Implements ISAFObject.Init
