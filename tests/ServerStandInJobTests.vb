@@ -27,6 +27,16 @@ Public Class ServerStandInJobTests
     End Sub
 
     <Fact>
+    Public Sub PassbookWithoutDatesGivesEveryDateOfItsAccount()
+        Using db As New TestDb
+            db.Sql("INSERT INTO GDocument (ID, DocName, DocDate, DocState, IDGRCurrency, IDOwnerBAcc, TotalAmount, TotalAmountBase) VALUES (101,'VDBank','2026-01-05','',1,10,100,100), (102,'VDBank','2026-01-06','',1,10,30,30)")
+            db.Sql("INSERT INTO L_VDVOUCHER (IDREF, IsOutgo) VALUES (101,0),(102,1)")
+            db.Exec("VPPassbook", "MakeReport", "ID/1", db.NewRecord("VPPassbook", "IDGRBankAccount", 10))
+            Assert.Equal("2026-01-05 100|2026-01-06 70", CStr(db.Value("SELECT group_concat(DocDate || ' ' || CAST(FBalance AS INTEGER), '|') FROM (SELECT * FROM VPPassbookRow ORDER BY DocDate)")))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ACashDeskCodeIsUniqueWithoutCase()
         Using db As New TestDb
             db.NewRecord("VRCashDesk", "Code", "K1")

@@ -16,6 +16,7 @@ Namespace Mellaria.SAF.DataManagement
         Private mQuery As String = "", mFilter As String = "", mOrder As String = ""
         Private mColumns As New List(Of String)
         Private mRows As New List(Of Object())
+        Private mDateColumns As New List(Of String)
         Private mPos As Integer = 0
         Private mEdit As Dictionary(Of String, Object)
         Private mIsNew As Boolean
@@ -134,7 +135,7 @@ Namespace Mellaria.SAF.DataManagement
             If mFilter <> "" OrElse mOrder <> "" Then
                 q = "SELECT * FROM (" & q & ") Q" & If(mFilter <> "", " WHERE " & mFilter, "") & If(mOrder <> "", " ORDER BY " & mOrder, "")
             End If
-            mRows = mConnect.Rows(q, mColumns)
+            mRows = mConnect.ReadRows(q, mColumns, mDateColumns, {})
             mPos = 0
             mEdit = Nothing
             mIsNew = False
@@ -322,10 +323,15 @@ Namespace Mellaria.SAF.DataManagement
             Return If(EOF OrElse BOF, Nothing, RowValue(mRows(mPos), Name))
         End Function
 
-        ''' <summary>A stored value as the field's type: dates as Date, whole numbers as Integer where they fit, no value as Nothing.</summary>
+        ''' <summary>
+        ''' A stored value as the field's type: dates as Date, whole numbers as Integer where they
+        ''' fit, no value as Nothing; a date field or column with no value as the OLE zero date.
+        ''' </summary>
         Private Function FromDb(ByVal Name As String, ByVal Value As Object) As Object
-            If Value Is Nothing OrElse IsDBNull(Value) Then Return Nothing
             Dim f = mFields.Find(Name)
+            If Value Is Nothing OrElse IsDBNull(Value) Then
+                Return If(If(f?.IsDate, False) OrElse mDateColumns.Contains(Name, StringComparer.OrdinalIgnoreCase), CObj(Date.FromOADate(0)), Nothing)
+            End If
             If TypeOf Value Is Long Then
                 If f IsNot Nothing AndAlso f.IsBoolean Then Return CLng(Value) <> 0
                 If CLng(Value) >= Integer.MinValue AndAlso CLng(Value) <= Integer.MaxValue Then Return CInt(Value)

@@ -274,9 +274,16 @@ Namespace Mellaria.SAF.DataManagement
 
         ''' <summary>Rows of a select: column names and values, DBNull for NULL.</summary>
         Public Function Rows(ByVal SQL As String, ByRef Columns As List(Of String), ByVal ParamArray Values() As Object) As List(Of Object())
+            Dim dates As List(Of String) = Nothing
+            Return ReadRows(SQL, Columns, dates, Values)
+        End Function
+
+        ''' <summary>Rows of a select, and the columns that the database declares as dates.</summary>
+        Friend Function ReadRows(ByVal SQL As String, ByRef Columns As List(Of String), ByRef DateColumns As List(Of String), ByVal Values() As Object) As List(Of Object())
             Dim result As New List(Of Object())
             Using c = Command(SQL, Values), r = c.ExecuteReader()
                 Columns = Enumerable.Range(0, r.FieldCount).Select(Function(i) r.GetName(i)).ToList()
+                DateColumns = Enumerable.Range(0, r.FieldCount).Where(Function(i) r.GetDataTypeName(i) = "DATETIME").Select(Function(i) r.GetName(i)).ToList()
                 While r.Read()
                     Dim row(r.FieldCount - 1) As Object
                     r.GetValues(row)
