@@ -27,6 +27,25 @@ Public Class ServerStandInJobTests
     End Sub
 
     <Fact>
+    Public Sub NoPenaltyWithoutAPromptDateAndTaxComment03ForARowWithoutVAT()
+        Using db As New TestDb
+            db.Sql("INSERT INTO GDocument (ID, DocName, DocNo, SourceDocNo, DocDate, DealDate, IDPartner, IDGRCurrency, PromptDate, PenaltyPercent, TotalAmount, TotalAmountBase, TotalAmountRef, DocState) VALUES " &
+                   "(101, 'SDInvoice', 1, 'N-1', '2026-01-05', '2026-01-05', 1, 1, '1899-12-30', 0.1, 1100, 1100, 550, '')")
+            db.Sql("INSERT INTO L_SDInvoice (IDRef, KMDInf) VALUES (101, 0)")
+            db.Exec("VPIBalance", "MakeReport", "ID/1", db.NewRecord("VPIBalance", "SDInvoiceIDs", "101", "ComputePenalties", True))
+            Assert.Equal(0L, CLng(db.Value("SELECT COUNT(*) FROM VPIBalanceDoc WHERE IFNULL(BPAmount,0)+IFNULL(PPAmount,0)+IFNULL(LPAmount,0)+IFNULL(CPAmount,0)<>0")))
+            db.Sql("INSERT INTO GRCompany (ID, Name, DisableKMDInf, RegNo) VALUES (1, 'Alpha', 0, '111')")
+            db.Sql("INSERT INTO GRTax (ID, TaxRateS, TaxPercent, TaxCommentS) VALUES (1, '20', 20, ''), (2, '', 0, '')")
+            db.Sql("INSERT INTO SDInvoiceRow (IDSDInvoice, IDGRTax, AmountBase, TaxAmountBase) VALUES (101, 1, 1000, 200), (101, 2, 100, 0)")
+            db.Sql("INSERT INTO GDTax (IDGDocument, AmountBase, TaxAmount) VALUES (101, 1000, 200)")
+            Dim id = db.NewRecord("VPInvoicesMadeOut", "ShowPaidInvoices", True, "DealDateBegin", #2026-01-01#, "DealDateEnd", #2026-01-31#)
+            db.Exec("VPInvoicesMadeOut", "MakeReport", "ID/1", id)
+            db.Exec("VPInvoicesMadeOut", "CalculateKMDInf", "ID/1", id)
+            Assert.Equal("03", CStr(db.Value("SELECT TaxComment FROM VPIKMDInf")))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub PassbookWithoutDatesGivesEveryDateOfItsAccount()
         Using db As New TestDb
             db.Sql("INSERT INTO GDocument (ID, DocName, DocDate, DocState, IDGRCurrency, IDOwnerBAcc, TotalAmount, TotalAmountBase) VALUES (101,'VDBank','2026-01-05','',1,10,100,100), (102,'VDBank','2026-01-06','',1,10,30,30)")

@@ -19,6 +19,7 @@ Namespace Mellaria.SAF.DataManagement
             (New Regex("\bDATE(ADD|DIFF)\s*\(\s*(day|dd|d)\s*,", Opts), "DATE$1('day',"),
             (New Regex("\bDATEADD\s*\(\s*(month|mm|m)\s*,", Opts), "DATEADD('month',"),
             (New Regex("(\bDATEADD\s*\((?>[^()]+|\((?<d>)|\)(?<-d>))*(?(d)(?!))\)|\b[\w\.]*Date\b)\s*-\s*(\d+)\b", Opts), "DATEADD('day',-$2,$1)"), ' a date less days (DocDate-1)
+            (New Regex("\bCAST\s*\(\s*([\w\.]+)\s+AS\s+INT\s*\)", Opts), "CAST(DAYNUMBER($1) AS INTEGER)"), ' a date as int: its day number
             (New Regex("IF\s+OBJECT_ID\s*\(\s*'([^']+)'\s*(,\s*'U'\s*)?\)\s+IS\s+NOT\s+NULL\s+DROP\s+TABLE\s+\S+", Opts), "DROP TABLE IF EXISTS $1")
         }
 
@@ -32,6 +33,7 @@ Namespace Mellaria.SAF.DataManagement
                 SQL = r.Pattern.Replace(SQL, r.Replacement)
             Next
             SQL = AdaptTop(SQL)
+            SQL = JoinText(SQL)
             Dim m = Regex.Match(SQL, "^\s*SELECT\b", Opts)
             If m.Success Then
                 Dim into = TopIndex(SQL, "\bINTO\s+([\w\.#]+)\s+", 0)
@@ -62,6 +64,15 @@ Namespace Mellaria.SAF.DataManagement
                 SQL = SQL.Substring(0, m.Index) & "SELECT " & SQL.Substring(m.Index + m.Length, i - m.Index - m.Length) & " LIMIT " & m.Groups(1).Value & SQL.Substring(i)
                 m = Regex.Match(SQL, "\bSELECT\s+TOP\s+(\d+)\s+", Opts)
             End While
+            Return SQL
+        End Function
+
+        ''' <summary>A + beside a text literal joins text, as in SQL Server: SQLite's ||.</summary>
+        Private Function JoinText(ByVal SQL As String) As String
+            For Each m As Match In Regex.Matches(SQL, "'\s*\+|\+(?=\s*')").Reverse()
+                Dim plus = m.Index + m.Length - If(m.Value.StartsWith("'"), 1, m.Length)
+                If Depth(SQL, plus) >= 0 Then SQL = SQL.Remove(plus, 1).Insert(plus, "||")
+            Next
             Return SQL
         End Function
 
@@ -180,6 +191,8 @@ Namespace Mellaria.SAF.DataManagement
         Public Sub Register(ByVal Db As SqliteConnection)
             Db.CreateFunction("GETDATE", Function() DateText(Now))
             Db.CreateFunction("DATEADD", Function(part As String, n As Double, d As Object) If(IsDBNull(d), Nothing, DateText(If(part = "month", ParseDate(d).AddMonths(CInt(n)), ParseDate(d).AddDays(n)))))
+            ' cast(<date> as int): the days since 1900-01-01 (1899-12-30 gives -2); other values as they are.
+            Db.CreateFunction("DAYNUMBER", Function(d As Object) If(TypeOf d Is String AndAlso LooksLikeDate(CStr(d)), CObj(CLng(Math.Floor((ParseDate(d) - #1/1/1900#).TotalDays + 0.5))), d))
             Db.CreateFunction("DAY", Function(d As Object) If(IsDBNull(d), Nothing, CObj(CLng(ParseDate(d).Day))))
             Db.CreateFunction("DATEDIFF", Function(part As String, a As Object, b As Object) If(IsDBNull(a) OrElse IsDBNull(b), Nothing, CObj(CLng((ParseDate(b).Date - ParseDate(a).Date).TotalDays))))
         End Sub
