@@ -63,4 +63,16 @@ Public Class ServerStandInJobTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub AfterUpdateConvertsAPaymentOfAForeignInvoiceAtTheVoucherDatesRate()
+        Using db As New TestDb
+            db.Sql("INSERT INTO GRCurValue (IDGRCurrency, ChangeDate, ConversionRate) VALUES (2, '2026-01-20', 100)")
+            db.Sql("INSERT INTO GDocument (ID, DocName, DocDate, IDPartner, IDGRCurrency, ExchangeRate, TotalAmount, TotalAmountBase, DocState) VALUES (100, 'SDInvoice', '2026-01-10', 10, 2, 95, 200, 19000, '')")
+            Dim voucher = db.NewRecord("VDBank", "DocDate", #2026-01-20#, "IDPartner", 10, "IDOwnerBAcc", 3, "IDGRCurrency", 1, "ExchangeRate", 1)
+            db.NewRecord("VDVoucherRow", "IDVDVoucher", voucher, "IDSourceDoc", 100, "Amount", 10000, "IDGRCurrency", 1)
+            db.Exec("VDBank", "AfterUpdate", "ID/1", voucher)
+            Assert.Equal("100.0|500.0|0.0", CStr(db.Value("SELECT DocAmount || '|' || RateDiffProfit || '|' || RateDiffLoss FROM VDVoucherRow")))
+        End Using
+    End Sub
+
 End Class

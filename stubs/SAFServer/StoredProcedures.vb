@@ -334,9 +334,12 @@ Namespace Mellaria.SAF.DataManagement
                           "ApproxDifference=IFNULL(ApproxDifference,0), RateDiffProfit=IFNULL(RateDiffProfit,0), RateDiffLoss=IFNULL(RateDiffLoss,0), DocPenalty=IFNULL(DocPenalty,0) WHERE IDVDVoucher=$p0",
                  ID, outgo, v("IDGRCURRENCY"))
             SetBaseAmounts(Connect, ID, rate, refRate)
-            Exec(Connect, "UPDATE VDVoucherRow SET DocAmount=IFNULL((SELECT CASE WHEN D.IDGRCurrency=VDVoucherRow.IDGRCurrency OR IFNULL(D.ExchangeRate,0)=0 THEN VDVoucherRow.Amount-VDVoucherRow.PAmount " &
-                          "ELSE ROUND((VDVoucherRow.AmountBase-VDVoucherRow.PAmountBase+VDVoucherRow.ApproxDifferenceBase)/D.ExchangeRate,2) END FROM GDocument D WHERE D.ID=VDVoucherRow.IDSourceDoc), Amount-PAmount) " &
-                          "WHERE IDVDVoucher=$p0 AND IFNULL(DocAmount,0)=0", ID)
+            ' A row paying a document in another currency: DocAmount in that currency at its rate of
+            ' the voucher date (GRCurValue, else the currency's FixedRate, else the document's rate).
+            Dim curRate = "COALESCE(NULLIF((SELECT MAX(V.ConversionRate) FROM GRCurValue V WHERE V.IDGRCurrency=D.IDGRCurrency AND V.ChangeDate=$p1),0),NULLIF((SELECT C.FixedRate FROM GRCurrency C WHERE C.ID=D.IDGRCurrency),0),NULLIF(D.ExchangeRate,0))"
+            Exec(Connect, "UPDATE VDVoucherRow SET DocAmount=IFNULL((SELECT CASE WHEN D.IDGRCurrency=VDVoucherRow.IDGRCurrency OR " & curRate & " IS NULL THEN VDVoucherRow.Amount-VDVoucherRow.PAmount " &
+                          "ELSE ROUND((VDVoucherRow.AmountBase-VDVoucherRow.PAmountBase+VDVoucherRow.ApproxDifferenceBase)/" & curRate & ",2) END FROM GDocument D WHERE D.ID=VDVoucherRow.IDSourceDoc), Amount-PAmount) " &
+                          "WHERE IDVDVoucher=$p0 AND IFNULL(DocAmount,0)=0", ID, v("DOCDATE"))
 
             ' Approximation: what is left open of a source document within the limit.
             Dim limit = Num(Connect.GetOption(0, "VDVoucher", "ApproxLimit", 0))
