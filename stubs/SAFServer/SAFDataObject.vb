@@ -16,6 +16,7 @@ Namespace Mellaria.SAF.DataManagement
         Private mQuery As String = "", mFilter As String = "", mOrder As String = ""
         Private mColumns As New List(Of String)
         Private mRows As New List(Of Object())
+        Private mDateColumns As New List(Of String)
         Private mPos As Integer = 0
         Private mEdit As Dictionary(Of String, Object)
         Private mIsNew As Boolean
@@ -107,10 +108,10 @@ Namespace Mellaria.SAF.DataManagement
             Dim cols = mFields.OfType(Of SAFField).Where(Function(f) f.Stored AndAlso Not have.Contains(f.Name, StringComparer.OrdinalIgnoreCase) AndAlso
                                                                   Not header.Contains(f.Name, StringComparer.OrdinalIgnoreCase)).ToList()
             If have.Count = 0 Then
-                If cols.Count > 0 Then mConnect.ExecuteSQL("CREATE TABLE " & Table & " (" & String.Join(", ", cols.Select(Function(f) f.Name & " " & f.SQLType & If(String.Equals(f.Name, "ID", StringComparison.OrdinalIgnoreCase), " PRIMARY KEY", ""))) & ")")
+                If cols.Count > 0 Then mConnect.ExecuteSQL("CREATE TABLE " & Table & " (" & String.Join(", ", cols.Select(Function(f) f.Name & " " & ColumnDefinition(f) & If(String.Equals(f.Name, "ID", StringComparison.OrdinalIgnoreCase), " PRIMARY KEY", ""))) & ")")
             Else
                 For Each f In cols
-                    mConnect.ExecuteSQL("ALTER TABLE " & Table & " ADD COLUMN " & f.Name & " " & f.SQLType)
+                    mConnect.ExecuteSQL("ALTER TABLE " & Table & " ADD COLUMN " & f.Name & " " & ColumnDefinition(f))
                 Next
             End If
             If DocumentQuery <> "" Then
@@ -118,6 +119,11 @@ Namespace Mellaria.SAF.DataManagement
                 mConnect.ExecuteSQL("CREATE VIEW " & FromName(mQuery) & " AS " & DocumentQuery)
             End If
             Return True
+        End Function
+
+        ''' <summary>A column's type; text compares without case, as in the server's database.</summary>
+        Private Shared Function ColumnDefinition(ByVal f As SAFField) As String
+            Return f.SQLType & If(f.SQLType = "TEXT", " COLLATE NOCASE", "")
         End Function
 
         Public Function Init() As Boolean Implements ISAFObject.Init
@@ -129,7 +135,7 @@ Namespace Mellaria.SAF.DataManagement
             If mFilter <> "" OrElse mOrder <> "" Then
                 q = "SELECT * FROM (" & q & ") Q" & If(mFilter <> "", " WHERE " & mFilter, "") & If(mOrder <> "", " ORDER BY " & mOrder, "")
             End If
-            mRows = mConnect.Rows(q, mColumns)
+            mRows = mConnect.ReadRows(q, mColumns, mDateColumns, {})
             mPos = 0
             mEdit = Nothing
             mIsNew = False
@@ -219,6 +225,12 @@ Namespace Mellaria.SAF.DataManagement
         Public Function Delete() As Boolean Implements ISAFObject.Delete
             If EOF Then Return False
             Dim id = CurrentValue("ID")
+            ' The records of the links that delete with this one (CascadeDelete) go first, each
+            ' through its own object; a link to a type with no table here has nothing to delete.
+            For Each f In mFields.OfType(Of SAFField).Where(Function(x) x.IsLink AndAlso (x.LinkAttributes And LinkAttributeEnum.CascadeDelete) <> 0 AndAlso mConnect.TableColumns(x.LinkObject).Count > 0).ToList()
+                Dim linked = LinkedObject(f)
+                Do While Not linked.EOF AndAlso linked.Delete() : Loop
+            Next
             For Each part In Enumerable.Reverse(StorageParts())
                 Using c = mConnect.Command("DELETE FROM " & part.Table & " WHERE " & part.Key & "=$p0", id)
                     c.ExecuteNonQuery()
@@ -311,10 +323,15 @@ Namespace Mellaria.SAF.DataManagement
             Return If(EOF OrElse BOF, Nothing, RowValue(mRows(mPos), Name))
         End Function
 
-        ''' <summary>A stored value as the field's type: dates as Date, whole numbers as Integer where they fit, no value as Nothing.</summary>
+        ''' <summary>
+        ''' A stored value as the field's type: dates as Date, whole numbers as Integer where they
+        ''' fit, no value as Nothing; a date field or column with no value as the OLE zero date.
+        ''' </summary>
         Private Function FromDb(ByVal Name As String, ByVal Value As Object) As Object
-            If Value Is Nothing OrElse IsDBNull(Value) Then Return Nothing
             Dim f = mFields.Find(Name)
+            If Value Is Nothing OrElse IsDBNull(Value) Then
+                Return If(If(f?.IsDate, False) OrElse mDateColumns.Contains(Name, StringComparer.OrdinalIgnoreCase), CObj(Date.FromOADate(0)), Nothing)
+            End If
             If TypeOf Value Is Long Then
                 If f IsNot Nothing AndAlso f.IsBoolean Then Return CLng(Value) <> 0
                 If CLng(Value) >= Integer.MinValue AndAlso CLng(Value) <= Integer.MaxValue Then Return CInt(Value)
