@@ -142,6 +142,7 @@ Err_Handler:
             .CommitTrans()
         End With
 
+        ComputeBalance = True
         Exit Function
 
 Err_Handler:
