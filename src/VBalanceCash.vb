@@ -164,6 +164,7 @@ L0:
 				" GROUP BY IDVRCashDesk, IDGRCurrency", 0)
 		m1.CommitTrans(False)
 		m1 = Nothing
+		ComputeBalance = True
 		Exit Function
 L0:
 		mSAFConnect.Rollback()
