@@ -143,6 +143,8 @@ Partial Public Class VDVoucher
         If mTempTable <> "" Then
             rs = mSAFConnect.Parent.InitObject("SELECT COUNT(*) AS C FROM " & mTempTable & " WHERE IDGRCurrency<>" & NewCurrency)
             If CInt(rs.Field("C")) > 0 Then mCRateOption = "Current"
+            rs.Attributes(ISAFObjectAttributeEnum.SAFRecordSet_DestroyOnDisconnectSet) = True
+            rs = Nothing
         End If
 
         ' In "FromSourceDoc" mode no rate is looked up here; it is read from the documents further
@@ -302,7 +304,7 @@ Partial Public Class VDVoucher
             Else
                 i = Round(mAmountBase / mNewRate, 2)
             End If
-            If mReverseRate Then
+            If mReverseRate And Not mNewRate = 0 Then
                 ParamsValue(sParams, "ConversionRate", "Value") = 1 / mNewRate
             Else
                 ParamsValue(sParams, "ConversionRate", "Value") = mNewRate
