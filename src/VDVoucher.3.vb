@@ -314,11 +314,13 @@ lbContinue:
             If Not Callback Is Nothing Then
                 Callback.MsgBox(1001, mSAFConnect.Parent.Translate(PaymentType, SAFLanguageEnum.enuSAFForms, SAFLanguageEnum.enuSAFCurrent) + " - " + mSAFConnect.Parent.Translate("Err_DocTypeMissing", SAFLanguageEnum.enuSAFForms, SAFLanguageEnum.enuSAFCurrent), SAFMsgBoxStyle.MsgBoxExclamation, "", "", 0)
             End If
+            CreateVDV = True
             GoTo lbExit
         ElseIf DocSeriesID = 0 Then
             If Not Callback Is Nothing Then
                 Callback.MsgBox(1001, mSAFConnect.Parent.Translate(PaymentType, SAFLanguageEnum.enuSAFForms, SAFLanguageEnum.enuSAFCurrent) + " - " + mSAFConnect.Parent.Translate("Err_DocSeriesMissing", SAFLanguageEnum.enuSAFForms, SAFLanguageEnum.enuSAFCurrent), SAFMsgBoxStyle.MsgBoxExclamation, "", "", 0)
             End If
+            CreateVDV = True
             GoTo lbExit
         End If
 
@@ -940,7 +942,8 @@ lbFinally:
         ' ReturnID is always the first selected ID, whatever the outcome.
         ParamsValue(Params, "ReturnID") = ParamsValue(Params, "ID", "1")
         ' CreateVDV is False only on failure paths. Success, the dialog Cancel and the
-        ' "nothing to pay" exit all set it, so they skip this rollback and the error message.
+        ' "nothing to pay", no document type and no series exits all set it, so they skip this
+        ' rollback and the error message.
         If Not CreateVDV Then
             If DocsCreated Then
                 ' Before the procedure runs, TargetID is NULL everywhere and RecPayments is 0,
@@ -970,7 +973,7 @@ lbFinally:
             mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'" + mTempTable + "', N'U') IS NOT NULL DROP TABLE " + mTempTable, SQLExecuteEnum.enuSQLRemote)
         End If
         If Not Callback Is Nothing Then
-            If Not Callback.Notify(1001, enuSAFNotifies.enuSAFCheckTerminate, "", Nothing) Then GoTo lbCancel
+            If Not Callback.Notify(1001, enuSAFNotifies.enuSAFCheckTerminate, "", Nothing) Then ParamsValue(Params, "Cancelled") = True
             Callback.Notify(1001, enuSAFNotifies.enuSAFProgressEnd, "", Nothing)
         End If
     End Function
