@@ -219,6 +219,7 @@ Partial Public Class VDVoucher
                 ReDim dlgCurList(.Count)
                 ReDim mCurIDList(.Count)
                 dlgCurList(n) = "FromSourceDoc"
+                NewCurDefValue = "FromSourceDoc"
                 mCurIDList(n) = 0
                 n = n + 1
             End If
@@ -230,7 +231,7 @@ Partial Public Class VDVoucher
                 ' never applies to regular payments.
                 If mNewCurrency = 0 And n = 0 Then
                     NewCurDefValue = .Field("Code")
-                ElseIf CInt(.Field("ID")) = mNewCurrency Then
+                ElseIf IsPrepayment And CInt(.Field("ID")) = mNewCurrency Then
                     NewCurDefValue = .Field("Code")
                 End If
 
@@ -515,7 +516,7 @@ Partial Public Class VDVoucher
                 ' Without it the voucher is skipped, and the message is added only once.
                 If NoAccess Then
                     If InStr(1, cError, rsSAFServer.Translate("Err_DisableChange", SAFLanguageEnum.SFOLanguage, SAFLanguageEnum.SAFLanguage), CompareMethod.Text) = 0 Then
-                        cError = rsSAFServer.Translate("Err_DisableChange", SAFLanguageEnum.SFOLanguage, SAFLanguageEnum.SAFLanguage)
+                        cError = cError & IIf(cError = "", "", vbCrLf) & rsSAFServer.Translate("Err_DisableChange", SAFLanguageEnum.SFOLanguage, SAFLanguageEnum.SAFLanguage)
                     End If
                     GoTo NextDoc
                 End If
@@ -526,6 +527,7 @@ Partial Public Class VDVoucher
                         cError = ""
                         NoUpdate = True
                     End If
+                    GoTo Exception
                 End If
                 ' IDList collects the rebuilt bookings. Their old rows and committed relations are
                 ' deleted before rows are re-inserted, and the failure cleanup spares them.
@@ -549,7 +551,11 @@ Partial Public Class VDVoucher
 
                 .Field("IDSourceDoc") = rsE.Field("ID")
 
-                .Field("DocDate") = rsE.Field("DocDate")
+                If DocDate < #1/1/1900# Or sOrderDate = "FromSourceDoc" Then
+                    .Field("DocDate") = rsE.Field("DocDate")
+                Else
+                    .Field("DocDate") = DocDate
+                End If
                 .Field("DealDate") = rsE.Field("DealDate")
 
                 .Field("IDEREmployee") = SatFunct.GetEmployeeID(mSAFConnect)
@@ -684,7 +690,7 @@ NextDoc:    rsSDoc = Nothing
             & vbCrLf & vbTab & ", R.IDGRCompany, R.IDGRCompany, R.IDGRProject, R.IDGRProject, R.IDGRDepartment, R.IDGRDepartment, R.IDDRStore, R.IDDRStore, R.IDGRArticle, R.IDWorker, R.IDGARegister1, R.IDGARegister1, R.IDGARegister2, R.IDGARegister2, R.IDGARegister3, R.IDGARegister3, R.IDGARegister4, R.IDGARegister4, R.IDGARegister5, R.IDGARegister5, R.IDGBRegister1, R.IDGBRegister2, R.IDGBRegister3, R.IDGBRegister4, R.IDGBRegister5" _
             & vbCrLf & "FROM GDocRel REL INNER JOIN VDVoucherRow R ON REL.IDPrevDoc=R.IDVDVoucher" _
             & vbCrLf & vbTab & "INNER JOIN GDocument D ON D.ID=R.IDSourceDoc" & strWhere _
-            & vbCrLf & "WHERE REL.SessionID=" & fldSession _
+            & vbCrLf & "WHERE REL.SessionID=" & fldSession & " AND REL.IDNextDoc IS NOT NULL" _
             & vbCrLf & "ORDER BY R.ID", SQLExecuteEnum.SAFExecuteNonQuery)
 
         If Not rsCallBack Is Nothing Then
