@@ -113,7 +113,7 @@ Public Class VDVoucherRow
         ' The comparison runs after mData.Update, so the previous source document is only
         ' reset once the new link has been written. The reset goes to the old ID, not the new
         ' one.
-        If CInt(mData.Field("IDSourceDoc")) <> OldIDSourceDoc Then
+        If ISAFObject_Update AndAlso CInt(mData.Field("IDSourceDoc")) <> OldIDSourceDoc Then
             vDoc = mSAFConnect.Parent.NewObject("GDocument")
             vParams = mSAFConnect.Parent.newISAFParams
             SAFServFunctions.ParamsValue(vParams, "ID", "1") = OldIDSourceDoc
