@@ -61,6 +61,7 @@ Public Class VPFlow
             ' Cancelling at this first progress step returns before any data is touched. Later
             ' cancellations jump to the cleanup instead.
             If Not action.Notify(1001, enuSAFNotifies.SAFNotifySetProgress, "", 10) Then
+                action.Notify(1001, enuSAFNotifies.SAFNotifyRemoveProgress, "", Nothing)
                 Return Nothing
             End If
         End If
