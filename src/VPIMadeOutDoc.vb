@@ -141,8 +141,8 @@ Public Class VPIMadeOutDoc
             vCommand = Nothing
         End If
 
-        ' A zero OLE date, day 0, counts as no date and falls back to today.
-        If vDocDateValue = #12/30/1899# Then vDocDateValue = Today
+        ' A zero OLE date, day 0, or an unset date counts as no date and falls back to today.
+        If vDocDateValue = #12/30/1899# Or vDocDateValue = Date.MinValue Then vDocDateValue = Today
 
         vFillBRAccount = mSAFConnect.GetUserOption(vIDUser, "SDInvoice", "FillBRAccount", 0, False)
 
@@ -159,11 +159,11 @@ Public Class VPIMadeOutDoc
 
         If IsNumeric(ParamsValue(pParams, "IDBRAccount")) AndAlso CInt(ParamsValue(pParams, "IDBRAccount")) > 0 Then vIDBRAccount = ParamsValue(pParams, "IDBRAccount") Else vIDBRAccount = mSAFConnect.GetUserOption(vIDUser, "PSDInvoice", "BRAccount", 0, False)
 
-        If IsDate(ParamsValue(pParams, "DocDate")) Then vDocDateValue = ParamsValue(pParams, "ODocDate")
+        If IsDate(ParamsValue(pParams, "DocDate")) Then vDocDateValue = ParamsValue(pParams, "DocDate")
 
         If IsDate(ParamsValue(pParams, "PromptDate")) Then vPromptDate = ParamsValue(pParams, "PromptDate")
 
-        If Len(CStr(ParamsValue(pParams, "CountPDate"))) > 0 Then vPromptDateValue = ParamsValue(pParams, "pCountPDate")
+        If Len(CStr(ParamsValue(pParams, "CountPDate"))) > 0 Then vPromptDateValue = ParamsValue(pParams, "CountPDate")
 
         vCommand = vSite.InitObject("SELECT ID, Code FROM BRAccount ORDER BY Code", "", "", "", 1)
         vRowCount = 0
@@ -297,12 +297,12 @@ Public Class VPIMadeOutDoc
 
         vExplanation = Trim$(mSAFConnect.GetUserOption(mSAFConnect.UserID, "PSDInvoice", "Explanation", "", False))
 
-        ' One row per partner and per IDVPI, because T.IDVPI is in the GROUP BY. PromptTime is
+        ' One row per partner; IDVPI is the lowest run among its rows. PromptTime is
         ' the longest term row of the partner's own payment term. InvoiceCount counts penalty
         ' rows already on that partner's documents with the same document date. IDWorker is
         ' kept only when all source invoices share one worker. Example: workers 5 and 5 give
         ' 5; 5 and NULL give min 0 and max 5, so NULL; all NULL give min(NULL), so NULL.
-        vPartners = vSite.InitObject("select T.IDPartner, C.Name, C.LocationAddr, T.IDVPI, C.IDGRTermPayment, C.IDDebtAccount, C.ReferenceNoS" & vbCrLf _
+        vPartners = vSite.InitObject("select T.IDPartner, C.Name, C.LocationAddr, min(T.IDVPI) as IDVPI, C.IDGRTermPayment, C.IDDebtAccount, C.ReferenceNoS" & vbCrLf _
                             & vbTab & ", (select max(X.PromptTime) from GRTermPaymentRow X with (nolock) where C.IDGRTermPayment=X.IDGRTermPayment) as PromptTime" & vbCrLf _
                             & vbTab & ", (select count(Z.ID)" & vbCrLf _
                             & "       from GDocument X with (nolock) inner join SDInvoiceRow Y with (nolock) on X.ID=Y.IDDoc" & vbCrLf _
@@ -311,7 +311,7 @@ Public Class VPIMadeOutDoc
                             & vbTab & ", case when min(isnull(D.IDWorker,0))=max(isnull(D.IDWorker,0)) then min(D.IDWorker) else null end as IDWorker" & vbCrLf _
                             & "from " & vClientInfo & " T inner join GRCompany C with (nolock) on C.ID=T.IDPartner" & vbCrLf _
                             & "   inner join GDocument D with (nolock) on D.ID=T.IDSDInvoice" & vbCrLf _
-                            & "group by T.IDPartner, C.ID, C.Name, C.LocationAddr, T.IDVPI, C.IDGRTermPayment, C.IDDebtAccount, C.ReferenceNoS", "", "", "", 9)
+                            & "group by T.IDPartner, C.ID, C.Name, C.LocationAddr, C.IDGRTermPayment, C.IDDebtAccount, C.ReferenceNoS", "", "", "", 9)
         ' No partner rows means nothing is selected, everything selected is locked, or no
         ' source document matched. The run ends with the generic creation error.
         If vPartners.EOF Then GoTo CreateError
@@ -321,9 +321,7 @@ Public Class VPIMadeOutDoc
         vRowCount = 1
         While Not vPartners.EOF
             ' The partner already has penalty rows on a document with this date, so no second
-            ' invoice is made. The partner is skipped and vRowCount is not advanced. This also
-            ' catches a later row of the same partner coming from another IDVPI once the first
-            ' invoice's rows exist.
+            ' invoice is made. The partner is skipped and vRowCount is not advanced.
             If CInt(vPartners.Field("InvoiceCount")) > 0 Then
                 vErrorText = vSite.Translate("Mes_ShipmentError", SAFLanguageEnum.SAFLanguageCF02, SAFLanguageEnum.SAFLanguageCF01)
                 GoTo NextPartner
