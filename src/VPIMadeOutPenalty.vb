@@ -52,9 +52,9 @@ Public Class VPIMadeOutPenalty
                 rs = Nothing
                 mSAFConnect.ExecuteSQL( _
                          "IF OBJECT_ID (N'VPIMadeOutPenalty', N'U') IS NOT NULL DROP TABLE VPIMadeOutPenalty", 5)
-                ' From here on, any error jumps to L0. That skips the engine call below, and the
-                ' function returns Nothing with no error raised.
-                On Error GoTo L0
+                ' From here on, error handling is reset, so an error in the engine call below is
+                ' raised to the caller.
+                On Error GoTo 0
 
             End If
         End If
