@@ -24,7 +24,7 @@ Imports Mellaria.SAF.ServFunctions
       ElseIf CDate(mData.Field("PromptBegDate")) > CDate(mData.Field("PromptEndDate")) And CDate(mData.Field("PromptEndDate")) > #1/1/1900# Then
         mErrorDescription = mSAFConnect.Parent.Translate("PromptDate", SAFLanguageEnum.SAFLanguage_BG, SAFLanguageEnum.SAFLanguage_EN) & " - " & mSAFConnect.Parent.Translate("Err_IncorrectPeriod", SAFLanguageEnum.SAFLanguage_BG, SAFLanguageEnum.SAFLanguage_EN)
         Return False
-      ElseIf CInt(mData.Field("DaysFrom")) > CInt(mData.Field("DaysTo")) And CInt(mData.Field("DaysTo")) > 1 Then
+      ElseIf CInt(mData.Field("DaysFrom")) > CInt(mData.Field("DaysTo")) And CInt(mData.Field("DaysTo")) > 0 Then
         mErrorDescription = mSAFConnect.Parent.Translate("DaysFrom", SAFLanguageEnum.SAFLanguage_BG, SAFLanguageEnum.SAFLanguage_EN) & " - " & mSAFConnect.Parent.Translate("Err_IncorrectPeriod", SAFLanguageEnum.SAFLanguage_BG, SAFLanguageEnum.SAFLanguage_EN)
         Return False
       Else
@@ -86,7 +86,6 @@ Imports Mellaria.SAF.ServFunctions
 15:   Else
 16:     AmountDocFld = "AmountBase"
 17:   End If
-18:   mSAFConnect.ExecuteSQL("delete from VPIKMDInf where IDVPInvoicesMadeOut=" & i, 5)
 19:   If Not aCallBack Is Nothing Then
 20:     aCallBack.Notify(1001, enuSAFNotifies.SAFNotifyUpdateWait, "", Nothing)
 21:   End If
@@ -127,6 +126,7 @@ Imports Mellaria.SAF.ServFunctions
 52:     aMsg = mSafServer.Translate("Err_KMDInfConditions", SAFLanguageEnum.SAFLanguage_BG, SAFLanguageEnum.SAFLanguage_EN) & aDocData
 53:     GoTo Handle_Err
 54:   End If
+18:   mSAFConnect.ExecuteSQL("delete from VPIKMDInf where IDVPInvoicesMadeOut=" & i, 5)
 
 55:   If Not aCallBack Is Nothing Then
 56:     aCallBack.Notify(1001, enuSAFNotifies.SAFNotifyUpdateWait, "", Nothing)
