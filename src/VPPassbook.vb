@@ -109,7 +109,7 @@ On Error GoTo ERR_MakeReport
             ' gives the same value, so an unset DateFixed option leaves no cut-off and vouchers
             ' are summed from the start.
             If CDate(.Field("DocBegDate")) = #12/30/1899# Then
-                dEndDate = Date.FromOADate(CDbl(mSAFConnect.GetOption(, "DateFixed", "Bank", 0)))
+                dEndDate = Date.FromOADate(CDbl(mSAFConnect.GetOption(, "DateFixed", DocType, 0)))
                 If dEndDate <> #12/30/1899# Then
                     ' strWhereTest takes balance rows up to the cut-off and strWhereVDDoc takes
                     ' vouchers strictly after it, so no day is counted twice.
@@ -119,7 +119,7 @@ On Error GoTo ERR_MakeReport
             Else
                 ' With a begin date, the cut-off is the latest balance date before that day.
                 ' Vouchers from the day after it onward are then added on top.
-                itstmp = mSAFConnect.Parent.InitObject("SELECT MAX(DocDate) AS DDate FROM " & tmpDoc & " WHERE DocDate<" & SQLDate(.Field("DocBegDate")), , , , SAFRecordSetType.SAFDBStaticForwardRecordSet)
+                itstmp = mSAFConnect.Parent.InitObject("SELECT MAX(DocDate) AS DDate FROM " & tmpDoc & " WHERE " & If(tmpDoc = "VBalanceBank", "IDGRBankAccount=" & .Field("IDGRBankAccount"), "IDVRCashDesk=" & .Field("IDVRCashDesk")) & " AND DocDate<" & SQLDate(.Field("DocBegDate")), , , , SAFRecordSetType.SAFDBStaticForwardRecordSet)
                 If Not itstmp.EOF Then
                     strWhereTest = " AND DocDate<=" & SQLDate(itstmp.Field("DDate"))
                     strWhereVDDoc = " AND A.DocDate>" & SQLDate(itstmp.Field("DDate"))
@@ -240,7 +240,7 @@ On Error GoTo ERR_MakeReport
             ' Removes rows with zero opening and closing balances and no vouchers, which are
             ' mostly the filler rows.
             Call mSAFConnect.ExecuteSQL("delete from vppassbookrow" & vbNewLine &
-                            "where isnull(ibalance,0)=0 and isnull(fbalance,0)=0 and not exists(select * from vppassbookamount where idvppassbookrow=vppassbookrow.id)")
+                            "where idvppassbook=" & .Field("ID") & " and isnull(ibalance,0)=0 and isnull(fbalance,0)=0 and not exists(select * from vppassbookamount where idvppassbookrow=vppassbookrow.id)")
             If Not CallBack Is Nothing Then
                 If Not CallBack.Notify(MESSAGE_MAKEREPORT, enuSAFNotifies.SAFNotifyNextStep) Then GoTo CancelReport
             End If
