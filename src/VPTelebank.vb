@@ -62,7 +62,7 @@ Public Class VPTelebank
 3:              btCallback = SAFServFunctions.ParamsValue(pParams, "CallBack")
 4:          End If
 5:          If Not (btCallback Is Nothing) Then
-6:              If Not btCallback.Notify(1001, enuSAFNotifies.enuBeforeLoop, "", 5) Then GoTo ErrHandler
+6:              If Not btCallback.Notify(1001, enuSAFNotifies.enuBeforeLoop, "", 5) Then GoTo CancelReport
 7:              If Not btCallback.Notify(1001, enuSAFNotifies.enuProgress, "", Nothing) Then GoTo CancelReport
 8:          End If
 
