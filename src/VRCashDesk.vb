@@ -263,7 +263,7 @@ Public Class VRCashDesk
 
         ' An empty DXCode gets a generated one. A non-empty DXCode is overwritten with Code only
         ' when the user option is on.
-        If CStr(mData.Field("DXCode")) = "" Then
+        If IsDBNull(mData.Field("DXCode")) OrElse CStr(mData.Field("DXCode")) = "" Then
             mData.Field("DXCode") = GetDXCode(mData, "")
         Else
             If mSAFConnect.GetUserOption(0, "GDocument", "UpdateRegisterXML", 0, False) Then
