@@ -39,6 +39,32 @@ Public Class VoucherCommandTests
     End Sub
 
     <Fact>
+    Public Sub CreateBookingOrderTakesTheEnteredDateAndLeavesCertifiedDocumentsAlone()
+        Using db As New TestDb
+            Registers(db)
+            db.Sql("INSERT INTO GDocument (ID, DocName, DocDate, IDPartner, IDGRCurrency, ExchangeRate, TotalAmount, TotalAmountBase) VALUES (501, 'SDInvoice', '2026-03-01', 200, 1, 1, 1000, 1000)")
+            db.Sql("INSERT INTO L_SDInvoice (IDRef) VALUES (501)")
+            Dim voucher = IncomingBank(db, 600), certified = IncomingBank(db, 300)
+            Dim row = CInt(db.NewRecord("VDVoucherRow", "IDVDVoucher", voucher, "IDSourceDoc", 501, "IsOutgo", False, "Amount", 600, "DocAmount", 600, "AmountBase", 600, "IDGRCurrency", 1, "IDGRCompany", 200))
+            db.NewRecord("VDVoucherRow", "IDVDVoucher", certified, "IDSourceDoc", 501, "IsOutgo", False, "Amount", 300, "DocAmount", 300, "AmountBase", 300, "IDGRCurrency", 1, "IDGRCompany", 200)
+            db.Sql("UPDATE GDocument SET IsCertified=1 WHERE ID=" & certified)
+            ' The certified voucher is skipped; the other order is dated as entered, in the voucher's own currency and rate.
+            db.Callback.Answers("DocDate") = "Current"
+            db.Callback.Answers("DocDateValue") = #2026-03-20#
+            db.Exec("VDVoucher", "CreateBookingOrder", "ID/1", voucher, "ID/2", certified, "SourceDoc", "VDBank")
+            Assert.Equal("1|2026-03-20|1|1", CStr(db.Value("SELECT COUNT(*) || '|' || substr(MAX(DocDate), 1, 10) || '|' || MAX(IDGRCurrency) || '|' || CAST(MAX(ExchangeRate) AS INTEGER) FROM BDBookingO")))
+            Assert.Equal(0L, CLng(db.Value("SELECT COUNT(*) FROM BDBookingORow WHERE IDBDBookingO IS NULL")))
+            ' A certified order of a single voucher is not rebuilt, and only that is said.
+            db.Sql("UPDATE GDocument SET IsCertified=1 WHERE DocName='BDBookingO'")
+            db.Save(db.Server.InitObject("VDVoucherRow", "", "ID=" & row), "Amount", 250, "DocAmount", 250, "AmountBase", 250)
+            db.Callback.Messages.Clear()
+            db.Exec("VDVoucher", "CreateBookingOrder", "ID/1", voucher, "SourceDoc", "VDBank")
+            Assert.Equal(600.0, CDbl(db.Value("SELECT SUM(Amount) FROM BDBookingORow")))
+            Assert.Equal({"Mes_NoRecreate_IsCertified"}, db.Callback.Messages)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ConvertSettlementMakesTheOppositeVoucherInTheChosenCurrency()
         Using db As New TestDb
             Registers(db)
