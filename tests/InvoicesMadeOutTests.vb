@@ -48,6 +48,13 @@ Public Class InvoicesMadeOutTests
     End Sub
 
     <Fact>
+    Public Sub SavingRefusesADaysToOfOneBelowDaysFrom()
+        Using db As New TestDb
+            Assert.Equal("DaysFrom - Err_IncorrectPeriod", CStr(db.NewRecord("VPInvoicesMadeOut", "DaysFrom", 5, "DaysTo", 1)))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub CalculateKMDInfKeepsThePartnersOverTheLimitOrListsTheUnmetConditions()
         Using db As New TestDb
             db.Sql("INSERT INTO SAF_OPTION (IDUser, Section, Name, Value) VALUES (0, 'Export', 'KMDInfLimit', 500)")
