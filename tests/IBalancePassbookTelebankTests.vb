@@ -96,6 +96,17 @@ Public Class IBalancePassbookTelebankTests
     End Sub
 
     <Fact>
+    Public Sub CashPassbookWithoutDatesTakesNoCutOffFromTheBanksFixedDate()
+        Using db As New TestDb
+            db.Sql("INSERT INTO GDocument (ID, DocName, DocDate, DocState, IDGRCurrency, TotalAmount, TotalAmountBase) VALUES (101,'VDCash','2026-01-05','',1,100,100), (102,'VDCash','2026-01-12','',1,30,30)")
+            db.Sql("INSERT INTO L_VDVOUCHER (IDREF, IsOutgo, IDVRCashDesk) VALUES (101,0,30),(102,1,30)")
+            db.Sql("INSERT INTO SAF_OPTION (IDUser, Section, Name, Value) VALUES (0, 'DateFixed', 'Bank', " & CStr(#2026-01-05#.ToOADate()) & ")")
+            db.Exec("VPPassbook", "MakeReport", "ID/1", db.NewRecord("VPPassbook", "IDVRCashDesk", 30))
+            Assert.Equal("2026-01-05 100|2026-01-12 70", CStr(db.Value("SELECT group_concat(DocDate || ' ' || CAST(FBalance AS INTEGER), '|') FROM (SELECT * FROM VPPassbookRow ORDER BY DocDate)")))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TelebankMakeReportListsTheUnlinkedTransactionsWithinTheFilters()
         Using db As New TestDb
             db.Sql("INSERT INTO SAFBTransaction (ID, BookingDate, IDGDocument, IDGRBankAccount, IDGRCurrency) VALUES (1,'2026-02-01',NULL,10,1), (2,'2026-02-05',500,10,1), " &
