@@ -107,6 +107,21 @@ Public Class IBalancePassbookTelebankTests
     End Sub
 
     <Fact>
+    Public Sub PassbookCutOffIsTheLatestSnapshotOfItsOwnAccount()
+        Using db As New TestDb
+            ' 103 is half done when the snapshots are stored, so account 10 has none on 01-09.
+            db.Sql("INSERT INTO GDocument (ID, DocName, DocDate, DocState, IDGRCurrency, IDOwnerBAcc, TotalAmount, TotalAmountBase) VALUES " &
+                   "(101,'VDBank','2026-01-05','',1,10,100,100), (102,'VDBank','2026-01-08','',1,11,20,20), (103,'VDBank','2026-01-08','H',1,10,50,50)")
+            db.Sql("INSERT INTO L_VDVOUCHER (IDREF, IsOutgo) VALUES (101,0),(102,0),(103,0)")
+            db.Exec("VBalanceBank", "ComputeBalance", "Date", #2026-01-07#)
+            db.Exec("VBalanceBank", "ComputeBalance", "Date", #2026-01-10#)
+            db.Sql("UPDATE GDocument SET DocState='' WHERE ID=103")
+            db.Exec("VPPassbook", "MakeReport", "ID/1", db.NewRecord("VPPassbook", "IDGRBankAccount", 10, "DocBegDate", #2026-01-12#, "DocEndDate", #2026-01-31#))
+            Assert.Equal("2026-01-12 150", CStr(db.Value("SELECT group_concat(DocDate || ' ' || CAST(IBalance AS INTEGER), '|') FROM VPPassbookRow")))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TelebankMakeReportListsTheUnlinkedTransactionsWithinTheFilters()
         Using db As New TestDb
             db.Sql("INSERT INTO SAFBTransaction (ID, BookingDate, IDGDocument, IDGRBankAccount, IDGRCurrency) VALUES (1,'2026-02-01',NULL,10,1), (2,'2026-02-05',500,10,1), " &
