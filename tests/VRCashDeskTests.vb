@@ -3,7 +3,7 @@ Public Class VRCashDeskTests
     <Fact>
     Public Sub SavingFillsDXCodeAndFlagsAndRefusesARepeatedCode()
         Using db As New TestDb
-            Dim id = db.NewRecord("VRCashDesk", "Code", "K1", "Name", "Main", "SYS_FLAGS", 260)
+            Dim id = db.NewRecord("VRCashDesk", "Code", "K1", "Name", "Main", "SYS_FLAGS", 260, "DXCode", DBNull.Value)
             Assert.IsType(Of Integer)(id)
             Assert.NotEqual("", CStr(db.Value("SELECT DXCode FROM VRCashDesk WHERE ID=" & id)))
             Assert.Equal(4L, CLng(db.Value("SELECT SYS_FLAGS FROM VRCashDesk WHERE ID=" & id)))
