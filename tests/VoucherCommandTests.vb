@@ -111,4 +111,14 @@ Public Class VoucherCommandTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub CreateVoucherWithoutADocumentTypeShowsOnlyThatMessage()
+        Using db As New TestDb
+            Registers(db)
+            db.Sql("INSERT INTO GDocument (ID, DocName, DocDate, IDPartner, IDGRCurrency, ExchangeRate, TotalAmount, TotalAmountBase) VALUES (501, 'SDInvoice', '2026-03-01', 200, 1, 1, 1000, 1000)")
+            db.Exec("VDVoucher", "CreateVoucher", "VTypeName", "VDBankIn", "ID/1", 501)
+            Assert.Equal({"VDBankIn - Err_DocTypeMissing"}, db.Callback.Messages)
+        End Using
+    End Sub
+
 End Class
