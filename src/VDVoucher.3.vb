@@ -196,6 +196,7 @@ Partial Public Class VDVoucher
                                     Callback.MsgBox(1001, mSAFConnect.Parent.Translate("Err_MultipleDocsNotSupported", SAFLanguageEnum.enuSAFForms, SAFLanguageEnum.enuSAFCurrent), SAFMsgBoxStyle.MsgBoxInformation, "", "", 0)
                                 End If
 
+                                CreateVDV = True
                                 GoTo lbExit
 
                             Else
@@ -216,6 +217,7 @@ Partial Public Class VDVoucher
                     If Not Callback Is Nothing Then
                         Callback.MsgBox(1001, mSAFConnect.Parent.Translate("Err_MultipleDocsNotSupported", SAFLanguageEnum.enuSAFForms, SAFLanguageEnum.enuSAFCurrent), SAFMsgBoxStyle.MsgBoxInformation, "", "", 0)
                     End If
+                    CreateVDV = True
                     GoTo lbExit
                 Else
                     GoTo lbExit
@@ -228,6 +230,7 @@ Partial Public Class VDVoucher
                     If Not Callback Is Nothing Then
                         Callback.MsgBox(1001, mSAFConnect.Parent.Translate("Err_PaidAmountsMissing", SAFLanguageEnum.enuSAFForms, SAFLanguageEnum.enuSAFCurrent), SAFMsgBoxStyle.MsgBoxExclamation, "", "", 0)
                     End If
+                    CreateVDV = True
                     GoTo lbExit
                 Else
                     ' With a single selected document and a nonzero Amount, that amount is
@@ -368,6 +371,7 @@ lbContinue:
             If Not Callback Is Nothing Then
                 Callback.MsgBox(1001, ErrTxt, SAFMsgBoxStyle.MsgBoxExclamation, "", "", 0)
             End If
+            CreateVDV = True
             GoTo lbExit
         Else
             ' When the first account is not a default, an account in the invoices' currency is
@@ -760,6 +764,7 @@ lbContinue:
             If Not Callback Is Nothing Then
                 Callback.MsgBox(1001, ErrTxt, SAFMsgBoxStyle.MsgBoxExclamation, "", "", 0)
             End If
+            CreateVDV = True
             GoTo lbExit
         End If
 
@@ -941,9 +946,8 @@ lbFinally:
         On Error Resume Next
         ' ReturnID is always the first selected ID, whatever the outcome.
         ParamsValue(Params, "ReturnID") = ParamsValue(Params, "ID", "1")
-        ' CreateVDV is False only on failure paths. Success, the dialog Cancel and the
-        ' "nothing to pay", no document type and no series exits all set it, so they skip this
-        ' rollback and the error message.
+        ' CreateVDV is False only on failure paths. Success, the dialog Cancel and the exits that
+        ' show their own message all set it, so they skip this rollback and the error message.
         If Not CreateVDV Then
             If DocsCreated Then
                 ' Before the procedure runs, TargetID is NULL everywhere and RecPayments is 0,
