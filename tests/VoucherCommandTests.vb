@@ -121,4 +121,33 @@ Public Class VoucherCommandTests
         End Using
     End Sub
 
+    ''' <summary>A user who answers every "go on?" with no, for the first 20 notices, so that an endless run ends.</summary>
+    Private Class CancellingUser
+        Inherits TestCallback
+        Implements ISAFCallback
+
+        Public ReadOnly Notices As New List(Of enuSAFNotifies)
+
+        Public Function Answer(ByVal callerID As Integer, ByVal eNotify As enuSAFNotifies, Optional ByVal sMessage As String = "", Optional ByVal vParam As Object = Nothing) As Boolean Implements ISAFCallback.Notify
+            Notices.Add(eNotify)
+            Return eNotify <> enuSAFNotifies.enuSAFCheckTerminate OrElse Notices.Count > 20
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub CreateVoucherCancelledByTheUserEndsAtOnce()
+        Using db As New TestDb
+            Registers(db)
+            db.Sql("INSERT INTO GDocument (ID, DocName, DocDate, IDPartner, IDGRCurrency, ExchangeRate, TotalAmount, TotalAmountBase) VALUES (501, 'SDInvoice', '2026-03-01', 200, 1, 1, 1000, 1000)")
+            Dim user As New CancellingUser
+            Dim p = db.Server.newISAFParams()
+            ParamsValue(p, "VTypeName") = "VDBankIn"
+            ParamsValue(p, "ID", "1") = 501
+            ParamsValue(p, "CallBack") = user
+            db.Server.NewObject("VDVoucher").Execute("CreateVoucher", p)
+            Assert.True(CBool(ParamsValue(p, "Cancelled")))
+            Assert.Equal({enuSAFNotifies.enuSAFProgress, enuSAFNotifies.enuSAFCheckTerminate, enuSAFNotifies.enuSAFCheckTerminate, enuSAFNotifies.enuSAFProgressEnd}, user.Notices)
+        End Using
+    End Sub
+
 End Class
