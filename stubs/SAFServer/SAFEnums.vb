@@ -546,7 +546,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         JoinSQL = 21
         [Query] = 21
 
-        ' table name: storage table of the fields (VDVoucher.9: "L_VDVOUCHER"); value is a free pick -- String
+        ' table name: storage table of the fields (VDVoucher.InitFields.vb: "L_VDVOUCHER"); value is a free pick -- String
         [Table] = 61
 
         ' linked-write flag: set True on mData before a dotted name "A.B" is written into the object linked through field A (all Field setters); the Or-combined members (SAFAAuto/SAFAObserve, SAFCascadeUpdate/SAFCascadeDelete/SAFAuxiliary) are all 7, so their Or is 7 -- Boolean
@@ -658,7 +658,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
 
     ''' <summary>
     ''' Link flags of an object field (ISAFField.LinkAttributes), combined with Or/+. Decomposed from
-    ''' the literals in VDBalanceDoc against the same links in VDBank, VDCash and VDVoucher.9:
+    ''' the literals in VDBalanceDoc against the same links in VDBank, VDCash and VDVoucher.InitFields.vb:
     ''' 16384 = lookup, 8192 = one-to-many, 4096 = one-to-one, 1 = cascade delete, 2 = cascade save.
     ''' </summary>
     <System.Flags>
@@ -794,7 +794,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         ' In (its own) transaction / committed: single-row UPDATE of L_VDVoucher. CType(1, SQLExecuteEnum).
         CPYSQLEXECUTE_SINGLEROW = 1
         SQLCommit = 1
-        ' Errors suppressed: a failing statement gives False instead of raising (RunQuery's column test, VDVoucher.5.vb:17).
+        ' Errors suppressed: a failing statement gives False instead of raising (RunQuery's column test, VDVoucher.UpdateTableStruc.vb).
         SQLSuppressErrors = 2
         SQLQueryAndIgnoreErrors = 2
         ' Non-query, no record set, outside the open transaction: temp-table CREATE/DROP/INSERT and clearing UPDATEs. CType(4, SQLExecuteEnum).
@@ -1027,10 +1027,10 @@ End Namespace
 '     VDVoucher.Delete passes SQLSuppressErrors; enuSQLRemoteNoLog, SAFExecuteSQL and saftDefault
 '     stand where VDBalanceDoc passes 0 for clean-up deletes of created documents. SAF_sqeNoCheck: guess.
 '   suppress errors: 2 (SQLSuppressErrors, SQLQueryAndIgnoreErrors), a flag of its own, so that a
-'     failing statement gives False (RunQuery tests a column this way, VDVoucher.5.vb:17).
+'     failing statement gives False (RunQuery tests a column this way, VDVoucher.UpdateTableStruc.vb).
 '   non-query (no record set returned): 4 (NoRecords, SQLNonquery, SAFExecuteNonQuery, efOnlyExecute).
 '   no transaction: 4 (guess). SQLExecuteNoTransaction (VPPassbook temp table) and enuSQLRemote
-'     (VDVoucher.3 temp table) match VDBalanceDoc's CType(4) CREATE/DROP of its temp table.
+'     (VDVoucher.CreateVoucher.vb temp table) match VDBalanceDoc's CType(4) CREATE/DROP of its temp table.
 '   in transaction/commit: 1 (CPYSQLEXECUTE_SINGLEROW; SQLCommit guess). 5 = 4 + 1 = non-query
 '     in transaction (NoRecordsInTrans, CPYSQLEXECUTE_VISIBLEROWS).
 '   return rows: no value in src clearly asks for rows (ExecuteSQL results are never read).

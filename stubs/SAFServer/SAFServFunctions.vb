@@ -11,7 +11,7 @@ Namespace Mellaria.SAF.ServFunctions
         ''' The node that the keys lead to from Params ("" stays on the node); made on the way when
         ''' Create is set. "Value" after the first key also stays on the node: it is an entry's own
         ''' value, as a dialog's callback reads and sets a field (ParamsValue(p, "GRCurrency",
-        ''' "Value"), VDVoucher.2.vb) that the dialog's caller reads as ParamsValue(p, "GRCurrency").
+        ''' "Value"), VDVoucher.Notify.vb) that the dialog's caller reads as ParamsValue(p, "GRCurrency").
         ''' </summary>
         Private Function Node(ByVal Params As ISAFParams, ByVal Keys() As Object, ByVal Create As Boolean) As ISAFParams
             For i = 0 To Keys.Length - 1

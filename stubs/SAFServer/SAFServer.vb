@@ -214,7 +214,7 @@ Namespace Mellaria.SAF.DataManagement
                     Dim type = If(CStr(ParamsValue(params, "SAFType")), "")
                     ' UnLock without SAFType frees the IDs whatever their type, and without IDs every
                     ' lock of the user (IDSAFUser, else this user): the callers' cleanup passes only
-                    ' the user (VDVoucher.6.vb:783, VPIMadeOutDoc.vb:511).
+                    ' the user (VDVoucher.CreateBookingOrder.vb, VPIMadeOutDoc.vb).
                     If name = "UnLock" AndAlso ParamsObject(params, "ID").Count = 0 Then
                         Using c = Command("DELETE FROM SAF_LOCK WHERE ($p0='' OR SAFType=$p0) AND IDUser=$p1", type, If(ParamsValue(params, "IDSAFUser"), UserID))
                             c.ExecuteNonQuery()

@@ -107,8 +107,8 @@ Namespace Mellaria.SAF.DataManagement
         End Function
 
         ''' <summary>
-        ''' Makes the payment vouchers of VDVoucher.CreateVoucher (VDVoucher.3.vb:786-818) from its
-        ''' temporary table (DocID, TAmount, TAmountBase, IDGRCurrency, ...; VDVoucher.3.vb:131):
+        ''' Makes the payment vouchers of VDVoucher.CreateVoucher (VDVoucher.CreateVoucher.vb) from its
+        ''' temporary table (DocID, TAmount, TAmountBase, IDGRCurrency, ...; VDVoucher.CreateVoucher.vb):
         ''' 1 payment type (VDBankIn/Out, VDCashIn/Out), 2 not used (NULL), 3 the temporary table,
         ''' 4 document date, 5 "PromptDate" when the invoices' prompt dates give the date, 6 the
         ''' SourceDocNo, 7 the voucher amount, 8 the amount before the dialog, 9 the base amount,
@@ -121,7 +121,7 @@ Namespace Mellaria.SAF.DataManagement
         ''' temporary table names each row's voucher. An amount below the invoices' is shared out
         ''' in proportion; one above them goes to a row without a source document. With the option
         ''' StoredProcs/VDVoucher_CreatePayments 0 the vouchers carry the caller's marker date
-        ''' (the table's number as a date) in DocDate, the real one in DealDate (VDVoucher.3.vb:898).
+        ''' (the table's number as a date) in DocDate, the real one in DealDate (VDVoucher.CreateVoucher.vb).
         ''' </summary>
         Private Function VDVoucher_CreatePayments(ByVal Connect As SAFConnect, ByVal Params As ISAFParams) As Object
             Dim errorText = ""

@@ -28,7 +28,7 @@ CREATE TABLE GDocRel (
 );
 
 -- Registers' RECORD_STATE ('A' archived) is never NULL, as a register object's new text field
--- is "": the lookups filter with RECORD_STATE<>'A' (VDVoucher.3.vb:334, VDVoucher.7.vb:22).
+-- is "": the lookups filter with RECORD_STATE<>'A' (VDVoucher.CreateVoucher.vb, VDVoucher.ConvertSettlement.vb).
 -- ===================================================================== GRCurrency (table)
 CREATE TABLE GRCurrency (
   ID INTEGER PRIMARY KEY,
