@@ -42,15 +42,15 @@ Public Class VPPassbook
     Function MakeReport(ByRef Params As ISAFParams)
         Dim CallBack As ISAFCallback
         Dim rs As ISAFObject
-        Dim itstmp As ISAFObject
+        Dim rsLastBalance As ISAFObject
         Dim res As Boolean
         Dim strWhereVoucher, strWhereTest As String
         Dim sSQL As String
         Dim strWhereVDDoc As String
         Dim dEndDate As Date
         Dim DocType As String
-        Dim tmpDoc As String
-        Dim tmpDDoc As String
+        Dim balanceTable As String
+        Dim strWhereDocDate As String
 
 On Error GoTo ERR_MakeReport
         MakeReport = Nothing
@@ -74,7 +74,7 @@ On Error GoTo ERR_MakeReport
         strWhereVoucher = ""
         strWhereVDDoc = ""
         DocType = ""
-        tmpDDoc = ""
+        strWhereDocDate = ""
         Dim tempTable As String
 
         With rs
@@ -93,11 +93,11 @@ On Error GoTo ERR_MakeReport
                 GoTo ERR_MakeReport
             ElseIf CInt(.Field("IDVRCashDesk")) = 0 Then
                 DocType = "Bank"
-                tmpDoc = "VBalanceBank"
+                balanceTable = "VBalanceBank"
                 strWhereVoucher = "A.DocName=N'VDBank' AND A.IDOwnerBAcc=" & .Field("IDGRBankAccount")
             ElseIf CInt(.Field("IDGRBankAccount")) = 0 Then
                 DocType = "Cash"
-                tmpDoc = "VBalanceCash"
+                balanceTable = "VBalanceCash"
                 strWhereVoucher = "A.DocName=N'VDCash' AND A.IDVRCashDesk=" & .Field("IDVRCashDesk")
             Else
                 GoTo ERR_MakeReport
@@ -119,24 +119,24 @@ On Error GoTo ERR_MakeReport
             Else
                 ' With a begin date, the cut-off is the latest balance date before that day.
                 ' Vouchers from the day after it onward are then added on top.
-                itstmp = mSAFConnect.Parent.InitObject("SELECT MAX(DocDate) AS DDate FROM " & tmpDoc & " WHERE " & If(tmpDoc = "VBalanceBank", "IDGRBankAccount=" & .Field("IDGRBankAccount"), "IDVRCashDesk=" & .Field("IDVRCashDesk")) & " AND DocDate<" & SQLDate(.Field("DocBegDate")), , , , SAFRecordSetType.SAFDBStaticForwardRecordSet)
-                If Not itstmp.EOF Then
-                    strWhereTest = " AND DocDate<=" & SQLDate(itstmp.Field("DDate"))
-                    strWhereVDDoc = " AND A.DocDate>" & SQLDate(itstmp.Field("DDate"))
+                rsLastBalance = mSAFConnect.Parent.InitObject("SELECT MAX(DocDate) AS DDate FROM " & balanceTable & " WHERE " & If(balanceTable = "VBalanceBank", "IDGRBankAccount=" & .Field("IDGRBankAccount"), "IDVRCashDesk=" & .Field("IDVRCashDesk")) & " AND DocDate<" & SQLDate(.Field("DocBegDate")), , , , SAFRecordSetType.SAFDBStaticForwardRecordSet)
+                If Not rsLastBalance.EOF Then
+                    strWhereTest = " AND DocDate<=" & SQLDate(rsLastBalance.Field("DDate"))
+                    strWhereVDDoc = " AND A.DocDate>" & SQLDate(rsLastBalance.Field("DDate"))
                 End If
             End If
 
-            ' With no dates at all, rows are not limited by date (tmpDDoc stays empty).
+            ' With no dates at all, rows are not limited by date (strWhereDocDate stays empty).
             If CDate(.Field("DocBegDate")) = #12/30/1899# AndAlso CDate(.Field("DocEndDate")) = #12/30/1899# Then
             ElseIf CDate(.Field("DocBegDate")) = #12/30/1899# Then
                 strWhereVDDoc = strWhereVDDoc & " AND A.DocDate<=" & SQLDate(.Field("DocEndDate"))
-                tmpDDoc = " AND A.DocDate<=" & SQLDate(.Field("DocEndDate"))
+                strWhereDocDate = " AND A.DocDate<=" & SQLDate(.Field("DocEndDate"))
             ElseIf CDate(.Field("DocEndDate")) = #12/30/1899# Then
                 ' With only a begin date, vouchers have no upper limit.
-                tmpDDoc = " AND A.DocDate>=" & SQLDate(.Field("DocBegDate"))
+                strWhereDocDate = " AND A.DocDate>=" & SQLDate(.Field("DocBegDate"))
             Else
                 strWhereVDDoc = strWhereVDDoc & " AND A.DocDate<=" & SQLDate(.Field("DocEndDate"))
-                tmpDDoc = " AND A.DocDate BETWEEN " & SQLDate(.Field("DocBegDate")) & " AND " & SQLDate(.Field("DocEndDate"))
+                strWhereDocDate = " AND A.DocDate BETWEEN " & SQLDate(.Field("DocBegDate")) & " AND " & SQLDate(.Field("DocEndDate"))
             End If
 
             ' A real table, named per user, so separate users do not share it. The error and
@@ -154,8 +154,8 @@ On Error GoTo ERR_MakeReport
                 ' up to the cut-off. It is dated at the last date included.
                 Call mSAFConnect.ExecuteSQL("INSERT INTO " & tempTable & " (DocDate, IDGRCurrency, Amount, AmountBase, AmountRef)" & vbNewLine &
                     "SELECT MAX(DocDate) AS DDate, IDGRCurrency, SUM(DebitFlow)-SUM(CreditFlow), SUM(DebitFlowBase)-SUM(CreditFlowBase), SUM(DebitFlowRef)-SUM(CreditFlowRef)" & vbNewLine &
-                    "FROM " & tmpDoc & vbNewLine &
-                    "WHERE " & If(tmpDoc = "VBalanceBank", "IDGRBankAccount=" & .Field("IDGRBankAccount"), " IDVRCashDesk=" & .Field("IDVRCashDesk")) & strWhereTest & vbNewLine &
+                    "FROM " & balanceTable & vbNewLine &
+                    "WHERE " & If(balanceTable = "VBalanceBank", "IDGRBankAccount=" & .Field("IDGRBankAccount"), " IDVRCashDesk=" & .Field("IDVRCashDesk")) & strWhereTest & vbNewLine &
                     "GROUP BY IDGRCurrency", SQLExecuteEnum.SQLExecuteNoTransaction)
             End If
 
@@ -178,13 +178,13 @@ On Error GoTo ERR_MakeReport
 
             ' Filler rows with zero amounts pair every date already in the table with every
             ' currency seen on another date, so each currency gets a row on each day. The zeros
-            ' leave the sums unchanged. tmpDDoc keeps this inside the report range, and it works
+            ' leave the sums unchanged. strWhereDocDate keeps this inside the report range, and it works
             ' because the date column is aliased A here.
             If CDate(.Field("DocBegDate")) <> #12/30/1899# Then
                 Call mSAFConnect.ExecuteSQL("INSERT INTO " & tempTable & " (DocDate, IDGRCurrency, Amount, AmountBase, AmountRef)" & vbNewLine &
                             "SELECT DISTINCT A.DocDate, T.IDGRCurrency, 0, 0, 0" & vbNewLine &
                             "FROM " & tempTable & " A, " & tempTable & " T" & vbNewLine &
-                            "WHERE A.DocDate<>T.DocDate" & tmpDDoc)
+                            "WHERE A.DocDate<>T.DocDate" & strWhereDocDate)
 
                 ' If nothing falls on or after the begin date, one zero row per currency is dated
                 ' at the begin date, so the report still shows the opening balance for that day.
@@ -213,7 +213,7 @@ On Error GoTo ERR_MakeReport
                             vbTab & ", isnull((SELECT SUM(X.AmountBase) FROM " & tempTable & " X WHERE X.DocDate<=A.DocDate AND X.IDGRCurrency=A.IDGRCurrency),0)" & vbNewLine &
                             vbTab & ", isnull((SELECT SUM(X.AmountRef) FROM " & tempTable & " X WHERE X.DocDate<=A.DocDate AND X.IDGRCurrency=A.IDGRCurrency),0)" & vbNewLine &
                             "FROM " & tempTable & " A" & vbNewLine &
-                            "WHERE 1=1" & tmpDDoc & vbNewLine &
+                            "WHERE 1=1" & strWhereDocDate & vbNewLine &
                             "GROUP BY A.DocDate, A.IDGRCurrency", SQLExecuteEnum.SQLExecuteNoTransaction)
 
             If Not CallBack Is Nothing Then
@@ -266,7 +266,7 @@ ERR_MakeReport:
         ' Clean-up must not raise again and loop back to this label.
         On Error Resume Next
         rs = Nothing
-        itstmp = Nothing
+        rsLastBalance = Nothing
 
         If Not CallBack Is Nothing Then
             If Not CallBack.Notify(MESSAGE_MAKEREPORT, enuSAFNotifies.SAFNotifyNextStep) Then GoTo CancelReport
