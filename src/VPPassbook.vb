@@ -45,7 +45,6 @@ Public Class VPPassbook
         Dim rsLastBalance As ISAFObject
         Dim res As Boolean
         Dim strWhereVoucher, strWhereTest As String
-        Dim sSQL As String
         Dim strWhereVDDoc As String
         Dim dEndDate As Date
         Dim DocType As String
