@@ -29,7 +29,7 @@ Public Class VBalanceBank
 
         Dim SQL As String
         Dim rs As ISAFObject, mrs As ISAFObject
-        Dim mBalanceDate As DateTime
+        Dim PrevBalanceDate As DateTime
         Dim firstTime As Boolean
 
         On Error GoTo Err_Handler
@@ -39,11 +39,11 @@ Public Class VBalanceBank
         mrs = mSAFConnect.Parent.InitObject(SQL, "", "", "", SAFRecordSetType.SAFForwardOnly)
         firstTime = True
         Do While Not mrs.EOF
-            ' mBalanceDate starts at the DateTime default (1 Jan 0001). With no snapshot rows, the
+            ' PrevBalanceDate starts at the DateTime default (1 Jan 0001). With no snapshot rows, the
             ' second query therefore takes all documents before Date. With rows, it is the latest
             ' snapshot date across all currencies.
-            If mBalanceDate < CDate(mrs.Field("DDate")) Then
-                mBalanceDate = CDate(mrs.Field("DDate"))
+            If PrevBalanceDate < CDate(mrs.Field("DDate")) Then
+                PrevBalanceDate = CDate(mrs.Field("DDate"))
             End If
 
             If ParamsValue(Params, "CurBalance") Then
@@ -70,11 +70,11 @@ Public Class VBalanceBank
 
         ' Documents after the last snapshot are summed on the fly. DocDate is strictly greater
         ' than the snapshot date because the snapshot already includes documents of its own date.
-        If mBalanceDate < CDate(ParamsValue(Params, "Date")) Then
+        If PrevBalanceDate < CDate(ParamsValue(Params, "Date")) Then
             ' AND binds tighter than OR, so the filter reads "(not H and not P) or null". The
             ' explicit Is Null keeps documents with no DocState, because NULL <> 'H' is not true.
             ' IsOutGo=1 counts as credit, 0 as debit, and a null amount adds 0.
-            SQL = "SELECT IDGRCurrency, sum(case when IsOutGo=1 Or TotalAmount Is Null then 0 else TotalAmount end) AS D, sum(case when IsOutGo=1 Or TotalAmountBase Is Null then 0 else TotalAmountBase end) AS DBase, sum(case when IsOutGo=1 Or TotalAmountRef Is Null then 0 else TotalAmountRef end) AS DRef, sum(case when IsOutGo=0 Or TotalAmount Is Null then 0 else TotalAmount end) AS C, sum(case when IsOutGo=0 Or TotalAmountBase Is Null then 0 else TotalAmountBase end) AS CBase, sum(case when IsOutGo=0 Or TotalAmountRef Is Null then 0 else TotalAmountRef end) AS CRef FROM VDBank WHERE (DocState <> 'H' AND DocState <> 'P' OR DocState Is Null) AND DocDate>" & SQLDate(mBalanceDate) & " AND DocDate<" & SQLDate(ParamsValue(Params, "Date")) & " AND IDOwnerBAcc=" & CLng(ParamsValue(Params, "IDGRBankAccount")) & If(CBool(ParamsValue(Params, "CurBalance")), " AND IDGRCurrency=" & CLng(ParamsValue(Params, "IDGRCurrency")), "") & " GROUP BY IDGRCurrency"
+            SQL = "SELECT IDGRCurrency, sum(case when IsOutGo=1 Or TotalAmount Is Null then 0 else TotalAmount end) AS D, sum(case when IsOutGo=1 Or TotalAmountBase Is Null then 0 else TotalAmountBase end) AS DBase, sum(case when IsOutGo=1 Or TotalAmountRef Is Null then 0 else TotalAmountRef end) AS DRef, sum(case when IsOutGo=0 Or TotalAmount Is Null then 0 else TotalAmount end) AS C, sum(case when IsOutGo=0 Or TotalAmountBase Is Null then 0 else TotalAmountBase end) AS CBase, sum(case when IsOutGo=0 Or TotalAmountRef Is Null then 0 else TotalAmountRef end) AS CRef FROM VDBank WHERE (DocState <> 'H' AND DocState <> 'P' OR DocState Is Null) AND DocDate>" & SQLDate(PrevBalanceDate) & " AND DocDate<" & SQLDate(ParamsValue(Params, "Date")) & " AND IDOwnerBAcc=" & CLng(ParamsValue(Params, "IDGRBankAccount")) & If(CBool(ParamsValue(Params, "CurBalance")), " AND IDGRCurrency=" & CLng(ParamsValue(Params, "IDGRCurrency")), "") & " GROUP BY IDGRCurrency"
 
             rs = mSAFConnect.Parent.InitObject(SQL, "", "", "", SAFRecordSetType.SAFForwardOnly)
             firstTime = True

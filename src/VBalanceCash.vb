@@ -37,7 +37,7 @@ Public Class VBalanceCash
 		Dim m As ISAFServer
 		m = mSAFConnect.Parent
 		
-		Dim PrevDVK As Date
+		Dim PrevBalanceDate As Date
 		qRec = m.InitObject("SELECT Max(DocDate) AS DDate, IDGRCurrency, sum(DebitFlow) AS D, sum(DebitFlowBase) AS DBase, sum(DebitFlowRef) AS DRef, sum(CreditFlow) AS C, sum(CreditFlowBase) AS CBase, sum(CreditFlowRef) AS CRef" & _
 									 " FROM VBalanceCash" & _
 									 " WHERE IDVRCashDesk=" & CInt(ParamsValue(Params, "IDVRCashDesk")) & " AND DocDate<" & SQLDate(ParamsValue(Params, "Date"), False, False) & _
@@ -45,10 +45,10 @@ Public Class VBalanceCash
 									 " GROUP BY IDGRCurrency", "", "", "", SAFRecordSetType.SQLSelect)
 		qFirst = True
 		While Not qRec.EOF
-			' PrevDVK stays at the Date default when no stored row matches, so the live query then
+			' PrevBalanceDate stays at the Date default when no stored row matches, so the live query then
 			' reads every document before Date.
-			If PrevDVK < CDate(qRec.Field("DDate")) Then
-				PrevDVK = CDate(qRec.Field("DDate"))
+			If PrevBalanceDate < CDate(qRec.Field("DDate")) Then
+				PrevBalanceDate = CDate(qRec.Field("DDate"))
 			End If
 				
 			If ParamsValue(Params, "CurBalance") Then
@@ -73,8 +73,8 @@ Public Class VBalanceCash
 			qFirst = False
 		End While
 		
-		If PrevDVK < CDate(ParamsValue(Params, "Date")) Then
-			' Uses strict > PrevDVK because a stored row already includes the documents of its own
+		If PrevBalanceDate < CDate(ParamsValue(Params, "Date")) Then
+			' Uses strict > PrevBalanceDate because a stored row already includes the documents of its own
 			' date. DocState 'H' and 'P' are left out and a null state is counted. IsOutGo=1
 			' counts as credit, anything else as debit, and null amounts count as 0. These rules
 			' must stay the same as in ComputeBalance.
@@ -82,7 +82,7 @@ Public Class VBalanceCash
 									   " sum(case when IsOutGo=0 Or TotalAmount Is Null then 0 else TotalAmount end) AS C, sum(case when IsOutGo=0 Or TotalAmountBase Is Null then 0 else TotalAmountBase end) AS CBase, sum(case when IsOutGo=0 Or TotalAmountRef Is Null then 0 else TotalAmountRef end) AS CRef" & _
 									   " FROM VDCash" & _
 									   " WHERE (DocState <> 'H' AND DocState <> 'P' OR DocState Is Null)" & _
-								             " AND DocDate>" & SQLDate(PrevDVK, False, False) & _
+								             " AND DocDate>" & SQLDate(PrevBalanceDate, False, False) & _
 								             " AND DocDate<" & SQLDate(ParamsValue(Params, "Date"), False, False) & _
 								             " AND IDVRCashDesk=" & CInt(ParamsValue(Params, "IDVRCashDesk")) & _
 								             If(ParamsValue(Params, "CurBalance"), " AND IDGRCurrency=" & CInt(ParamsValue(Params, "IDGRCurrency")), "") & _
