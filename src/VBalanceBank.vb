@@ -111,7 +111,7 @@ Err_Handler:
 
     Public Function ComputeBalance(ByRef Params As SAFParamsTypeLib.ISAFParams)
         Dim rs As ISAFObject
-        Dim date1 As String
+        Dim PrevDateWhere As String
 
         On Error GoTo Err_Handler
         ' This shifts the caller's Date, since Params is ByRef. A call for day N stores a snapshot
@@ -122,9 +122,9 @@ Err_Handler:
         ' The zero OLE date (30 Dec 1899) is taken to mean there is no earlier snapshot. In that
         ' case the snapshot takes every document up to the new date.
         If CDate(rs.Field("D")) = #12/30/1899# Then
-            date1 = "DocDate <= " & SQLDate(CDate(ParamsValue(Params, "Date")))
+            PrevDateWhere = "DocDate <= " & SQLDate(CDate(ParamsValue(Params, "Date")))
         Else
-            date1 = "(DocDate > " & SQLDate(CDate(rs.Field("D"))) & " AND DocDate <= " & SQLDate(CDate(ParamsValue(Params, "Date"))) & ")"
+            PrevDateWhere = "(DocDate > " & SQLDate(CDate(rs.Field("D"))) & " AND DocDate <= " & SQLDate(CDate(ParamsValue(Params, "Date"))) & ")"
         End If
 
         With mSAFConnect
@@ -138,7 +138,7 @@ Err_Handler:
             ' Each snapshot row holds only the flows after the previous snapshot, not a running
             ' total. GetBalance adds up all snapshot rows before its date, so a cumulative row
             ' here would count older flows twice.
-            .ExecuteSQL("INSERT INTO VBalanceBank (DocDate, IDGRBankAccount, IDGRCurrency, DebitFlow, DebitFlowBase, DebitFlowRef, CreditFlow, CreditFlowBase, CreditFlowRef) SELECT " & SQLDate(ParamsValue(Params, "Date")) & ", IDOwnerBAcc, IDGRCurrency, sum(case when IsOutGo=1 Or TotalAmount Is Null then 0 else TotalAmount end), sum(case when IsOutGo=1 Or TotalAmountBase Is Null then 0 else TotalAmountBase end), sum(case when IsOutGo=1 Or TotalAmountRef Is Null then 0 else TotalAmountRef end), sum(case when IsOutGo=0 Or TotalAmount Is Null then 0 else TotalAmount end), sum(case when IsOutGo=0 Or TotalAmountBase Is Null then 0 else TotalAmountBase end), sum(case when IsOutGo=0 Or TotalAmountRef Is Null then 0 else TotalAmountRef end) FROM VDBank WHERE (DocState <> 'H' AND DocState <> 'P' OR DocState Is Null) AND " & date1 & " GROUP BY IDOwnerBAcc, IDGRCurrency")
+            .ExecuteSQL("INSERT INTO VBalanceBank (DocDate, IDGRBankAccount, IDGRCurrency, DebitFlow, DebitFlowBase, DebitFlowRef, CreditFlow, CreditFlowBase, CreditFlowRef) SELECT " & SQLDate(ParamsValue(Params, "Date")) & ", IDOwnerBAcc, IDGRCurrency, sum(case when IsOutGo=1 Or TotalAmount Is Null then 0 else TotalAmount end), sum(case when IsOutGo=1 Or TotalAmountBase Is Null then 0 else TotalAmountBase end), sum(case when IsOutGo=1 Or TotalAmountRef Is Null then 0 else TotalAmountRef end), sum(case when IsOutGo=0 Or TotalAmount Is Null then 0 else TotalAmount end), sum(case when IsOutGo=0 Or TotalAmountBase Is Null then 0 else TotalAmountBase end), sum(case when IsOutGo=0 Or TotalAmountRef Is Null then 0 else TotalAmountRef end) FROM VDBank WHERE (DocState <> 'H' AND DocState <> 'P' OR DocState Is Null) AND " & PrevDateWhere & " GROUP BY IDOwnerBAcc, IDGRCurrency")
             .CommitTrans()
         End With
 
