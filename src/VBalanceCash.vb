@@ -34,11 +34,8 @@ Public Class VBalanceCash
 		Dim qFirst As Boolean
 		
 		
-		Dim m As ISAFServer
-		m = mSAFConnect.Parent
-		
 		Dim PrevBalanceDate As Date
-		qRec = m.InitObject("SELECT Max(DocDate) AS DDate, IDGRCurrency, sum(DebitFlow) AS D, sum(DebitFlowBase) AS DBase, sum(DebitFlowRef) AS DRef, sum(CreditFlow) AS C, sum(CreditFlowBase) AS CBase, sum(CreditFlowRef) AS CRef" & _
+		qRec = mSAFConnect.Parent.InitObject("SELECT Max(DocDate) AS DDate, IDGRCurrency, sum(DebitFlow) AS D, sum(DebitFlowBase) AS DBase, sum(DebitFlowRef) AS DRef, sum(CreditFlow) AS C, sum(CreditFlowBase) AS CBase, sum(CreditFlowRef) AS CRef" & _
 									 " FROM VBalanceCash" & _
 									 " WHERE IDVRCashDesk=" & CInt(ParamsValue(Params, "IDVRCashDesk")) & " AND DocDate<" & SQLDate(ParamsValue(Params, "Date"), False, False) & _
 									         If(ParamsValue(Params, "CurBalance"), " AND IDGRCurrency=" & CInt(ParamsValue(Params, "IDGRCurrency")), "") & _
@@ -130,14 +127,12 @@ L0:
 		' This writes back into the caller's Params, so after the call "Date" holds the day before
 		' the value that was passed in.
 		ParamsValue(Params, "Date") = CDate(ParamsValue(Params, "Date")).AddDays(-1)
-		Dim m As ISAFServer
-		m = mSAFConnect.Parent
 		
 		Dim qRec As ISAFObject
 		
 		' The latest stored date is taken across all desks, so every desk's new row starts from
 		' the same date.
-		qRec = m.InitObject("SELECT MAX(DocDate) AS D FROM VBalanceCash WHERE DocDate<" & SQLDate(ParamsValue(Params, "Date"), False, False), "", "", "", SAFRecordSetType.SQLSelect)
+		qRec = mSAFConnect.Parent.InitObject("SELECT MAX(DocDate) AS D FROM VBalanceCash WHERE DocDate<" & SQLDate(ParamsValue(Params, "Date"), False, False), "", "", "", SAFRecordSetType.SQLSelect)
 		
 		' A latest stored date of 1/1/1900 is treated as having no earlier snapshot, and every
 		' document up to Date is summed.
@@ -147,23 +142,20 @@ L0:
 			PrevDateWhere = "(DocDate > " & SQLDate(qRec.Field("D"), False, False) & " AND DocDate <= " & SQLDate(ParamsValue(Params, "Date"), False, False) & ")"
 		End If
 		
-		Dim m1 As ISAFConnect
-		m1 = mSAFConnect
 		' The delete and the insert share one transaction, and the error handler rolls both back.
-		m1.BeginTrans(SAFTransactionType.PreventBlocking)
+		mSAFConnect.BeginTrans(SAFTransactionType.PreventBlocking)
 		' Rows on or after Date are removed so that a rerun does not duplicate the day and later
 		' rows do not overlap the new interval. Documents after Date are then picked up live by
 		' GetBalance.
-		m1.ExecuteSQL("DELETE FROM VBalanceCash WHERE DocDate >= " & SQLDate(ParamsValue(Params, "Date"), False, False), 0)
-		m1.ExecuteSQL("INSERT INTO VBalanceCash (DocDate, IDVRCashDesk, IDGRCurrency, DebitFlow, DebitFlowBase, DebitFlowRef, CreditFlow, CreditFlowBase, CreditFlowRef)" & _
+		mSAFConnect.ExecuteSQL("DELETE FROM VBalanceCash WHERE DocDate >= " & SQLDate(ParamsValue(Params, "Date"), False, False), 0)
+		mSAFConnect.ExecuteSQL("INSERT INTO VBalanceCash (DocDate, IDVRCashDesk, IDGRCurrency, DebitFlow, DebitFlowBase, DebitFlowRef, CreditFlow, CreditFlowBase, CreditFlowRef)" & _
 			" SELECT " & SQLDate(ParamsValue(Params, "Date"), False, False) & ", IDVRCashDesk, IDGRCurrency," & _
 					" sum(case when IsOutGo=1 Or TotalAmount Is Null then 0 else TotalAmount end), sum(case when IsOutGo=1 Or TotalAmountBase Is Null then 0 else TotalAmountBase end), sum(case when IsOutGo=1 Or TotalAmountRef Is Null then 0 else TotalAmountRef end)," & _
 					" sum(case when IsOutGo=0 Or TotalAmount Is Null then 0 else TotalAmount end), sum(case when IsOutGo=0 Or TotalAmountBase Is Null then 0 else TotalAmountBase end), sum(case when IsOutGo=0 Or TotalAmountRef Is Null then 0 else TotalAmountRef end)" & _
 				" FROM VDCash" & _
 				" WHERE (DocState <> 'H' AND DocState <> 'P' OR DocState Is Null) AND " & PrevDateWhere & _
 				" GROUP BY IDVRCashDesk, IDGRCurrency", 0)
-		m1.CommitTrans(False)
-		m1 = Nothing
+		mSAFConnect.CommitTrans(False)
 		ComputeBalance = True
 		Exit Function
 L0:
