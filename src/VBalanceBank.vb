@@ -321,12 +321,10 @@ Err_Handler:
         Return mData.Init
     End Function
     Private Function AddNew() As Boolean Implements ISAFObject.AddNew
-        Dim i As Boolean = mData.AddNew
-        Return i
+        Return mData.AddNew
     End Function
     Private Function Update() As Boolean Implements ISAFObject.Update
-        Dim i As Boolean = mData.Update
-        Return i
+        Return mData.Update
     End Function
     Private Function CancelUpdate() As Boolean Implements ISAFObject.CancelUpdate
         CancelUpdate = mData.CancelUpdate
