@@ -140,12 +140,12 @@ Public Class VDCash
         Dim recs As Mellaria.SAF.SAFTypeLibNET.ISAFObject
         Dim doc As ISAFObject
         Dim mParams As Mellaria.SAF.SAFParamsTypeLib.ISAFParams
-        Dim cEmpty As Boolean
+        Dim isAdded As Boolean
         
         ' ForceNullValue changes two things in this save: an empty PartnerName becomes a single
         ' space, and the balance-document partner check below is skipped.
-        cEmpty = mData.Attributes(ISAFObjectAttributeEnum.ForceNullValue)
-        If (cEmpty) Then
+        isAdded = mData.Attributes(ISAFObjectAttributeEnum.ForceNullValue)
+        If (isAdded) Then
             If (CStr(mData("PartnerName")) = "") Then mData.let_Field("PartnerName", " ")
         End If
         doc = mSAFConnect.Parent.NewObject("GDocument")
@@ -161,7 +161,7 @@ Public Class VDCash
         End If
         mParams = Nothing
         doc = Nothing
-        If (Not cEmpty) Then
+        If (Not isAdded) Then
             ' This detects a partner change on a voucher already used as a source on a
             ' VDBalanceDoc. It looks for balance documents whose partner equals the partner stored
             ' in GDocument for this ID but differs from the IDPartner being saved. No row means
