@@ -115,7 +115,7 @@ Public Class VDBank
         Dim DocP As ISAFParams
         Dim Result As Boolean
         Dim SD As ISAFObject
-        Dim SConnect As ISAFObject
+        Dim GDocO As ISAFObject
         Dim Num As Integer
 
         ' create params of deleted docs 
@@ -143,9 +143,9 @@ Public Class VDBank
 
         ' set state to empty for documents 
         If ParamsCount(DocP, "ID") > 0 Then
-            SConnect = mSAFConnect.Parent.NewObject("GDocument")
-            SConnect.Execute("SetStateToEmpty", DocP)
-            SConnect = Nothing
+            GDocO = mSAFConnect.Parent.NewObject("GDocument")
+            GDocO.Execute("SetStateToEmpty", DocP)
+            GDocO = Nothing
         End If
 
         ISAFObject_Delete = Result
