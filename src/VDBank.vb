@@ -579,7 +579,7 @@ CleanUp:
             If IsReference(Value) AndAlso Not TypeOf Value Is String Then
                 mData.Field(pIndex) = Value
             ElseIf InStr(1, pIndex, ".", CompareMethod.Binary) > 0 Then
-                Dim lmData As ISAFObject
+                Dim linkedObj As ISAFObject
 
                 ' Cascade editing is switched on for mData before the linked object is changed. It
                 ' stays on after this call.
@@ -588,8 +588,8 @@ CleanUp:
                 DotPos = InStr(1, pIndex, ".", CompareMethod.Binary)
                 ' The part before the dot must name an object link. A plain field name here fails
                 ' the CType cast.
-                lmData = CType(mData.Field(Left$(pIndex, DotPos - 1)), ISAFObject)
-                lmData.Field(Mid$(pIndex, DotPos + 1)) = Value
+                linkedObj = CType(mData.Field(Left$(pIndex, DotPos - 1)), ISAFObject)
+                linkedObj.Field(Mid$(pIndex, DotPos + 1)) = Value
             Else
                 mData.let_Field(pIndex, Value)
             End If

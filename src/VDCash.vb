@@ -2133,11 +2133,11 @@ CleanUp:
                     ' written to.
                     mData.let_Attributes(ISAFObjectAttributeEnum.AbsAddRef, True)
                     iPos = InStr(1, pIndex, ".", CompareMethod.Binary)
-                    Dim sArg1 As ISAFObject
+                    Dim linkedObj As ISAFObject
                     Dim sArg2 As Object
-                    sArg1 = mData.Field(Left$(pIndex, iPos - 1))
+                    linkedObj = mData.Field(Left$(pIndex, iPos - 1))
                     sArg2 = Mid$(pIndex, iPos + 1)
-                    sArg1.Field(sArg2) = value
+                    linkedObj.Field(sArg2) = value
                 Else
                     mData.let_Field(pIndex, value)
                 End If
