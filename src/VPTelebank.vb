@@ -42,7 +42,7 @@ Public Class VPTelebank
         ' error or cancel it returns False. True means the run finished normally. ErrHandler
         ' is also the normal exit path, and this flag keeps it from showing the error message
         ' box.
-        Dim pError As Boolean
+        Dim pCompleted As Boolean
         Dim pErrorDesc As String
         Dim pErrorErl As Integer
         Dim btCallback As ISAFCallback
@@ -132,19 +132,19 @@ Public Class VPTelebank
 43:                     mSAFConnect.Attributes(ISAFConnectAttributeEnum.enuSAFCRequery) = "VPTelebankRow"
 44:                     MakeReport = True
 
-45:                     pError = True
+45:                     pCompleted = True
                 End If
             End With
         End If
 ' Reached both after an error and after normal completion. It always sends a final progress and an
-' AfterLoop notification. The message box appears only when pError is still False.
+' AfterLoop notification. The message box appears only when pCompleted is still False.
 ErrHandler:
 46:         pErrorErl = Erl()
 47:         pErrorDesc = Err.Description
 48:         If Not (btCallback Is Nothing) Then
 49:             btCallback.Notify(1001, enuSAFNotifies.enuProgress, "", Nothing)
 
-50:             If Not pError Then
+50:             If Not pCompleted Then
 51:                 btCallback.MsgBox(1001, mSAFConnect.Parent.Translate("Mes_ReportError", SAFLanguageEnum.enuRussian, SAFLanguageEnum.enuEnglish) & " (" & pErrorErl & ")" & vbCrLf & pErrorDesc, SAFMsgBoxStyle.enuSAFError, "", "", 0)
 52:             End If
 53:             btCallback.Notify(1001, enuSAFNotifies.enuAfterLoop, "", Nothing)
