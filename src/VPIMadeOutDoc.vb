@@ -28,14 +28,14 @@ Public Class VPIMadeOutDoc
     ''' through the callback message. The function sets no return value.
     ''' </summary>
     Public Function CreateSDInvoice(ByRef pParams As ISAFParams) As Object
-        Dim vArticle() As String
-        Dim vArticleID() As Integer
+        Dim vBRAccountCodes() As String
+        Dim vBRAccountIDs() As Integer
 
         Dim vBookDate As Date
 
         Dim vPromptDate As Date
 
-        Dim vDeligationIDs() As String
+        Dim vTermPaymentCodes() As String
 
         Dim vIDBRAccount As Integer
 
@@ -63,7 +63,7 @@ Public Class VPIMadeOutDoc
 
         Dim vRowExplanation As String
 
-        Dim vDocState As Integer
+        Dim vIDGRArticle As Integer
 
         Dim vSite As ISAFServer
 
@@ -73,7 +73,7 @@ Public Class VPIMadeOutDoc
 
         Dim vParamItem As ISAFParams
 
-        Dim vTRSDInvoice As ISAFObject
+        Dim vGDocument As ISAFObject
 
         Dim vCommand As ISAFObject
 
@@ -121,8 +121,8 @@ Public Class VPIMadeOutDoc
 
         ' This option holds the GRArticle ID used for every penalty row. Zero stops the run
         ' before the work table exists.
-        vDocState = mSAFConnect.GetUserOption(0, "PSDInvoice", "GRArticle", 0, False)
-        If vDocState = 0 Then
+        vIDGRArticle = mSAFConnect.GetUserOption(0, "PSDInvoice", "GRArticle", 0, False)
+        If vIDGRArticle = 0 Then
             vErrorText = vSite.Translate("PSDInvoice", SAFLanguageEnum.SAFLanguageCF02, SAFLanguageEnum.SAFLanguageCF01) & " " & vSite.Translate("GRArticle", SAFLanguageEnum.SAFLanguageCF02, SAFLanguageEnum.SAFLanguageCF01) & " " & vSite.Translate("Err_MustHaveaValue", SAFLanguageEnum.SAFLanguageCF02, SAFLanguageEnum.SAFLanguageCF01) & "!"
             GoTo CreateError
         End If
@@ -168,11 +168,11 @@ Public Class VPIMadeOutDoc
         vCommand = vSite.InitObject("SELECT ID, Code FROM BRAccount ORDER BY Code", "", "", "", 1)
         vRowCount = 0
         With vCommand
-            ReDim vArticle(.Count - 1)
-            ReDim vArticleID(.Count - 1)
+            ReDim vBRAccountCodes(.Count - 1)
+            ReDim vBRAccountIDs(.Count - 1)
             While Not .EOF
-                vArticle(vRowCount) = .Field("Code")
-                vArticleID(vRowCount) = .Field("ID")
+                vBRAccountCodes(vRowCount) = .Field("Code")
+                vBRAccountIDs(vRowCount) = .Field("ID")
                 If vIDBRAccount = 0 And vRowCount = 0 Then
                     vBRAccount = .Field("Code")
                 ElseIf CInt(.Field("ID")) = vIDBRAccount Then
@@ -186,13 +186,13 @@ Public Class VPIMadeOutDoc
 
         ' Entry 0 is left empty so that choosing no payment term is possible. Blank codes are
         ' skipped.
-        ReDim vDeligationIDs(0)
-        vDeligationIDs(0) = ""
+        ReDim vTermPaymentCodes(0)
+        vTermPaymentCodes(0) = ""
         vCommand = vSite.InitObject("SELECT Code FROM GRTermPayment ORDER BY Code", "", "", "", 1)
         While Not vCommand.EOF
             If CStr(vCommand.Field("Code")) <> "" Then
-                ReDim Preserve vDeligationIDs(UBound(vDeligationIDs) + 1)
-                vDeligationIDs(UBound(vDeligationIDs)) = vCommand.Field("Code")
+                ReDim Preserve vTermPaymentCodes(UBound(vTermPaymentCodes) + 1)
+                vTermPaymentCodes(UBound(vTermPaymentCodes)) = vCommand.Field("Code")
             End If
             vCommand.NextRec()
         End While
@@ -205,10 +205,10 @@ Public Class VPIMadeOutDoc
             ParamsValue(vParams2, "DocDate") = vDocDateValue
             ParamsValue(vParams2, "DocDate", "DateFormat") = True
             ParamsValue(vParams2, "DocDate", "DefaultValue") = vDocDateValue
-            ParamsValue(vParams2, "BRAccount") = vArticle
+            ParamsValue(vParams2, "BRAccount") = vBRAccountCodes
             ParamsValue(vParams2, "BRAccount", "DefaultValue") = vBRAccount
             ParamsValue(vParams2, "BRAccount", "SelectOnly") = True
-            ParamsValue(vParams2, "PromptDate") = vDeligationIDs
+            ParamsValue(vParams2, "PromptDate") = vTermPaymentCodes
             ParamsValue(vParams2, "PromptDate", "DefaultValue") = vPromptDateValue
             ParamsValue(vParams2, "PromptDate", "SelectOnly") = True
             ParamsValue(vParams2, "DocDateValue") = ""
@@ -231,9 +231,9 @@ Public Class VPIMadeOutDoc
 
         ' When the chosen code is not in the list, for example an empty choice, vIDBRAccount
         ' keeps its earlier value.
-        For vRowCount = 0 To UBound(vArticle)
-            If vBRAccount = vArticle(vRowCount) Then
-                vIDBRAccount = vArticleID(vRowCount)
+        For vRowCount = 0 To UBound(vBRAccountCodes)
+            If vBRAccount = vBRAccountCodes(vRowCount) Then
+                vIDBRAccount = vBRAccountIDs(vRowCount)
                 Exit For
             End If
         Next
@@ -317,7 +317,7 @@ Public Class VPIMadeOutDoc
         If vPartners.EOF Then GoTo CreateError
         If Not vCallBack Is Nothing Then vCallBack.Notify(1001, enuSAFNotifies.SAFNotifyEventNext, "", Nothing)
         ' This object is used only to call GetExplanation.
-        vTRSDInvoice = vSite.NewObject("GDocument")
+        vGDocument = vSite.NewObject("GDocument")
         vRowCount = 1
         While Not vPartners.EOF
             ' The partner already has penalty rows on a document with this date, so no second
@@ -399,11 +399,11 @@ Public Class VPIMadeOutDoc
                     & vbTab & ", IDGARegister1, IDGARegister2, IDGARegister3, IDGARegister4, IDGARegister5, IDGBRegister1, IDGBRegister2, IDGBRegister3, IDGBRegister4, IDGBRegister5)" & vbCrLf _
                     & "SELECT " & vIDSDInvoice & ", " & vIDSDInvoice & ", T.IDSDInvoice, A.ID, A.IDGRUnit, A.ArticleType, 1, 1" & vbCrLf _
                     & If(CBool(ParamsValue(pParams, "CurrentPenalty")), ", SUM(T.CurAmount)", ", SUM(T.Amount)") & vbCrLf _
-                    & If(vFillBRAccount, ", (SELECT MIN(X.IDRealAccount) FROM GRArticle X WHERE X.ID=" & vDocState & ")", ", NULL") & vbCrLf _
+                    & If(vFillBRAccount, ", (SELECT MIN(X.IDRealAccount) FROM GRArticle X WHERE X.ID=" & vIDGRArticle & ")", ", NULL") & vbCrLf _
                     & vbTab & ", D.IDGRProject, D.IDGRDepartment, D.IDGRCompany, D.IDWorker" & vbCrLf _
                     & vbTab & ", D.IDGARegister1, D.IDGARegister2, D.IDGARegister3, D.IDGARegister4, D.IDGARegister5, D.IDGBRegister1, D.IDGBRegister2, D.IDGBRegister3, D.IDGBRegister4, D.IDGBRegister5" & vbCrLf _
                     & "FROM " & vClientInfo & " T INNER JOIN GDocument D ON D.ID=T.IDSDInvoice" & vbCrLf _
-                    & vbTab & "inner join GRArticle A with (nolock) on A.ID=" & vDocState & vbCrLf _
+                    & vbTab & "inner join GRArticle A with (nolock) on A.ID=" & vIDGRArticle & vbCrLf _
                     & "WHERE T.IDPartner=" & CStr(vPartners.Field("IDPartner")) & vbCrLf _
                     & "GROUP BY T.IDSDInvoice, A.ID, A.IDGRUnit, A.ArticleType, D.IDGRProject, D.IDGRDepartment, D.IDGRCompany, D.IDWorker, D.IDGARegister1, D.IDGARegister2, D.IDGARegister3, D.IDGARegister4, D.IDGARegister5, D.IDGBRegister1, D.IDGBRegister2, D.IDGBRegister3, D.IDGBRegister4, D.IDGBRegister5", SQLExecuteEnum.SQLQueryAndIgnoreErrors)
 
@@ -447,7 +447,7 @@ Public Class VPIMadeOutDoc
                                                     & vbTab & "INNER JOIN SDInvoiceRow R ON R.SourceIDFirst=P.IDGDocument" & vbCrLf _
                                                     & "WHERE T.IDPartner=" & CStr(vPartners.Field("IDPartner")) & " AND R.IDDoc=" & vIDSDInvoice, "", "", "", 1)
                     ParamsValue(vParams1, "OptionName") = "PSDInvoice"
-                    .Field("Explanation") = vTRSDInvoice.Execute("GetExplanation", vParams1, 0)
+                    .Field("Explanation") = vGDocument.Execute("GetExplanation", vParams1, 0)
                     vParams1 = Nothing
                 End If
                 .Update()
@@ -469,7 +469,7 @@ Public Class VPIMadeOutDoc
                     vParams1 = vSite.newISAFParams()
                     ParamsValue(vParams1, "DocObj") = vSite.InitObject("SELECT SourceIDFirst AS ID FROM SDInvoiceRow WHERE ID=" & CStr(vSDInvoiceRow.Field("ID")), "", "", "", 1)
                     ParamsValue(vParams1, "OptionName") = "PSDInvoiceRow"
-                    vRowExplanation = vTRSDInvoice.Execute("GetExplanation", vParams1, 0)
+                    vRowExplanation = vGDocument.Execute("GetExplanation", vParams1, 0)
                     vParams1 = Nothing
                     If vRowExplanation <> "" Then
                         mSAFConnect.ExecuteSQL("UPDATE SDInvoiceRow SET Name=N'" & Replace(vRowExplanation, "'", "''") & "', SourceIDFirst=0 WHERE ID=" & CStr(vSDInvoiceRow.Field("ID")), SQLExecuteEnum.SQLCommit)
