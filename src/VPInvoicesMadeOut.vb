@@ -36,14 +36,14 @@ Imports Mellaria.SAF.ServFunctions
   Public Function MakeReport(ByRef Params As ISAFParams)
     Dim mRes As Object = Nothing
     If ParamsCount(Params, "ID") > 0 Then
-      Dim mVPImadeOutDeposit As ISAFObject = mSAFConnect.Parent.InitObject(SAFType, "", "ID=" & ParamsValue(Params, "ID", "1"), "", 4)
-      If Not mVPImadeOutDeposit.EOF Then
-        ParamsValue(Params, "Obj") = mVPImadeOutDeposit
+      Dim mHeader As ISAFObject = mSAFConnect.Parent.InitObject(SAFType, "", "ID=" & ParamsValue(Params, "ID", "1"), "", 4)
+      If Not mHeader.EOF Then
+        ParamsValue(Params, "Obj") = mHeader
         Dim mVDVoucher As ISAFObject = mSAFConnect.Parent.NewObject("VDVoucher")
         Call mVDVoucher.Execute("MakePaymentReport", Params)
         ParamsValue(Params, "ReturnID") = ParamsValue(Params, "ID", "1") 'Тъй като тази процедура може да се изпълни и от извикваща процедура  
       End If
-      mVPImadeOutDeposit = Nothing
+      mHeader = Nothing
     End If
     Return mRes
   End Function
