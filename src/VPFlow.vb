@@ -29,14 +29,14 @@ Public Class VPFlow
 
 #Region "ToExcel"
     Public Function MakeReport(ByRef pParams As ISAFParams)
-        Dim inRes As Integer
-        Dim outRes As Integer = 0
+        Dim openingID As Integer
+        Dim closingID As Integer = 0
         Dim pIncOutParams As ISAFParams
-        Dim PN As SAFTypeLibNET.ISAFObject = Nothing
+        Dim snapshot As SAFTypeLibNET.ISAFObject = Nothing
         Dim BeginDate, EndDate As Date
         Dim FromID As Integer
         Dim ShowNullFlows As Boolean
-        Dim successfull As Boolean
+        Dim succeeded As Boolean
         Dim action As ISAFCallback = Nothing
 
         With pParams
@@ -49,7 +49,7 @@ Public Class VPFlow
             End If
         End With
 
-        ' From here on, any runtime error jumps to the cleanup with successfull still False. The
+        ' From here on, any runtime error jumps to the cleanup with succeeded still False. The
         ' function then returns Nothing and the error message is shown.
         On Error GoTo m100
 
@@ -73,12 +73,12 @@ Public Class VPFlow
             If Not action.Notify(1001, enuSAFNotifies.SAFNotifyNextProgress, "", Nothing) Then GoTo m100
         End If
 
-        ' tmpS stays open until the cleanup because both snapshots copy their filters from its
+        ' flowHeader stays open until the cleanup because both snapshots copy their filters from its
         ' current record.
-        Dim tmpS As SAFTypeLibNET.ISAFObject = mSAFConnect.Parent.InitObject("select BeginDate, EndDate, GRCompanyIDs, IDGRCompanyCat, BRAccountIDs, IDBRAccountCat, ReportType, ShowNullFlows" & vbNewLine & _
+        Dim flowHeader As SAFTypeLibNET.ISAFObject = mSAFConnect.Parent.InitObject("select BeginDate, EndDate, GRCompanyIDs, IDGRCompanyCat, BRAccountIDs, IDBRAccountCat, ReportType, ShowNullFlows" & vbNewLine & _
             "from VPFlow" & vbNewLine & _
             "where ID=" & FromID, "", "", "", SAFRecordSetType.SAFFastForwardOnly)
-        With tmpS
+        With flowHeader
             If .EOF Then GoTo m100
             BeginDate = .Field("BeginDate") : EndDate = .Field("EndDate") : ShowNullFlows = .Field("ShowNullFlows")
             ' A date whose OLE Automation value rounds to 0 is treated as unset, and the report
@@ -88,19 +88,19 @@ Public Class VPFlow
 
         ' Opening snapshot, taken as of the day before BeginDate so that documents dated on
         ' BeginDate count as period movement rather than opening balance. It is a temporary
-        ' VPInvoicesMadeOut record built by its own MakeReport. Its ID is kept in inRes so the
+        ' VPInvoicesMadeOut record built by its own MakeReport. Its ID is kept in openingID so the
         ' cleanup can delete it.
-        PN = mSAFConnect.Parent.NewObject("VPInvoicesMadeOut")
-        With PN
+        snapshot = mSAFConnect.Parent.NewObject("VPInvoicesMadeOut")
+        With snapshot
             .Init()
             .AddNew()
             .Field("EndDate") = BeginDate.AddDays(-1)
             .Field("DocEndDate") = BeginDate.AddDays(-1)
-            .Field("GRCompanyIDs") = tmpS.Field("GRCompanyIDs")
-            .Field("IDGRCompanyCat") = tmpS.Field("IDGRCompanyCat")
-            .Field("BRAccountIDs") = tmpS.Field("BRAccountIDs")
-            .Field("IDBRAccountCat") = tmpS.Field("IDBRAccountCat")
-            .Field("ReportType") = tmpS.Field("ReportType")
+            .Field("GRCompanyIDs") = flowHeader.Field("GRCompanyIDs")
+            .Field("IDGRCompanyCat") = flowHeader.Field("IDGRCompanyCat")
+            .Field("BRAccountIDs") = flowHeader.Field("BRAccountIDs")
+            .Field("IDBRAccountCat") = flowHeader.Field("IDBRAccountCat")
+            .Field("ReportType") = flowHeader.Field("ReportType")
             ' These three flags must match those on the closing snapshot, otherwise the two
             ' snapshots are not comparable in the flow query.
             .Field("CountPrepayments") = 1
@@ -113,10 +113,10 @@ Public Class VPFlow
             SAFServFunctions.ParamsValue(pIncOutParams, "ID", 1) = .Field("ID")
             .Execute("MakeReport", pIncOutParams)
             pIncOutParams = Nothing
-            inRes = .Field("ID")
+            openingID = .Field("ID")
         End With
 
-        PN = Nothing
+        snapshot = Nothing
 
         ' Each snapshot advances the progress by two steps. Notify returning False means cancel
         ' and goes to the cleanup.
@@ -126,18 +126,18 @@ Public Class VPFlow
         End If
 
         ' Closing snapshot as of EndDate inclusive, with the same filters and flags as the opening
-        ' one. Its ID is kept in outRes.
-        PN = mSAFConnect.Parent.NewObject("VPInvoicesMadeOut")
-        With PN
+        ' one. Its ID is kept in closingID.
+        snapshot = mSAFConnect.Parent.NewObject("VPInvoicesMadeOut")
+        With snapshot
             .Init()
             .AddNew()
             .Field("EndDate") = EndDate
             .Field("DocEndDate") = EndDate
-            .Field("GRCompanyIDs") = tmpS.Field("GRCompanyIDs")
-            .Field("IDGRCompanyCat") = tmpS.Field("IDGRCompanyCat")
-            .Field("BRAccountIDs") = tmpS.Field("BRAccountIDs")
-            .Field("IDBRAccountCat") = tmpS.Field("IDBRAccountCat")
-            .Field("ReportType") = tmpS.Field("ReportType")
+            .Field("GRCompanyIDs") = flowHeader.Field("GRCompanyIDs")
+            .Field("IDGRCompanyCat") = flowHeader.Field("IDGRCompanyCat")
+            .Field("BRAccountIDs") = flowHeader.Field("BRAccountIDs")
+            .Field("IDBRAccountCat") = flowHeader.Field("IDBRAccountCat")
+            .Field("ReportType") = flowHeader.Field("ReportType")
             .Field("CountPrepayments") = 1
             .Field("ShowPaidInvoices") = 1
             .Field("CountHalfPayments") = 1
@@ -146,10 +146,10 @@ Public Class VPFlow
             SAFServFunctions.ParamsValue(pIncOutParams, "ID", 1) = .Field("ID")
             .Execute("MakeReport", pIncOutParams)
             pIncOutParams = Nothing
-            outRes = .Field("ID")
+            closingID = .Field("ID")
         End With
 
-        PN = Nothing
+        snapshot = Nothing
 
         If Not action Is Nothing Then
             If Not action.Notify(1001, enuSAFNotifies.SAFNotifyNextProgress, "", Nothing) Then GoTo m100
@@ -177,23 +177,23 @@ Public Class VPFlow
             "	    select IDGDocument, IDGRCompany, DocType, 1.00 as K" & vbNewLine & _
             "		    , DueTotalAmount as B, DueTotalAmountBase as BBase, DueTotalAmountRef as BRef, 0 as A, 0 as ABase, 0 as ARef, 0 as PA, 0 as PABase, 0 as PARef" & vbNewLine & _
             "	    from VPIMadeOutDoc" & vbNewLine & _
-            "		where IDVPInvoicesMadeOut=" & inRes & vbNewLine & _
+            "		where IDVPInvoicesMadeOut=" & openingID & vbNewLine & _
             "		union all select A.IDGDocument, A.IDGRCompany, A.DocType, case when A.DocType=N'PDInvoice' or A.DocType=N'Outgo' then 1.00 else -1.00 end" & vbNewLine & _
             "			, 0, 0, 0, 0, 0, 0" & vbNewLine & _
             "			, A.TotalAmount-B.TotalAmount, A.TotalAmountBase-B.TotalAmountBase, A.TotalAmountRef-B.TotalAmountRef" & vbNewLine & _
             "		from VPIMadeOutDoc A inner join VPIMadeOutDoc B on A.IDGDocument=B.IDGDocument" & vbNewLine & _
-            "		where A.IDVPInvoicesMadeOut=" & inRes & " and B.IDVPInvoicesMadeOut=" & outRes & " and (A.DocType=N'Income' or A.DocType=N'Outgo')" & vbNewLine & _
+            "		where A.IDVPInvoicesMadeOut=" & openingID & " and B.IDVPInvoicesMadeOut=" & closingID & " and (A.DocType=N'Income' or A.DocType=N'Outgo')" & vbNewLine & _
             "		union all select IDGDocument, IDGRCompany, DocType, case when DocType=N'PDInvoice' or DocType=N'Outgo' then -1.00 else 1.00 end" & vbNewLine & _
             "			, 0, 0, 0" & vbNewLine & _
             "			, case when DocType=N'Income' or DocType=N'Outgo' then 0 else TotalAmount end, case when DocType=N'Income' or DocType=N'Outgo' then 0 else TotalAmountBase end, case when DocType=N'Income' or DocType=N'Outgo' then 0 else TotalAmountRef end" & vbNewLine & _
             "			, case when DocType=N'Income' or DocType=N'Outgo' then TotalAmount else 0 end, case when DocType=N'Income' or DocType=N'Outgo' then TotalAmountBase else 0 end, case when DocType=N'Income' or DocType=N'Outgo' then TotalAmountRef else 0 end" & vbNewLine & _
             "		from VPIMadeOutDoc" & vbNewLine & _
-            "		where IDVPInvoicesMadeOut=" & outRes & " and not exists(select * from VPIMadeOutDoc X where X.IDVPInvoicesMadeOut=" & inRes & " and VPIMadeOutDoc.IDGDocument=X.IDGDocument)" & vbNewLine & _
+            "		where IDVPInvoicesMadeOut=" & closingID & " and not exists(select * from VPIMadeOutDoc X where X.IDVPInvoicesMadeOut=" & openingID & " and VPIMadeOutDoc.IDGDocument=X.IDGDocument)" & vbNewLine & _
             "		union all select D.IDGDocument, D.IDGRCompany, D.DocType, case when DocType=N'PDInvoice' or DocType=N'Income' then -1.00 else 1.00 end" & vbNewLine & _
             "			, 0, 0, 0, 0, 0, 0, V.DocAmount, V.DocAmountBase, V.DocAmountRef" & vbNewLine & _
             "		from VPIMadeOutDoc D inner join VPIMadeOutVoucher V on D.ID=V.IDVPIMadeOutDoc" & vbNewLine & _
-            "		where D.IDVPInvoicesMadeOut=" & outRes & " and V.IDVPInvoicesMadeOut=" & outRes & vbNewLine & _
-            "			and not exists(select * from VPIMadeOutVoucher X where X.IDVPInvoicesMadeOut=" & inRes & " and V.IDVDVoucher=X.IDVDVoucher)" & vbNewLine & _
+            "		where D.IDVPInvoicesMadeOut=" & closingID & " and V.IDVPInvoicesMadeOut=" & closingID & vbNewLine & _
+            "			and not exists(select * from VPIMadeOutVoucher X where X.IDVPInvoicesMadeOut=" & openingID & " and V.IDVDVoucher=X.IDVDVoucher)" & vbNewLine & _
             "       ) A" & vbNewLine & _
             "group by A.IDGDocument, A.IDGRCompany, A.DocType", SQLExecuteEnum.SQLExecute)
         If Not action Is Nothing Then
@@ -215,18 +215,18 @@ Public Class VPFlow
             "			select IDGDocument, IDGDocument as IDSourceDoc, DocType, case when DocType=N'PDInvoice' or DocType=N'Outgo' then 1 else 0 end as IsOutgo" & vbNewLine & _
             "				, TotalAmount as A, TotalAmountBase as ABase, TotalAmountRef as ARef" & vbNewLine & _
             "			from VPIMadeOutDoc" & vbNewLine & _
-            "			where IDVPInvoicesMadeOut=" & outRes & " and DocDate>=" & SAFServFunctions.SQLDate(BeginDate) & vbNewLine & _
+            "			where IDVPInvoicesMadeOut=" & closingID & " and DocDate>=" & SAFServFunctions.SQLDate(BeginDate) & vbNewLine & _
             "			union all select V.IDGDocument, V.IDVDVoucher, case when DocType=N'PDInvoice' or DocType=N'Outgo' then N'Income' else N'Outgo' end, V.IsOutgo" & vbNewLine & _
             "				, V.DocAmount, V.DocAmountBase, V.DocAmountRef" & vbNewLine & _
             "			from VPIMadeOutDoc D inner join VPIMadeOutVoucher V on D.ID=V.IDVPIMadeOutDoc" & vbNewLine & _
-            "			where D.IDVPInvoicesMadeOut=" & outRes & " and V.IDVPInvoicesMadeOut=" & outRes & vbNewLine & _
-            "				and not exists(select * from VPIMadeOutVoucher X where X.IDVPInvoicesMadeOut=" & inRes & " and V.IDVDVoucher=X.IDVDVoucher)" & vbNewLine & _
+            "			where D.IDVPInvoicesMadeOut=" & closingID & " and V.IDVPInvoicesMadeOut=" & closingID & vbNewLine & _
+            "				and not exists(select * from VPIMadeOutVoucher X where X.IDVPInvoicesMadeOut=" & openingID & " and V.IDVDVoucher=X.IDVDVoucher)" & vbNewLine & _
             "			union all select A.IDGDocument, B.IDGDocument, B.DocType, V.IsOutgo" & vbNewLine & _
             "				, V.DocAmount, V.DocAmountBase, V.DocAmountRef" & vbNewLine & _
             "			from VPIMadeOutDoc A" & vbNewLine & _
             "				inner join VPIMadeOutVoucher V on A.IDGDocument=V.IDVDVoucher" & vbNewLine & _
             "				inner join VPIMadeOutDoc B on V.IDGDocument=B.IDGDocument" & vbNewLine & _
-            "			where A.IDVPInvoicesMadeOut=" & inRes & " and B.IDVPInvoicesMadeOut=" & outRes & " and V.IDVPInvoicesMadeOut=" & outRes & " and (A.DocType=N'Income' or A.DocType=N'Outgo')" & vbNewLine & _
+            "			where A.IDVPInvoicesMadeOut=" & openingID & " and B.IDVPInvoicesMadeOut=" & closingID & " and V.IDVPInvoicesMadeOut=" & closingID & " and (A.DocType=N'Income' or A.DocType=N'Outgo')" & vbNewLine & _
             "			) A on R.IDGDocument=A.IDGDocument" & vbNewLine & _
             "   inner join GDocument D on D.ID=R.IDGDocument" & vbNewLine & _
             "where R.IDVPFlow=" & FromID & vbNewLine & _
@@ -276,7 +276,7 @@ Public Class VPFlow
         ' enlistment list also names VPFlowDoc.
         mSAFConnect.Attributes(SAFTypeLibNET.ISAFConnectAttributeEnum.SAFConnectAttributeEnlistmentTable) = "VPFlowRow"
 
-        successfull = True
+        succeeded = True
 
         ' The function has no declared return type, so it returns True on success and Nothing on
         ' every other path.
@@ -286,23 +286,23 @@ Public Class VPFlow
 ' is attempted.
 m100:
         On Error Resume Next
-        PN = Nothing
-        tmpS = Nothing
+        snapshot = Nothing
+        flowHeader = Nothing
         ' A nonzero ID converts to True, so a snapshot that was never created (ID 0) is skipped.
         ' Its voucher rows and documents are deleted before its header.
-        If inRes Then
-            mSAFConnect.ExecuteSQL("delete from VPIMadeOutVoucher where IDVPInvoicesMadeOut=" & inRes & ";delete from VPIMadeOutDoc where IDVPInvoicesMadeOut=" & inRes & ";" & vbNewLine & _
-                "delete from VPInvoicesMadeOut where ID=" & inRes, SQLExecuteEnum.SQLNonquery)
+        If openingID Then
+            mSAFConnect.ExecuteSQL("delete from VPIMadeOutVoucher where IDVPInvoicesMadeOut=" & openingID & ";delete from VPIMadeOutDoc where IDVPInvoicesMadeOut=" & openingID & ";" & vbNewLine & _
+                "delete from VPInvoicesMadeOut where ID=" & openingID, SQLExecuteEnum.SQLNonquery)
         End If
-        If outRes Then
-            mSAFConnect.ExecuteSQL("delete from VPIMadeOutVoucher where IDVPInvoicesMadeOut=" & outRes & ";delete from VPIMadeOutDoc where IDVPInvoicesMadeOut=" & outRes & ";" & vbNewLine & _
-                "delete from VPInvoicesMadeOut where ID=" & outRes, SQLExecuteEnum.SQLNonquery)
+        If closingID Then
+            mSAFConnect.ExecuteSQL("delete from VPIMadeOutVoucher where IDVPInvoicesMadeOut=" & closingID & ";delete from VPIMadeOutDoc where IDVPInvoicesMadeOut=" & closingID & ";" & vbNewLine & _
+                "delete from VPInvoicesMadeOut where ID=" & closingID, SQLExecuteEnum.SQLNonquery)
         End If
         ' The progress dialog is always closed. The error message is shown only when the run did
         ' not complete.
         If Not action Is Nothing Then
             action.Notify(1001, enuSAFNotifies.SAFNotifyNextProgress, "", Nothing)
-            If Not successfull Then
+            If Not succeeded Then
                 action.MsgBox(1001, mSAFConnect.Parent.Translate("Mes_ReportError", SAFLanguageEnum.SAFLanguageDefault, SAFLanguageEnum.SAFLanguageENU), 48, "", "")
             End If
             ' uninit progress dialog
