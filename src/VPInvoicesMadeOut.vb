@@ -182,7 +182,7 @@ Imports Mellaria.SAF.ServFunctions
 68:   If Not aCallBack Is Nothing Then
 69:     aCallBack.Notify(1001, enuSAFNotifies.SAFNotifyUpdateWait, "", Nothing)
 70:   End If
-      Dim acount3 As String = "", select4 As String = "", strTaxFields As String = ""
+      Dim select3 As String = "", select4 As String = "", strTaxFields As String = ""
 
 71:   If CBool(mSAFConnect.GetUserOption(0, "Export", "KMDInfBByVendor", 0, False)) Then
 72:     IDGRCompanyFld = "IDGRCompany"
@@ -207,7 +207,7 @@ Imports Mellaria.SAF.ServFunctions
                      "           from PDInvoiceRow A with (nolock) inner join GRTax B with (nolock) on B.ID=A.IDGRTax" & vbCrLf & _
                      "           group by A.IDPDInvoice, A.IDGRCompany, A.SourceDocNo, A.DocDate"
 
-79:   acount3 = "select D.ID, D." & IDGRCompanyFld & " as IDGRCompany, D.SourceDocNo, D.DocDate, T.TaxCommentP, sum(R." & AmountDocFld & ") as A" & vbCrLf & _
+79:   select3 = "select D.ID, D." & IDGRCompanyFld & " as IDGRCompany, D.SourceDocNo, D.DocDate, T.TaxCommentP, sum(R." & AmountDocFld & ") as A" & vbCrLf & _
         "       from PDInvoice D with (nolock)" & vbCrLf & _
         "           inner join PDInvoiceRow R with (nolock) on D.ID=R.IDPDInvoice" & vbCrLf & _
         "           inner join GRTax T with (nolock) on R.IDGRArticle=T.IDTaxClass" & vbCrLf & _
@@ -237,7 +237,7 @@ Imports Mellaria.SAF.ServFunctions
                   "   left join (select IDPDInvoice, count(*) as C from PDInvoiceRow with (nolock) where Tax" & AmountDocFld & "<>0 group by IDPDInvoice) RT on D.ID=RT.IDPDInvoice" & vbCrLf & _
                   "   left join (select X.IDPDInvoice, count(*) as C from PDInvoiceRow X with (nolock) inner join GRTax Y with (nolock) on Y.ID=X.IDGRTax where Y.TaxCommentP=N'12' group by X.IDPDInvoice) T12 on D.ID=T12.IDPDInvoice" & vbCrLf & _
                   "   left join (" & aTaxData & ") R2 on D.KMDInf=1 and D.ID=R2.IDPDInvoice and R.IDGRCompany=R2.IDGRCompany and R.SourceDocNo=R2.SourceDocNo and R.DocDate=R2.DocDate" & vbCrLf & _
-                  "   left join (" & acount3 & ") R3 on D.ID=R3.ID and D." & IDGRCompanyFld & "=R3.IDGRCompany and D.SourceDocNo=R3.SourceDocNo and D.DocDate=R3.DocDate and R3.TaxCommentP=isnull(DT.TaxCommentP,T.TaxCommentP)" & vbCrLf & _
+                  "   left join (" & select3 & ") R3 on D.ID=R3.ID and D." & IDGRCompanyFld & "=R3.IDGRCompany and D.SourceDocNo=R3.SourceDocNo and D.DocDate=R3.DocDate and R3.TaxCommentP=isnull(DT.TaxCommentP,T.TaxCommentP)" & vbCrLf & _
                   "   left join (" & select4 & ") R4 on D.ID=R4.ID and R.IDGRCompany=R4.IDGRCompany and R.SourceDocNo=R4.SourceDocNo and R.DocDate=R4.DocDate and R4.TaxCommentP=T.TaxCommentP" & vbCrLf & _
                   "   left join GRCompany C with (nolock) on C.ID=isnull(R2.IDGRCompany,D." & IDGRCompanyFld & ")" & vbCrLf & _
                   "where P.IDVPInvoicesMadeOut=" & i & " and C.DisableKMDInf=0" & vbCrLf & _
