@@ -846,8 +846,8 @@ Exit_Renamed:
                 If InStr(1, pIndex, ".", CompareMethod.Binary) > 0 Then
                     mData.let_Attributes(ISAFObjectAttributeEnum.soDisableDependancies, True)
                     Dim vIndex As Integer = InStr(1, pIndex, ".", CompareMethod.Binary)
-                    Dim vField As ISAFObject = mData.Field(Left(pIndex, vIndex - 1))
-                    vField.Field(Mid(pIndex, vIndex + 1)) = value
+                    Dim linkedObj As ISAFObject = mData.Field(Left(pIndex, vIndex - 1))
+                    linkedObj.Field(Mid(pIndex, vIndex + 1)) = value
                 Else
                     mData.let_Field(pIndex, value)
                 End If

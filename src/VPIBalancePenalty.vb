@@ -371,8 +371,8 @@ Public Class VPIBalancePenalty : Implements ISAFObject
         Dim pos As Integer = InStr(1, pIndex, ".", CompareMethod.Binary)
         ' The link field must hold a linked object here, otherwise the next line fails on Nothing.
         ' The deep attribute set above is not reset afterwards.
-        Dim DOD As ISAFObject = mData.Field(Left(pIndex, pos - 1))
-        DOD.Field(Mid(pIndex, pos + 1)) = value
+        Dim linkedObj As ISAFObject = mData.Field(Left(pIndex, pos - 1))
+        linkedObj.Field(Mid(pIndex, pos + 1)) = value
       Else
         'SET Campo. OLE: No puede ponerse el valor directamente por ser 2 punteros.
         mData.let_Field(pIndex, value)

@@ -383,9 +383,9 @@ Imports Mellaria.SAF.ServFunctions
 					mData.let_Attributes(ISAFObjectAttributeEnum.objSubstObject, True)
 					Dim dotIndex As Integer
 					dotIndex = InStr(1, pIndex, ".")
-					Dim sub1 As ISAFObject
-					sub1 = mData.Field(Left(pIndex, dotIndex - 1))
-					sub1.Field(Mid(pIndex, dotIndex + 1)) = Value
+					Dim linkedObj As ISAFObject
+					linkedObj = mData.Field(Left(pIndex, dotIndex - 1))
+					linkedObj.Field(Mid(pIndex, dotIndex + 1)) = Value
 				Else
 					mData.let_Field(pIndex, Value)
 				End If

@@ -466,11 +466,11 @@ CancelReport:
                 If InStr(1, pIndex, ".") > 0 Then
                     mData.let_Attributes(ISAFObjectAttributeEnum.enuSAFCFull, True)
                     Dim I As Integer
-                    Dim CF As ISAFObject
+                    Dim linkedObj As ISAFObject
 
                     I = InStr(1, pIndex, ".")
-                    CF = mData.Field(Left$(pIndex, I - 1))
-                    CF.Field(Mid$(pIndex, I + 1)) = Value
+                    linkedObj = mData.Field(Left$(pIndex, I - 1))
+                    linkedObj.Field(Mid$(pIndex, I + 1)) = Value
                 Else
                     mData.let_Field(pIndex, Value)
                 End If

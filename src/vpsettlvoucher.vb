@@ -494,8 +494,8 @@ Public Class VPSettlVoucher
 					' afterwards.
 					mData.Attributes(ISAFObjectAttributeEnum.sdQuickField) = True
 					Dim separator As Integer = InStr(1, pIndex, ".")
-					Dim tmpObj As ISAFObject = mData.Field(Left(pIndex, separator - 1))
-					tmpObj.Field(Mid(pIndex, separator + 1)) = Value
+					Dim linkedObj As ISAFObject = mData.Field(Left(pIndex, separator - 1))
+					linkedObj.Field(Mid(pIndex, separator + 1)) = Value
 				Else
 					mData.Field(pIndex) = Value
 				End If
