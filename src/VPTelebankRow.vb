@@ -314,14 +314,14 @@ Public Class VPTelebankRow
 				mData.Field(pIndex) = Value
 			Else
 				' A dotted name writes through a linked object and splits only at the first dot.
-				' For "GRCURRENCY.NAME", mPosPoint is 11, the field read is "GRCURRENCY", and
+				' For "GRCURRENCY.NAME", dotPos is 11, the field read is "GRCURRENCY", and
 				' "NAME" is set on the object it returns.
 				If InStr(1, pIndex, ".") > 0 Then
 					' Immediate changes are switched on before the write through the linked
 					' object. This setter never switches them off again.
 					mData.let_Attributes(ISAFObjectAttributeEnum.safObjAttrImmediateChanges, True)
-					Dim mPosPoint As Integer = InStr(1, pIndex, ".")
-					CType(mData.Field(Left(pIndex, mPosPoint - 1)), ISAFObject).Field(Mid(pIndex, mPosPoint + 1)) = Value
+					Dim dotPos As Integer = InStr(1, pIndex, ".")
+					CType(mData.Field(Left(pIndex, dotPos - 1)), ISAFObject).Field(Mid(pIndex, dotPos + 1)) = Value
 				Else
 					mData.let_Field(pIndex, Value)
 				End If
