@@ -83,7 +83,7 @@ Public Class VPIMadeOutDoc
 
         Dim vSDInvoiceRow As ISAFObject
 
-        Dim vClientInfo As String
+        Dim vWorkTable As String
 
         Dim vLock As Boolean
 
@@ -241,11 +241,11 @@ Public Class VPIMadeOutDoc
         ' The work table name is per user, so two users running this at once do not share
         ' rows. It is dropped and rebuilt on each call, and every later statement of the run
         ' reads it.
-        vClientInfo = "tmpInvoiceFromVPI_" & vIDUser
+        vWorkTable = "tmpInvoiceFromVPI_" & vIDUser
         On Error Resume Next
-        mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'" & vClientInfo & "', N'U') IS NOT NULL DROP TABLE " & vClientInfo, SQLExecuteEnum.SQLQueryAndIgnoreErrors)
+        mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'" & vWorkTable & "', N'U') IS NOT NULL DROP TABLE " & vWorkTable, SQLExecuteEnum.SQLQueryAndIgnoreErrors)
         On Error GoTo CreateError
-        mSAFConnect.ExecuteSQL("CREATE TABLE " & vClientInfo & " (ID int, IDVPI int, IDSDInvoice int, IDPartner int, Amount decimal(19,5), CurAmount decimal(19,5))", SQLExecuteEnum.SQLQueryAndIgnoreErrors)
+        mSAFConnect.ExecuteSQL("CREATE TABLE " & vWorkTable & " (ID int, IDVPI int, IDSDInvoice int, IDPartner int, Amount decimal(19,5), CurAmount decimal(19,5))", SQLExecuteEnum.SQLQueryAndIgnoreErrors)
 
         vParams1 = vSite.newISAFParams()
 
@@ -261,7 +261,7 @@ Public Class VPIMadeOutDoc
                 ' penalty row. Amount and CurAmount are the unpaid penalty: penalty in base
                 ' currency minus what has been paid (e.g. 120 - 45 = 75), in the ordinary and
                 ' the current variant.
-                If Not CBool(mSAFConnect.Execute("Lock", vParams1)) Then vLock = True Else mSAFConnect.ExecuteSQL("INSERT INTO " & vClientInfo & " (ID, IDVPI, IDSDInvoice, IDPartner, Amount, CurAmount) SELECT ID, IDVPInvoicesMadeOut, IDGDocument, IDGRCompany, (PAmountBase-PaidPAmountBase), (CurPAmountBase-CurPaidPAmountBase) FROM VPIMadeOutDoc WHERE ID=" & vIDVPIDoc, 0)
+                If Not CBool(mSAFConnect.Execute("Lock", vParams1)) Then vLock = True Else mSAFConnect.ExecuteSQL("INSERT INTO " & vWorkTable & " (ID, IDVPI, IDSDInvoice, IDPartner, Amount, CurAmount) SELECT ID, IDVPInvoicesMadeOut, IDGDocument, IDGRCompany, (PAmountBase-PaidPAmountBase), (CurPAmountBase-CurPaidPAmountBase) FROM VPIMadeOutDoc WHERE ID=" & vIDVPIDoc, 0)
                 vRowCount = vRowCount + 1
             End If
         Next
@@ -309,7 +309,7 @@ Public Class VPIMadeOutDoc
                             & "           inner join SDInvoiceRowPenalty Z with (nolock) on Y.ID=Z.IDSDInvoiceRow" & vbCrLf _
                             & "       where X.IDPartner=C.ID and X.DocDate=" & SQLDate(vDocDateValue, False, True) & ") as InvoiceCount" & vbCrLf _
                             & vbTab & ", case when min(isnull(D.IDWorker,0))=max(isnull(D.IDWorker,0)) then min(D.IDWorker) else null end as IDWorker" & vbCrLf _
-                            & "from " & vClientInfo & " T inner join GRCompany C with (nolock) on C.ID=T.IDPartner" & vbCrLf _
+                            & "from " & vWorkTable & " T inner join GRCompany C with (nolock) on C.ID=T.IDPartner" & vbCrLf _
                             & "   inner join GDocument D with (nolock) on D.ID=T.IDSDInvoice" & vbCrLf _
                             & "group by T.IDPartner, C.ID, C.Name, C.LocationAddr, C.IDGRTermPayment, C.IDDebtAccount, C.ReferenceNoS", "", "", "", 9)
         ' No partner rows means nothing is selected, everything selected is locked, or no
@@ -402,7 +402,7 @@ Public Class VPIMadeOutDoc
                     & If(vFillBRAccount, ", (SELECT MIN(X.IDRealAccount) FROM GRArticle X WHERE X.ID=" & vIDGRArticle & ")", ", NULL") & vbCrLf _
                     & vbTab & ", D.IDGRProject, D.IDGRDepartment, D.IDGRCompany, D.IDWorker" & vbCrLf _
                     & vbTab & ", D.IDGARegister1, D.IDGARegister2, D.IDGARegister3, D.IDGARegister4, D.IDGARegister5, D.IDGBRegister1, D.IDGBRegister2, D.IDGBRegister3, D.IDGBRegister4, D.IDGBRegister5" & vbCrLf _
-                    & "FROM " & vClientInfo & " T INNER JOIN GDocument D ON D.ID=T.IDSDInvoice" & vbCrLf _
+                    & "FROM " & vWorkTable & " T INNER JOIN GDocument D ON D.ID=T.IDSDInvoice" & vbCrLf _
                     & vbTab & "inner join GRArticle A with (nolock) on A.ID=" & vIDGRArticle & vbCrLf _
                     & "WHERE T.IDPartner=" & CStr(vPartners.Field("IDPartner")) & vbCrLf _
                     & "GROUP BY T.IDSDInvoice, A.ID, A.IDGRUnit, A.ArticleType, D.IDGRProject, D.IDGRDepartment, D.IDGRCompany, D.IDWorker, D.IDGARegister1, D.IDGARegister2, D.IDGARegister3, D.IDGARegister4, D.IDGARegister5, D.IDGBRegister1, D.IDGBRegister2, D.IDGBRegister3, D.IDGBRegister4, D.IDGBRegister5", SQLExecuteEnum.SQLQueryAndIgnoreErrors)
@@ -414,7 +414,7 @@ Public Class VPIMadeOutDoc
                 ' penalty minus invoiced minus paid, e.g. 100 - 20 - 30 = 50.
                 mSAFConnect.ExecuteSQL("INSERT INTO SDInvoiceRowPenalty (IDSDInvoiceRow, IDSourceDoc, BeginPeriod, EndPeriod, DayCount, PenaltyPercent, DueAmount, DueAmountBase, DueAmountRef, PAmount, PAmountBase, PAmountRef, Amount, AmountBase, AmountRef, InvPAmount, InvPAmountBase, InvPAmountRef) " _
                                      & "SELECT R.ID, P.IDGDocument, PP.BeginP, PP.EndP, cast(PP.EndP as int)-cast(PP.BeginP as int), P.PenaltyPercent, PP.DueA, PP.DueABase, PP.DueARef, PP.PA, PP.PABase, PP.PARef, PP.A, PP.ABase, PP.ARef, PP.InvA, PP.InvABase, PP.InvARef " _
-                                     & "FROM ((" & vClientInfo & " T INNER JOIN VPIMadeOutDoc P ON P.ID=T.ID) " _
+                                     & "FROM ((" & vWorkTable & " T INNER JOIN VPIMadeOutDoc P ON P.ID=T.ID) " _
                                      & "INNER JOIN (SELECT IDVPIMadeOutDoc, BeginPeriod AS BeginP, EndPeriod AS EndP, SUM(DueAmount) AS DueA, SUM(DueAmountBase) AS DueABase, SUM(DueAmountRef) AS DueARef" & If(CBool(ParamsValue(pParams, "CurrentPenalty")), ", SUM(CurPAmount) AS PA, SUM(CurPAmountBase) AS PABase, SUM(CurPAmountRef) AS PARef, SUM(CurPAmount-CurInvPAmount-CurPaidPAmount) AS A, SUM(CurPAmountBase-CurInvPAmountBase-CurPaidPAmountBase) AS ABase, SUM(CurPAmountRef-CurInvPAmountRef-CurPaidPAmountRef) AS ARef, SUM(CurInvPAmount) AS InvA, SUM(CurInvPAmountBase) AS InvABase, SUM(CurInvPAmountRef) AS InvARef", ", SUM(PAmount) AS PA, SUM(PAmountBase) AS PABase, SUM(PAmountRef) AS PARef, SUM(PAmount-InvPAmount-PaidPAmount) AS A, SUM(PAmountBase-InvPAmountBase-PaidPAmountBase) AS ABase, SUM(PAmountRef-InvPAmountRef-PaidPAmountRef) AS ARef, SUM(InvPAmount) AS InvA, SUM(InvPAmountBase) AS InvABase, SUM(InvPAmountRef) AS InvARef") & " FROM VPIMadeOutPenalty GROUP BY IDVPIMadeOutDoc, BeginPeriod, EndPeriod) PP ON PP.IDVPIMadeOutDoc=P.ID) " _
                                      & "INNER JOIN SDInvoiceRow R ON R.SourceIDFirst=P.IDGDocument " _
                                      & "WHERE T.IDPartner=" & CStr(vPartners.Field("IDPartner")) & " AND R.IDDoc=" & vIDSDInvoice, SQLExecuteEnum.SQLQueryAndIgnoreErrors)
@@ -443,7 +443,7 @@ Public Class VPIMadeOutDoc
                 If vExplanation <> "" Then
                     vParams1 = vSite.newISAFParams()
                     ParamsValue(vParams1, "DocObj") = vSite.InitObject("SELECT R.ID" & vbCrLf _
-                                                    & "FROM " & vClientInfo & " T INNER JOIN VPIMadeOutDoc P ON P.ID=T.ID" & vbCrLf _
+                                                    & "FROM " & vWorkTable & " T INNER JOIN VPIMadeOutDoc P ON P.ID=T.ID" & vbCrLf _
                                                     & vbTab & "INNER JOIN SDInvoiceRow R ON R.SourceIDFirst=P.IDGDocument" & vbCrLf _
                                                     & "WHERE T.IDPartner=" & CStr(vPartners.Field("IDPartner")) & " AND R.IDDoc=" & vIDSDInvoice, "", "", "", 1)
                     ParamsValue(vParams1, "OptionName") = "PSDInvoice"
