@@ -28,7 +28,6 @@ Public Class VPBalanceDoc
       End If
     End If
 
-    Dim methodName As String = name
     Return mData.Execute(name, params)
   End Function
 

@@ -34,8 +34,6 @@ Public Class VPFlowRow
             End If
         End If
 
-        Dim tname As String = name
-
         Return mData.Execute(name, params)
     End Function
 

@@ -40,8 +40,6 @@ Public Class VPIMadeOutVoucher
             End If
         End If
 
-        Dim tmp As String = name
-
             Return mData.Execute(name, params)
 
     End Function

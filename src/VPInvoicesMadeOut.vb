@@ -131,7 +131,7 @@ Imports Mellaria.SAF.ServFunctions
 55:   If Not aCallBack Is Nothing Then
 56:     aCallBack.Notify(1001, enuSAFNotifies.SAFNotifyUpdateWait, "", Nothing)
 57:   End If
-      Dim aTaxData As String = "", strFields As String = "", AggGroupFld As String = "", aTaxCommentS As String = "", aTaxDataP As String = ""
+      Dim aTaxData As String = "", strFields As String = "", aTaxCommentS As String = "", aTaxDataP As String = ""
 
 58:   If CBool(mSAFConnect.GetUserOption(0, "Export", "KMDInfAByBuyer", 0, False)) Then
 59:     IDGRCompanyFld = "IDGRCompany"

@@ -25,7 +25,6 @@ Imports Mellaria.SAF.ServFunctions
                 SAFServFunctions.ParamsValue(params, "ID", "1") = pID
             End If
         End If
-        Dim strName = name
         ISAFObject_Execute = mData.Execute(name, params)
     End Function
 

@@ -29,7 +29,6 @@ Public Class VPTelebankRow
 			If pID <> 0 Then SAFServFunctions.ParamsValue(params, New String() {"ID", "1"}) = pID
 		End If
 
-		Dim sName As String = name
 		' The ID reaches mData only through params. The third argument is always 0.
 		Return mData.Execute(name, params, 0)
 	End Function

@@ -35,7 +35,6 @@ Public Class VPSettlVoucher
 			params = mSAFConnect.Parent.newISAFParams
 			If pID <> 0 Then SAFServFunctions.ParamsValue(params, "ID", "1") = pID
 		End If
-		Dim iName As String = name
 		' Execute always forwards 0 as the ID; the ID travels only inside params.
 		Return mData.Execute(name, params, 0)
 		
