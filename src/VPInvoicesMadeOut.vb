@@ -34,7 +34,6 @@ Imports Mellaria.SAF.ServFunctions
   End Property
 
   Public Function MakeReport(ByRef Params As ISAFParams)
-    Dim mRes As Object = Nothing
     If ParamsCount(Params, "ID") > 0 Then
       Dim mHeader As ISAFObject = mSAFConnect.Parent.InitObject(SAFType, "", "ID=" & ParamsValue(Params, "ID", "1"), "", 4)
       If Not mHeader.EOF Then
@@ -45,7 +44,7 @@ Imports Mellaria.SAF.ServFunctions
       End If
       mHeader = Nothing
     End If
-    Return mRes
+    Return Nothing
   End Function
 
   Public Function AfterUpdate(ByRef pParams As ISAFParams)

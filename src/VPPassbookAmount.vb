@@ -25,11 +25,9 @@ Public Class VPPassbookAmount
             If pID <> 0 Then ServFunctions.ParamsValue(params, "ID", "1") = pID
         End If
 
-        Dim pName As String = name
-
         ' Only Case Else exists, so every command name goes to the engine. Commands specific to
         ' this object would go as cases before it.
-        Select Case pName
+        Select Case name
             Case Else
                 Execute = mData.Execute(name, params)
         End Select
