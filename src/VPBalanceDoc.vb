@@ -550,10 +550,7 @@ Public Class VPBalanceDoc
   ''' The result of the data object is returned unchanged.
   ''' </summary>
   Private Function ISAFObjectAddNew() As Boolean Implements ISAFObject.AddNew
-
-    Dim retval As Boolean
-    retval = mData.AddNew()
-    Return retval
+    Return mData.AddNew()
   End Function
 
   ''' <summary>

@@ -293,15 +293,11 @@ Public Class VPFlowRow
     End Function
 
     Private Function ISAFObject_AddNew() As Boolean Implements ISAFObject.AddNew
-        Dim result As Boolean = mData.AddNew()
-
-        Return result
+        Return mData.AddNew()
     End Function
 
     Private Function ISAFObject_Update() As Boolean Implements ISAFObject.Update
-        Dim result As Boolean = mData.Update()
-
-        Return result
+        Return mData.Update()
     End Function
 
     Private Function ISAFObject_CancelUpdate() As Boolean Implements ISAFObject.CancelUpdate

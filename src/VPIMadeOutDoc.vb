@@ -1240,17 +1240,11 @@ CreateError:
     End Function
 
     Private Function ISAFObject_AddNew() As Boolean Implements SAFTypeLibNET.ISAFObject.AddNew
-        Dim Ret As Boolean
-
-        Ret = mData.AddNew
-        Return Ret
+        Return mData.AddNew
     End Function
 
     Private Function ISAFObject_Update() As Boolean Implements SAFTypeLibNET.ISAFObject.Update
-        Dim Ret As Boolean
-
-        Ret = mData.Update
-        Return Ret
+        Return mData.Update
     End Function
 
     Private Function ISAFObject_CancelUpdate() As Boolean Implements SAFTypeLibNET.ISAFObject.CancelUpdate

@@ -547,15 +547,11 @@ L0:
     End Function
 
     Private Function ISAFObject_AddNew() As Boolean Implements ISAFObject.AddNew
-        Dim Res As Boolean
-        Res = mData.AddNew()
-        Return Res
+        Return mData.AddNew()
     End Function
 
     Private Function ISAFObject_Update() As Boolean Implements ISAFObject.Update
-        Dim Res As Boolean
-        Res = mData.Update()
-        Return Res
+        Return mData.Update()
     End Function
 
     Private Function ISAFObject_CancelUpdate() As Boolean Implements ISAFObject.CancelUpdate

@@ -596,13 +596,11 @@ Public Class VPSettlDoc
 	End Function
 
 	Private Function AddNew() As Boolean Implements ISAFObject.AddNew
-		Dim pResult As Boolean = mData.AddNew()
-		Return pResult
+		Return mData.AddNew()
 	End Function
 
 	Private Function Update() As Boolean Implements ISAFObject.Update
-		Dim pResult As Boolean = mData.Update()
-		Return pResult
+		Return mData.Update()
 	End Function
 
 	Private Function CancelUpdate() As Boolean Implements ISAFObject.CancelUpdate
