@@ -303,7 +303,7 @@ m100:
         If Not action Is Nothing Then
             action.Notify(1001, enuSAFNotifies.SAFNotifyNextProgress, "", Nothing)
             If Not succeeded Then
-                action.MsgBox(1001, mSAFConnect.Parent.Translate("Mes_ReportError", SAFLanguageEnum.SAFLanguageDefault, SAFLanguageEnum.SAFLanguageENU), 48, "", "")
+                action.MsgBox(1001, mSAFConnect.Parent.Translate("Mes_ReportError", SAFLanguageEnum.SAFLanguageDefault, SAFLanguageEnum.SAFLanguageENU), SAFMsgBoxStyle.SAFMsgError, "", "")
             End If
             ' uninit progress dialog
             action.Notify(1001, enuSAFNotifies.SAFNotifyRemoveProgress, "", Nothing)

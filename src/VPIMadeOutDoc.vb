@@ -215,7 +215,7 @@ Public Class VPIMadeOutDoc
             ParamsValue(vParams2, "DocDateValue", "DateFormat") = True
             ParamsValue(vParams2, "DocDateValue", "DefaultValue") = vPromptDate
 
-            If vCallBack.InputBox(1001, vParams2, 1, "") Then
+            If vCallBack.InputBox(1001, vParams2, SAFMsgBoxStyle.OKCancel, "") Then
                 If IsDate(ParamsValue(vParams2, "DocDate")) Then vDocDateValue = ParamsValue(vParams2, "DocDate")
                 vBRAccount = ParamsValue(vParams2, "BRAccount")
                 vPromptDateValue = ParamsValue(vParams2, "PromptDate")
@@ -542,7 +542,7 @@ CreateError:
 
         If Not vCallBack Is Nothing Then
             vCallBack.Notify(1001, enuSAFNotifies.SAFNotifyEventNext, "", Nothing)
-            If vErrorText <> "" Then vCallBack.MsgBox(1001, vErrorText, 64, "", "", 0)
+            If vErrorText <> "" Then vCallBack.MsgBox(1001, vErrorText, SAFMsgBoxStyle.SAFInformation, "", "", 0)
             vCallBack.Notify(1001, enuSAFNotifies.SAFNotifyEventEndWork, "", Nothing)
         End If
     End Function
