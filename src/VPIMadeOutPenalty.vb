@@ -61,7 +61,6 @@ Public Class VPIMadeOutPenalty
 
         ' This runs after any drops above. It is reached whether or not the version check matched.
         mData.Execute("UpdateTableStruc", pParams, 0)
-L0:
     End Function
 #Region "Implements ISAFObject"
 
