@@ -851,7 +851,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         MsgBoxOkCancel = 1
         SAFOKCancel = 1
         saftOKCancel = 1
-        ' Exclamation icon (VB MsgBoxStyle.Exclamation): warnings and the report-error message (CType(48, ...), VPFlow's 48, VPPassbook's vbExclamation at the same place as SAFMsgError/enuSAFError).
+        ' Exclamation icon (VB MsgBoxStyle.Exclamation): warnings and the report-error message (CType(48, ...), VPPassbook's vbExclamation at the same place as SAFMsgError/enuSAFError).
         Exclamation = 48
         vbExclamation = 48
         MsgBoxExclamation = 48
