@@ -29,7 +29,7 @@ Partial Public Class VDVoucher
         Dim rs As ISAFObject, rsE As ISAFObject, rsSDoc As ISAFObject
         Dim rsCallBack As ISAFCallback = Nothing
         Dim rsSAFServer As ISAFServer
-        Dim sSQL, sDocName, sOrderDate, sDocNoValue As String
+        Dim sSourceDoc, sDocName, sOrderDate, sDocNoValue As String
         Dim newDocNo As String
         Dim IDInterimAccount, IDLiabilitiesAccount, IDUser, i, n, nOption, sSeries As Integer
         Dim NoUpdate As Boolean
@@ -41,7 +41,7 @@ Partial Public Class VDVoucher
         Dim InterimAccount(), CurList() As String
         On Error GoTo Exception
 
-        sSQL = SatFunct.ParamsValue(pParams, "SourceDoc")
+        sSourceDoc = SatFunct.ParamsValue(pParams, "SourceDoc")
 
         sDocName = "BDBookingO"
 
@@ -56,7 +56,7 @@ Partial Public Class VDVoucher
         ' The source name is concatenated into SQL as a table name and as literals, so anything
         ' but letters, digits and underscore aborts before any query. With Option Compare Text the
         ' pattern also admits lowercase letters.
-        If sSQL Like "*[!A-Z0-9_]*" Then GoTo Exception
+        If sSourceDoc Like "*[!A-Z0-9_]*" Then GoTo Exception
 
         mBaseCurrency = CInt(mSAFConnect.GetOption(0, "GRCurrency", "BaseCurrency", 0, False))
         rs = mSAFConnect.Parent.InitObject("SELECT Code FROM GRCurrency WHERE ID=" & mBaseCurrency, "", "", "", SAFRecordSetType.SAFSReadOnly)
@@ -93,7 +93,7 @@ Partial Public Class VDVoucher
                     NotCreated = True
                 Else
                     rs = rsSAFServer.InitObject("SELECT COUNT(REL.ID) AS C, MAX(REL.IDNextDoc) AS IDNextDoc FROM GDocRel REL INNER JOIN L_BDBookingO L ON L.IDRef=REL.IDNextDoc WHERE REL.IDPrevDoc=" & ID _
-                                       & " AND REL.PrevDocName=N'" & sSQL & "' AND REL.NextDocName=N'BDBookingO'", "", "", "", SAFRecordSetType.SAFSReadOnly)
+                                       & " AND REL.PrevDocName=N'" & sSourceDoc & "' AND REL.NextDocName=N'BDBookingO'", "", "", "", SAFRecordSetType.SAFSReadOnly)
                     ' With no earlier booking, a new one is staged. With exactly one, the row is
                     ' staged with PrevCreated=1 and that booking's ID, so the booking is rebuilt
                     ' instead of duplicated. Two or more cannot be rebuilt as one target and abort
@@ -102,10 +102,10 @@ Partial Public Class VDVoucher
                         ' IDNextDoc stays NULL here. It is filled once the booking header is
                         ' saved, and rows still NULL at the end are dropped.
                         mSAFConnect.ExecuteSQL("INSERT INTO GDocRel (SessionID, IDPrevDoc, SortNo, PrevDocName, NextDocName) VALUES (" & fldSession & ", " & ID & ", " & nID & ", " _
-                                               & "'" & sSQL & "', 'BDBookingO')", SQLExecuteEnum.SAFExecuteSQL)
+                                               & "'" & sSourceDoc & "', 'BDBookingO')", SQLExecuteEnum.SAFExecuteSQL)
                     ElseIf CInt(rs.Field("C")) < 2 Then
                         mSAFConnect.ExecuteSQL("INSERT INTO GDocRel (SessionID, IDPrevDoc, SortNo, PrevCreated, PrevTargetID, PrevDocName, NextDocName) " _
-                                               & "VALUES (" & fldSession & ", " & ID & ", " & nID & ", 1, " & CStr(rs.Field("IDNextDoc")) & ",'" & sSQL & "', 'BDBookingO')", SQLExecuteEnum.SAFExecuteSQL)
+                                               & "VALUES (" & fldSession & ", " & ID & ", " & nID & ", 1, " & CStr(rs.Field("IDNextDoc")) & ",'" & sSourceDoc & "', 'BDBookingO')", SQLExecuteEnum.SAFExecuteSQL)
                     Else
                         cError = rsSAFServer.Translate("Err_CombinedTarget", SAFLanguageEnum.SFOLanguage, SAFLanguageEnum.SAFLanguage)
                         GoTo Exception
@@ -194,9 +194,9 @@ Partial Public Class VDVoucher
         End If
         ' Options are keyed by source, direction and target; for example, SourceDoc VDVoucher on
         ' an outgoing payment gives "VDVoucherOut.BDBookingO".
-        IDInterimAccount = CInt(mSAFConnect.GetUserOption(IDUser, sSQL & tmpBRegID & "." & sDocName, "InterimAccount", 0, False))
+        IDInterimAccount = CInt(mSAFConnect.GetUserOption(IDUser, sSourceDoc & tmpBRegID & "." & sDocName, "InterimAccount", 0, False))
 
-        IDLiabilitiesAccount = CInt(mSAFConnect.GetUserOption(IDUser, sSQL & tmpBRegID & "." & sDocName, "LiabilitiesAccount", 0, False))
+        IDLiabilitiesAccount = CInt(mSAFConnect.GetUserOption(IDUser, sSourceDoc & tmpBRegID & "." & sDocName, "LiabilitiesAccount", 0, False))
 
         dlgParams = rsSAFServer.newISAFParams
 
@@ -204,7 +204,7 @@ Partial Public Class VDVoucher
         If Len(SatFunct.ParamsValue(pParams, "ODocNo")) > 0 Then
             newDocNo = SatFunct.ParamsValue(pParams, "ODocNo")
         Else
-            newDocNo = UCase(mSAFConnect.GetUserOption(IDUser, sSQL & tmpBRegID & "." & sDocName, "SourceDocNo", "FromSourceDoc", False))
+            newDocNo = UCase(mSAFConnect.GetUserOption(IDUser, sSourceDoc & tmpBRegID & "." & sDocName, "SourceDocNo", "FromSourceDoc", False))
         End If
 
         rs = mSAFConnect.Parent.InitObject("SELECT ID, Code FROM GRCurrency ORDER BY ID", "", "", "", SAFRecordSetType.SAFSReadOnly)
@@ -476,7 +476,7 @@ Partial Public Class VDVoucher
         rsE = rsSAFServer.InitObject("SELECT D.ID, REL.PrevCreated, REL.PrevTargetID, D.SourceDocNo, D.DocDate, D.DealDate, D.IDGRCurrency, D.ExchangeRate, D.ExchangeRateRef" _
                                               & vbCrLf & vbTab & ", D.Description, D.Explanation, D.IsCertified" & AddFields _
                                               & vbCrLf & vbTab & ", (SELECT COUNT(*) FROM VDVoucherRow X WHERE D.ID=X.IDVDVoucher AND X.IDBRAccount IS NULL) AS EmptyAccounts" _
-                                              & vbCrLf & "FROM " & sSQL & " D INNER JOIN GDocRel REL ON D.ID=REL.IDPrevDoc" _
+                                              & vbCrLf & "FROM " & sSourceDoc & " D INNER JOIN GDocRel REL ON D.ID=REL.IDPrevDoc" _
                                               & vbCrLf & "WHERE REL.SessionID=" & fldSession _
                                               & vbCrLf & "ORDER BY D.ID", "", "", "", SAFRecordSetType.SAFSReadOnly)
 
@@ -721,10 +721,10 @@ NextDoc:    rsSDoc = Nothing
                         tempParams = rsSAFServer.newISAFParams
                         SatFunct.ParamsValue(tempParams, "ID", "1") = .Field("ID")
                         SatFunct.ParamsValue(tempParams, "IsCreated") = True
-                        SatFunct.ParamsValue(tempParams, "CreatedBy" & sSQL) = True
+                        SatFunct.ParamsValue(tempParams, "CreatedBy" & sSourceDoc) = True
                         .Execute("AfterUpdate", tempParams, 0)
                         If mSAFConnect.GetAudit(0, "Document", sDocName, 0, 8) = 8 Then
-                            mSAFConnect.WriteLog(LogActionEnum.SAFLAInsert, sDocName, .Field("ID"), sDocName & " Created/Updated (from: " & sSQL & tmpBRegID & ")", .Field("SourceDocNo"), CInt(CDate(.Field("DocDate")).ToOADate()))
+                            mSAFConnect.WriteLog(LogActionEnum.SAFLAInsert, sDocName, .Field("ID"), sDocName & " Created/Updated (from: " & sSourceDoc & tmpBRegID & ")", .Field("SourceDocNo"), CInt(CDate(.Field("DocDate")).ToOADate()))
                         End If
                         SatFunct.ParamsValue(pParams, "TargetID", i) = .Field("ID")
                         tempParams = Nothing
@@ -737,7 +737,7 @@ NextDoc:    rsSDoc = Nothing
                         & vbCrLf & "SET IDBRAccount=" & IDInterimAccount _
                         & vbCrLf & "WHERE IDVDVoucher=" & CStr(rs.Field("IDPrevDoc")), SQLExecuteEnum.SAFExecuteNonQuery)
 
-                rsSDoc = rsSAFServer.InitObject(sSQL, "", "ID=" & CStr(rs.Field("IDPrevDoc")), "", SAFRecordSetType.SAFSBatchOptimistic)
+                rsSDoc = rsSAFServer.InitObject(sSourceDoc, "", "ID=" & CStr(rs.Field("IDPrevDoc")), "", SAFRecordSetType.SAFSBatchOptimistic)
 
                 With rsSDoc
                     If Not .EOF Then
