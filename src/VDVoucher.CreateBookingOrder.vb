@@ -37,7 +37,7 @@ Partial Public Class VDVoucher
         Dim fldSession As Integer
         Dim NewCur As Integer
         Dim nID As Integer, ID As Integer
-        Dim tmpBRegID As String
+        Dim sDirection As String
         Dim InterimAccount(), CurList() As String
         On Error GoTo Exception
 
@@ -188,15 +188,15 @@ Partial Public Class VDVoucher
         Dim InterimAccountDefValue As String = ""
 
         If IsOutgoNext Then
-            tmpBRegID = "Out"
+            sDirection = "Out"
         Else
-            tmpBRegID = "In"
+            sDirection = "In"
         End If
         ' Options are keyed by source, direction and target; for example, SourceDoc VDVoucher on
         ' an outgoing payment gives "VDVoucherOut.BDBookingO".
-        IDInterimAccount = CInt(mSAFConnect.GetUserOption(IDUser, sSourceDoc & tmpBRegID & "." & sDocName, "InterimAccount", 0, False))
+        IDInterimAccount = CInt(mSAFConnect.GetUserOption(IDUser, sSourceDoc & sDirection & "." & sDocName, "InterimAccount", 0, False))
 
-        IDLiabilitiesAccount = CInt(mSAFConnect.GetUserOption(IDUser, sSourceDoc & tmpBRegID & "." & sDocName, "LiabilitiesAccount", 0, False))
+        IDLiabilitiesAccount = CInt(mSAFConnect.GetUserOption(IDUser, sSourceDoc & sDirection & "." & sDocName, "LiabilitiesAccount", 0, False))
 
         dlgParams = rsSAFServer.newISAFParams
 
@@ -204,7 +204,7 @@ Partial Public Class VDVoucher
         If Len(SatFunct.ParamsValue(pParams, "ODocNo")) > 0 Then
             newDocNo = SatFunct.ParamsValue(pParams, "ODocNo")
         Else
-            newDocNo = UCase(mSAFConnect.GetUserOption(IDUser, sSourceDoc & tmpBRegID & "." & sDocName, "SourceDocNo", "FromSourceDoc", False))
+            newDocNo = UCase(mSAFConnect.GetUserOption(IDUser, sSourceDoc & sDirection & "." & sDocName, "SourceDocNo", "FromSourceDoc", False))
         End If
 
         rs = mSAFConnect.Parent.InitObject("SELECT ID, Code FROM GRCurrency ORDER BY ID", "", "", "", SAFRecordSetType.SAFSReadOnly)
@@ -724,7 +724,7 @@ NextDoc:    rsSDoc = Nothing
                         SatFunct.ParamsValue(tempParams, "CreatedBy" & sSourceDoc) = True
                         .Execute("AfterUpdate", tempParams, 0)
                         If mSAFConnect.GetAudit(0, "Document", sDocName, 0, 8) = 8 Then
-                            mSAFConnect.WriteLog(LogActionEnum.SAFLAInsert, sDocName, .Field("ID"), sDocName & " Created/Updated (from: " & sSourceDoc & tmpBRegID & ")", .Field("SourceDocNo"), CInt(CDate(.Field("DocDate")).ToOADate()))
+                            mSAFConnect.WriteLog(LogActionEnum.SAFLAInsert, sDocName, .Field("ID"), sDocName & " Created/Updated (from: " & sSourceDoc & sDirection & ")", .Field("SourceDocNo"), CInt(CDate(.Field("DocDate")).ToOADate()))
                         End If
                         SatFunct.ParamsValue(pParams, "TargetID", i) = .Field("ID")
                         tempParams = Nothing
