@@ -16,7 +16,7 @@ Partial Public Class VDVoucher
         Dim Callback As SAFTypeLibNET.ISAFCallback = Nothing
         Dim DocsCreated As Boolean
         Dim AllDocsPaid As Boolean
-        Dim IDVDocs As Boolean
+        Dim SingleDoc As Boolean
         Dim CurRec As Integer
         Dim CreateVDV As Boolean
         Dim DocDate As Date
@@ -52,9 +52,9 @@ Partial Public Class VDVoucher
         Dim TableName As String
         Dim DocObject As String
 
-        ' IDVDocs marks exactly one selected document.
+        ' SingleDoc marks exactly one selected document.
         If ParamsCount(Params, "ID") = 1 Then
-            IDVDocs = True
+            SingleDoc = True
         End If
 
         PaymentType = Trim(CStr(ParamsValue(Params, "VTypeName")))
@@ -235,7 +235,7 @@ Partial Public Class VDVoucher
                 Else
                     ' With a single selected document and a nonzero Amount, that amount is
                     ' used directly and the per-document lookup is skipped.
-                    If IDVDocs = True Then
+                    If SingleDoc = True Then
                         If Not ParamsValue(Params, "Amount") = 0 Then
                             NewAmt = ParamsValue(Params, "Amount")
 
@@ -528,7 +528,7 @@ lbContinue:
             ' PromptDate. FromSourceDoc leaves the date choice to DocDateOpt. Several
             ' documents sharing one PromptDate give that date.
             If CStr(mSAFConnect.GetUserOption(ID, DocTypeName, "DocDate", "Current", False)) = "PromptDate" Then
-                If IDVDocs Then
+                If SingleDoc Then
                     oRS = mSAFConnect.Parent.InitObject("select PromptDate from " + DocObject + " where ID=" + CStr(CInt(ParamsValue(Params, "ID", "1"))), "", "", "", SAFRecordSetType.enuSAFDynamicset)
                     DocDate = oRS.Field("PromptDate")
                     oRS.Attributes(ISAFObjectAttributeEnum.enuSAFEOFBOFDeleted) = True
@@ -713,7 +713,7 @@ lbContinue:
 
             ParamsValue(DefPar, "Amount", "NumericFormat") = True
 
-            If IDVDocs = True Then
+            If SingleDoc = True Then
                 ParamsValue(DefPar, "SourceDocNo") = ""
             End If
 
