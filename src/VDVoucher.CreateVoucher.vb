@@ -21,7 +21,7 @@ Partial Public Class VDVoucher
         Dim CreateVDV As Boolean
         Dim DocDate As Date
         Dim DocType As Boolean
-        Dim SkipAct As Boolean
+        Dim SkipDialog As Boolean
         Dim DocTypeName As String
         Dim ErrDescr As String
         Dim ErrNo As Integer
@@ -138,7 +138,7 @@ Partial Public Class VDVoucher
 
         ' Overwrite skips the dialog and pays a single document.
         If ParamsValue(Params, "OverWrite") Then
-            SkipAct = True
+            SkipDialog = True
             VID = ParamsValue(Params, "ID", "1")
 
             If VID = 0 Then
@@ -671,7 +671,7 @@ lbContinue:
 
         ' The dialog is shown only with a callback and never in overwrite mode. Otherwise the
         ' computed defaults go straight to the procedure.
-        If Not Callback Is Nothing And Not SkipAct Then
+        If Not Callback Is Nothing And Not SkipDialog Then
             ParamsValue(DefPar, "DocDate") = New Object() {"", "PromptDate"}
             ParamsValue(DefPar, "DocDate", "DefaultValue") = DocDateOpt
             ParamsValue(DefPar, "DocDate", "Translate") = True
