@@ -328,16 +328,16 @@ Partial Public Class VDVoucher
             xCodeGroup = "VDBank"
         End If
 
-        Dim xDF As Integer
-        Dim xDT As Integer
+        Dim xDocSeriesID As Integer
+        Dim xDocTypeID As Integer
         ' Document type and series come from options keyed by group and direction, for example
         ' "VDCashIn".
-        xDT = mSAFConnect.GetUserOption(0, xCodeGroup & xDirection, "GRDocType", 0, False)
-        xDF = mSAFConnect.GetUserOption(0, xCodeGroup & xDirection, "GRDocSeries", 0, False)
-        If xDT = 0 Then
+        xDocTypeID = mSAFConnect.GetUserOption(0, xCodeGroup & xDirection, "GRDocType", 0, False)
+        xDocSeriesID = mSAFConnect.GetUserOption(0, xCodeGroup & xDirection, "GRDocSeries", 0, False)
+        If xDocTypeID = 0 Then
             xResult = mSAFConnect.Parent.Translate(xCodeGroup & xDirection, SAFTypeLibNET.SAFLanguageEnum.saftBGN, SAFTypeLibNET.SAFLanguageEnum.saftENG) & " - " & mSAFConnect.Parent.Translate("Err_DocTypeMissing", SAFTypeLibNET.SAFLanguageEnum.saftBGN, SAFTypeLibNET.SAFLanguageEnum.saftENG)
             GoTo ExitConvert
-        ElseIf xDF = 0 Then
+        ElseIf xDocSeriesID = 0 Then
             xResult = mSAFConnect.Parent.Translate(xCodeGroup & xDirection, SAFTypeLibNET.SAFLanguageEnum.saftBGN, SAFTypeLibNET.SAFLanguageEnum.saftENG) & " - " & mSAFConnect.Parent.Translate("Err_DocSeriesMissing", SAFTypeLibNET.SAFLanguageEnum.saftBGN, SAFTypeLibNET.SAFLanguageEnum.saftENG)
             GoTo ExitConvert
         End If
@@ -354,8 +354,8 @@ Partial Public Class VDVoucher
 
                 .Field("IDEREmployee") = GetEmployeeID(mSAFConnect)
                 .Field("IDSAFUser") = mSAFConnect.UserID
-                .Field("IDGRDocType") = xDT
-                .Field("IDGRDocSeries") = xDF
+                .Field("IDGRDocType") = xDocTypeID
+                .Field("IDGRDocSeries") = xDocSeriesID
 
                 .Field("IDGRCurrency") = xCurrencyID
                 ' With a cross rate in use, the rate comes from the amounts so that the base value
