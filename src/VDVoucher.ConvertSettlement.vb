@@ -343,7 +343,7 @@ Partial Public Class VDVoucher
         End If
 
         Dim xTarget As SAFTypeLibNET.ISAFObject
-        Dim xID2 As Integer = 0
+        Dim xNewID As Integer = 0
 
         ' "0=1" opens an empty recordset that is used only to add the new document.
         xTarget = mSAFConnect.Parent.InitObject(xCodeGroup, "", "0=1", "", SAFTypeLibNET.SAFRecordSetType.saftDynamicCursor)
@@ -419,7 +419,7 @@ Partial Public Class VDVoucher
 
                 ' The ID is read before the validity check so that ExitConvert can delete a
                 ' document that was saved but is invalid.
-                xID2 = CInt(.Field("ID"))
+                xNewID = CInt(.Field("ID"))
 
                 If Not .IsValid Then
                     xResult = mSAFConnect.Parent.Translate("Err_CreateDoc", SAFTypeLibNET.SAFLanguageEnum.saftBGN, SAFTypeLibNET.SAFLanguageEnum.saftENG) & vbCrLf & .Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.saftLastError)
@@ -441,34 +441,34 @@ Partial Public Class VDVoucher
                 ' gives 196.00 against 195.58, a difference of 0.42. The source table name is
                 ' bracket-escaped because it is built into the SQL.
                 Dim xRowAmount As String = SQLDouble(xNewAmount) & "*R.AmountBase/D.TotalAmountBase"
-                mSAFConnect.ExecuteSQL("INSERT INTO VDVoucherRow (IDSourceDoc, IDVDVoucher, IDGRCurrency, IsOutgo, DocAmount, Amount" & ", AmountBase, AmountRef" & If(xDirection = "In", ", RateDiffProfit, RateDiffLoss", ", RateDiffLoss, RateDiffProfit") & ", Explanation, IDGRCompany, IDBRAccount, IDGRProject, IDGRDepartment, IDDRStore" & ", IDGARegister1, IDGARegister2, IDGARegister3, IDGARegister4, IDGARegister5" & ", IDGBRegister1, IDGBRegister2, IDGBRegister3, IDGBRegister4, IDGBRegister5) " & "SELECT " & xID2 & ", " & xID2 & ", " & xCurrencyID & ", (case when R.IsOutgo=1 then 0 else 1 end), round(" & xRowAmount & ",2), round(" & xRowAmount & ",2), 0, 0, (case when round((" & xRowAmount & "*" & SQLDouble(mNewRate) & "),2)>R.AmountBase then round((" & xRowAmount & "*" & SQLDouble(mNewRate) & "),2)-R.AmountBase else 0 end), (case when round((" & xRowAmount & "*" & SQLDouble(mNewRate) & "),2)<R.AmountBase then R.AmountBase-round((" & xRowAmount & "*" & SQLDouble(mNewRate) & "),2) else 0 end), R.Explanation, R.IDGRCompany, R.IDBRAccount, R.IDGRProject, R.IDGRDepartment, R.IDDRStore, R.IDGARegister1, R.IDGARegister2, R.IDGARegister3, R.IDGARegister4, R.IDGARegister5, R.IDGBRegister1, R.IDGBRegister2, R.IDGBRegister3, R.IDGBRegister4, R.IDGBRegister5 FROM [" & Replace(xDocName, "]", "]]") & "] D INNER JOIN VDVoucherRow R ON D.ID=R.IDVDVoucher WHERE D.ID=" & xID, SAFTypeLibNET.SQLExecuteEnum.saftExecute)
+                mSAFConnect.ExecuteSQL("INSERT INTO VDVoucherRow (IDSourceDoc, IDVDVoucher, IDGRCurrency, IsOutgo, DocAmount, Amount" & ", AmountBase, AmountRef" & If(xDirection = "In", ", RateDiffProfit, RateDiffLoss", ", RateDiffLoss, RateDiffProfit") & ", Explanation, IDGRCompany, IDBRAccount, IDGRProject, IDGRDepartment, IDDRStore" & ", IDGARegister1, IDGARegister2, IDGARegister3, IDGARegister4, IDGARegister5" & ", IDGBRegister1, IDGBRegister2, IDGBRegister3, IDGBRegister4, IDGBRegister5) " & "SELECT " & xNewID & ", " & xNewID & ", " & xCurrencyID & ", (case when R.IsOutgo=1 then 0 else 1 end), round(" & xRowAmount & ",2), round(" & xRowAmount & ",2), 0, 0, (case when round((" & xRowAmount & "*" & SQLDouble(mNewRate) & "),2)>R.AmountBase then round((" & xRowAmount & "*" & SQLDouble(mNewRate) & "),2)-R.AmountBase else 0 end), (case when round((" & xRowAmount & "*" & SQLDouble(mNewRate) & "),2)<R.AmountBase then R.AmountBase-round((" & xRowAmount & "*" & SQLDouble(mNewRate) & "),2) else 0 end), R.Explanation, R.IDGRCompany, R.IDBRAccount, R.IDGRProject, R.IDGRDepartment, R.IDDRStore, R.IDGARegister1, R.IDGARegister2, R.IDGARegister3, R.IDGARegister4, R.IDGARegister5, R.IDGBRegister1, R.IDGBRegister2, R.IDGBRegister3, R.IDGBRegister4, R.IDGBRegister5 FROM [" & Replace(xDocName, "]", "]]") & "] D INNER JOIN VDVoucherRow R ON D.ID=R.IDVDVoucher WHERE D.ID=" & xID, SAFTypeLibNET.SQLExecuteEnum.saftExecute)
 
                 If Not xCallback Is Nothing Then
                     xCallback.Notify(1001, SAFTypeLibNET.enuSAFNotifies.saftAlive, "", Nothing)
                 End If
 
                 ' Records the source as the previous document of the new one.
-                mSAFConnect.ExecuteSQL("INSERT INTO GDocRel (IDPrevDoc, IDNextDoc, PrevDocName, NextDocName)" & vbCrLf & "VALUES (" & xID & ", " & xID2 & ", '" & Replace(xDocName, "'", "''") & "', '" & xCodeGroup & "')", SAFTypeLibNET.SQLExecuteEnum.saftExecute)
+                mSAFConnect.ExecuteSQL("INSERT INTO GDocRel (IDPrevDoc, IDNextDoc, PrevDocName, NextDocName)" & vbCrLf & "VALUES (" & xID & ", " & xNewID & ", '" & Replace(xDocName, "'", "''") & "', '" & xCodeGroup & "')", SAFTypeLibNET.SQLExecuteEnum.saftExecute)
 
                 If Not xCallback Is Nothing Then
                     xCallback.Notify(1001, SAFTypeLibNET.enuSAFNotifies.saftAlive, "", Nothing)
                 End If
 
                 xDoc = mSAFConnect.Parent.newISAFParams()
-                ParamsValue(xDoc, "ID", "1") = xID2
+                ParamsValue(xDoc, "ID", "1") = xNewID
                 ' AfterUpdate runs only after the rows and the link have been inserted.
                 .Execute("AfterUpdate", xDoc, 0)
                 xDoc = Nothing
 
                 ' Both documents are marked finished only after every earlier step has succeeded.
-                mSAFConnect.ExecuteSQL("update GDocument set DocState=N'F' where ID in(" & xID & "," & xID2 & ")", SAFTypeLibNET.SQLExecuteEnum.saftExecute)
+                mSAFConnect.ExecuteSQL("update GDocument set DocState=N'F' where ID in(" & xID & "," & xNewID & ")", SAFTypeLibNET.SQLExecuteEnum.saftExecute)
 
                 ' A log entry is written only when the audit level for this document group returns
                 ' 8.
                 If mSAFConnect.GetAudit(0, "Document", xCodeGroup, 0, 8) = 8 Then
-                    mSAFConnect.WriteLog(SAFTypeLibNET.LogActionEnum.saftInput, xCodeGroup, xID2, xCodeGroup & " Created ID:" & xID2 & vbCrLf & "From: " & xDocName, CStr(.Field("DocNo")), CInt(CDate(.Field("DocDate")).ToOADate))
+                    mSAFConnect.WriteLog(SAFTypeLibNET.LogActionEnum.saftInput, xCodeGroup, xNewID, xCodeGroup & " Created ID:" & xNewID & vbCrLf & "From: " & xDocName, CStr(.Field("DocNo")), CInt(CDate(.Field("DocDate")).ToOADate))
                 End If
-                ParamsValue(pParams, "TargetID", "1") = xID2
+                ParamsValue(pParams, "TargetID", "1") = xNewID
                 ParamsValue(pParams, "TargetDoc") = xCodeGroup
             End If
             .Execute("EnableLogging", Nothing, 0)
@@ -489,10 +489,10 @@ ExitConvert:
         ParamsValue(pParams, "ReturnID") = ParamsValue(pParams, "ID", "1")
 
         If xResult <> "OK" Then
-            ' A nonzero xID2 means the header was saved, so the header and its rows are removed.
-            If xID2 <> 0 Then
-                mSAFConnect.ExecuteSQL("DELETE FROM GDocument WHERE ID=" & xID2, SAFTypeLibNET.SQLExecuteEnum.saftDefault)
-                mSAFConnect.ExecuteSQL("DELETE FROM VDVoucherRow WHERE IDVDVoucher=" & xID2, SAFTypeLibNET.SQLExecuteEnum.saftDefault)
+            ' A nonzero xNewID means the header was saved, so the header and its rows are removed.
+            If xNewID <> 0 Then
+                mSAFConnect.ExecuteSQL("DELETE FROM GDocument WHERE ID=" & xNewID, SAFTypeLibNET.SQLExecuteEnum.saftDefault)
+                mSAFConnect.ExecuteSQL("DELETE FROM VDVoucherRow WHERE IDVDVoucher=" & xNewID, SAFTypeLibNET.SQLExecuteEnum.saftDefault)
             End If
             ' Runtime errors arrive here with no message, so they get the generic "could not
             ' create document" text.
