@@ -60,7 +60,7 @@ Partial Public Class VDVoucher
         Dim xDoc As SAFParamsTypeLib.ISAFParams
         Dim xParams As SAFParamsTypeLib.ISAFParams
 
-        Dim xSave As Integer
+        Dim xIndex As Integer
 
         Dim i As Integer
 
@@ -126,18 +126,18 @@ Partial Public Class VDVoucher
         dlgCashDeskList(0) = ""
         mCashDeskIDList(0) = 0
         xCashDeskBAccID(0) = 0
-        xSave = 1
+        xIndex = 1
         Do While Not xLookup.EOF
-            dlgCashDeskList(xSave) = CStr(xLookup.Field("Code"))
-            mCashDeskIDList(xSave) = CInt(xLookup.Field("ID"))
-            xCashDeskBAccID(xSave) = CInt(xLookup.Field("IDBRAccount"))
+            dlgCashDeskList(xIndex) = CStr(xLookup.Field("Code"))
+            mCashDeskIDList(xIndex) = CInt(xLookup.Field("ID"))
+            xCashDeskBAccID(xIndex) = CInt(xLookup.Field("IDBRAccount"))
             ' When the target is a cash desk, the first desk in the list gives the default choice
             ' and currency.
-            If xSave = 1 And mOptName = "VRCashDesk" Then
+            If xIndex = 1 And mOptName = "VRCashDesk" Then
                 xTmpBankAccount = CStr(xLookup.Field("Code"))
                 xCurrencyID = CInt(xLookup.Field("IDGRCurrency"))
             End If
-            xSave = xSave + 1
+            xIndex = xIndex + 1
             xLookup.NextRec()
         Loop
         xLookup.Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.saftCloseRecordset) = True
@@ -157,16 +157,16 @@ Partial Public Class VDVoucher
         dlgBankAccountList(0) = ""
         mBankAccountIDList(0) = 0
         xBankAccountBAccID(0) = 0
-        xSave = 1
+        xIndex = 1
         Do While Not xLookup.EOF
-            dlgBankAccountList(xSave) = CStr(xLookup.Field("Code"))
-            mBankAccountIDList(xSave) = CInt(xLookup.Field("ID"))
-            xBankAccountBAccID(xSave) = CInt(xLookup.Field("IDBRAccount"))
-            If xSave = 1 And mOptName = "GRBankAccount" Then
+            dlgBankAccountList(xIndex) = CStr(xLookup.Field("Code"))
+            mBankAccountIDList(xIndex) = CInt(xLookup.Field("ID"))
+            xBankAccountBAccID(xIndex) = CInt(xLookup.Field("IDBRAccount"))
+            If xIndex = 1 And mOptName = "GRBankAccount" Then
                 xTmpBankAccount = CStr(xLookup.Field("Code"))
                 xCurrencyID = CInt(xLookup.Field("IDGRCurrency"))
             End If
-            xSave = xSave + 1
+            xIndex = xIndex + 1
             xLookup.NextRec()
         Loop
         xLookup.Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.saftCloseRecordset) = True
@@ -179,19 +179,19 @@ Partial Public Class VDVoucher
 
         xLookup = mSAFConnect.Parent.InitObject("SELECT ID, Code FROM GRCurrency WHERE 1=1" & xOnlyActual & " ORDER BY Code", "", "", "", SAFTypeLibNET.SAFRecordSetType.saftForwardCursor)
 
-        xSave = 0
+        xIndex = 0
         With xLookup
             ' Unlike the two lists above, the currency list has no blank slot, so index i maps
             ' straight to mCurIDList(i).
             ReDim dlgCurList(.Count - 1)
             ReDim mCurIDList(.Count - 1)
             Do While Not .EOF
-                dlgCurList(xSave) = CStr(.Field("Code"))
-                mCurIDList(xSave) = CInt(.Field("ID"))
+                dlgCurList(xIndex) = CStr(.Field("Code"))
+                mCurIDList(xIndex) = CInt(.Field("ID"))
                 If CInt(.Field("ID")) = xCurrencyID Then
                     xTmpCurrency = CStr(.Field("Code"))
                 End If
-                xSave = xSave + 1
+                xIndex = xIndex + 1
                 .NextRec()
             Loop
         End With
