@@ -12,7 +12,7 @@ Partial Public Class VDVoucher
     Implements ISAFObject, ISAFCallback
 
     Private Function ComFil(ByVal FieldName As String,
-                            ByVal Alias_Renamed As String,
+                            ByVal TableAlias As String,
                             ByVal ReportFilter As String,
                             ByVal UserFilter As String,
                             Optional ByVal ExclFilter As Boolean = False
@@ -25,16 +25,16 @@ Partial Public Class VDVoucher
         End If
 
         If ReportFilter <> "" And UserFilter <> "" Then
-            num = Alias_Renamed & "." & FieldName & " IN (" & ReportFilter & ") AND " & Alias_Renamed & "." & FieldName & " IN (" & UserFilter & ")"
+            num = TableAlias & "." & FieldName & " IN (" & ReportFilter & ") AND " & TableAlias & "." & FieldName & " IN (" & UserFilter & ")"
         Else
             If ReportFilter <> "" Then
-                num = Alias_Renamed & "." & FieldName & " IN (" & ReportFilter & ")"
+                num = TableAlias & "." & FieldName & " IN (" & ReportFilter & ")"
             Else
                 If UserFilter <> "" Then
                     If ExclFilter Then
-                        num = "(" & Alias_Renamed & "." & FieldName & " IS NULL OR " & Alias_Renamed & "." & FieldName & " IN (" & UserFilter & "))"
+                        num = "(" & TableAlias & "." & FieldName & " IS NULL OR " & TableAlias & "." & FieldName & " IN (" & UserFilter & "))"
                     Else
-                        num = Alias_Renamed & "." & FieldName & " IN (" & UserFilter & ")"
+                        num = TableAlias & "." & FieldName & " IN (" & UserFilter & ")"
                     End If
                 Else
                     num = "1=1"
