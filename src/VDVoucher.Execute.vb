@@ -18,31 +18,31 @@ Partial Public Class VDVoucher
                             Optional ByVal ExclFilter As Boolean = False
                             ) As String
 
-        Dim num As String
+        Dim condition As String
 
         If ReportFilter = "0" Then
             ReportFilter = ""
         End If
 
         If ReportFilter <> "" And UserFilter <> "" Then
-            num = TableAlias & "." & FieldName & " IN (" & ReportFilter & ") AND " & TableAlias & "." & FieldName & " IN (" & UserFilter & ")"
+            condition = TableAlias & "." & FieldName & " IN (" & ReportFilter & ") AND " & TableAlias & "." & FieldName & " IN (" & UserFilter & ")"
         Else
             If ReportFilter <> "" Then
-                num = TableAlias & "." & FieldName & " IN (" & ReportFilter & ")"
+                condition = TableAlias & "." & FieldName & " IN (" & ReportFilter & ")"
             Else
                 If UserFilter <> "" Then
                     If ExclFilter Then
-                        num = "(" & TableAlias & "." & FieldName & " IS NULL OR " & TableAlias & "." & FieldName & " IN (" & UserFilter & "))"
+                        condition = "(" & TableAlias & "." & FieldName & " IS NULL OR " & TableAlias & "." & FieldName & " IN (" & UserFilter & "))"
                     Else
-                        num = TableAlias & "." & FieldName & " IN (" & UserFilter & ")"
+                        condition = TableAlias & "." & FieldName & " IN (" & UserFilter & ")"
                     End If
                 Else
-                    num = "1=1"
+                    condition = "1=1"
                 End If
             End If
         End If
 
-        Return num
+        Return condition
 
     End Function
 
