@@ -13,7 +13,7 @@ Partial Public Class VDVoucher
     Private Function Notify(ByVal callerID As Integer, ByVal eNotify As SAFTypeLibNET.enuSAFNotifies, Optional ByVal sMessage As String = "", Optional ByVal vParam As Object = Nothing) As Boolean Implements SAFTypeLibNET.ISAFCallback.Notify
 
         Dim n As Integer
-        Dim i As Decimal
+        Dim NewAmount As Decimal
         Dim NewCurrency As Integer
         Dim NewCurrencyID As Integer
         Dim NewCurrencyName As String
@@ -287,30 +287,30 @@ Partial Public Class VDVoucher
 
         ' With neither rate set the amount is zero.
         If mNewRate = 0 And mCrossRate = 0 Then
-            i = 0
+            NewAmount = 0
         ElseIf mTempTable <> "" Then
             rs = mSAFConnect.Parent.InitObject("SELECT SUM(TAmountBase) AS AmountBase FROM " & mTempTable)
             If Not rs.EOF Then
                 ' Amount is the summed base amount divided by the rate, rounded to 2 places, e.g.
                 ' 195.58 / 1.95583 = 100.00.
-                i = Round(CDec(rs.Field("AmountBase")) / mNewRate, 2)
+                NewAmount = Round(CDec(rs.Field("AmountBase")) / mNewRate, 2)
             End If
             rs.Attributes(ISAFObjectAttributeEnum.SAFRecordSet_DestroyOnDisconnectSet) = True
             rs = Nothing
         ElseIf mConvertSettlement Then
             If mNewRate = 0 Then
                 ' With a cross rate the amount comes from the old amount, e.g. 100 * 0.9 = 90.00.
-                i = Round(mOldAmount * mCrossRate, 2)
+                NewAmount = Round(mOldAmount * mCrossRate, 2)
             Else
-                i = Round(mAmountBase / mNewRate, 2)
+                NewAmount = Round(mAmountBase / mNewRate, 2)
             End If
             If mReverseRate And Not mNewRate = 0 Then
                 ParamsValue(sParams, "ConversionRate", "Value") = 1 / mNewRate
             Else
                 ParamsValue(sParams, "ConversionRate", "Value") = mNewRate
             End If
-            ParamsValue(sParams, "Amount", "Value") = Format(i, "Fixed")
-            mOriginalAmount = i
+            ParamsValue(sParams, "Amount", "Value") = Format(NewAmount, "Fixed")
+            mOriginalAmount = NewAmount
             ' Amount is locked only when both the old and the new currency are the base currency.
             If mOldCurrency = mNewCurrency And mNewCurrency = mBaseCurrency Then
                 ParamsValue(sParams, "Amount", "ReadOnly") = True
@@ -338,8 +338,8 @@ Partial Public Class VDVoucher
         Else
             ' With selected documents the computed amount is always written and kept as
             ' mOriginalAmount.
-            ParamsValue(sParams, "Amount", "Value") = Format(i, "Fixed")
-            mOriginalAmount = i
+            ParamsValue(sParams, "Amount", "Value") = Format(NewAmount, "Fixed")
+            mOriginalAmount = NewAmount
         End If
 
         Notify = True
