@@ -89,7 +89,7 @@ Partial Public Class VDVoucher
         If IsDate(ParamsValue(sParams, "DocDateValue", "Value")) Then
             NewDate = CDate(ParamsValue(sParams, "DocDateValue", "Value"))
         ElseIf mConvertSettlement Then
-            NewDate = CDate(mDocDate)
+            NewDate = mDocDate
         Else
             NewDate = Today
         End If
