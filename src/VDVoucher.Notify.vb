@@ -21,9 +21,6 @@ Partial Public Class VDVoucher
         Dim rs As ISAFObject
         Dim sParams As SAFParamsTypeLib.ISAFParams
         Dim NewRate As Double
-        Dim strStockCode As String
-        Dim txtFound As SAFParamsTypeLib.ISAFTextParam
-        Dim sFld(1) As String
 
         Notify = False
         sParams = Nothing

@@ -61,7 +61,6 @@ Public Class VDVoucherAddEntry
             End If
         End If
 
-        Dim lCode As String = name
         Return mData.Execute(name, params, 0)
 
     End Function
