@@ -41,9 +41,7 @@ Public Class VDVoucherAddEntry
 
     Private Function AddNew() As Boolean Implements SAFTypeLibNET.ISAFObject.AddNew
 
-        Dim lRes As Boolean = mData.AddNew
-
-        Return lRes
+        Return mData.AddNew
     End Function
     ''' <summary>
     ''' A params object is created only when the caller passes none. Because params is ByRef, the
@@ -935,8 +933,7 @@ Public Class VDVoucherAddEntry
         mData.Field("IDVDVoucher") = _
                 CType(mData.Field("VDVoucherRow"), SAFTypeLibNET.ISAFObject).Field("IDVDVoucher")
 
-        Dim lRes As Boolean = mData.Update
-        Return lRes
+        Return mData.Update
     End Function
 
     Private Function CancelUpdate() As Boolean Implements SAFTypeLibNET.ISAFObject.CancelUpdate
