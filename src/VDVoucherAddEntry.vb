@@ -1081,9 +1081,9 @@ Public Class VDVoucherAddEntry
     ''' </summary>
     Private ReadOnly Property IsValid() As Boolean Implements SAFTypeLibNET.ISAFObject.IsValid
         Get
-            Dim ls As Boolean
-            ls = mData.IsValid()
-            If Not ls Then
+            Dim valid As Boolean
+            valid = mData.IsValid()
+            If Not valid Then
                 mErrorDescription = CStr(mData.Attributes(ISAFObjectAttributeEnum.saErrorDescription))
                 IsValid = False
                 Exit Property
@@ -1092,7 +1092,7 @@ Public Class VDVoucherAddEntry
                 IsValid = True
                 Exit Property
             End If
-            IsValid = ls
+            IsValid = valid
         End Get
     End Property
 
