@@ -109,9 +109,9 @@ Public Class VDBalanceDoc
         'Fix issue with vouchers created with sp
         mSAFConnect.ExecuteSQL("UPDATE VDVoucherRow SET IDSourceDoc=NULL WHERE IDVDVoucher=" & mData.Field("ID") & " AND IDVDVoucher=IDSourceDoc", CType(0, SQLExecuteEnum))
         Delete = mData.Delete
-        ' SetStateToEmpty is called only when at least one other document was referenced. A
-        ' voucher with no such rows skips it.
-        If ParamsCount(pParams, "ID") > 0 Then
+        ' SetStateToEmpty is called only when the record was deleted and at least one other
+        ' document was referenced. A voucher with no such rows skips it.
+        If Delete AndAlso ParamsCount(pParams, "ID") > 0 Then
             With mSAFConnect.Parent.NewObject("GDocument")
                 .Execute("SetStateToEmpty", pParams, 0)
             End With

@@ -142,7 +142,7 @@ Public Class VDBank
 
 
         ' set state to empty for documents 
-        If ParamsCount(DocP, "ID") > 0 Then
+        If Result AndAlso ParamsCount(DocP, "ID") > 0 Then
             GDocO = mSAFConnect.Parent.NewObject("GDocument")
             GDocO.Execute("SetStateToEmpty", DocP)
             GDocO = Nothing

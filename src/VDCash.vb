@@ -121,9 +121,9 @@ Public Class VDCash
         ' IDSourceDoc leaves none of this voucher's own rows pointing back at it.
         mSAFConnect.ExecuteSQL("UPDATE VDVoucherRow SET IDSourceDoc=NULL WHERE IDVDVoucher=" & CStr(mData("ID")) & " AND IDVDVoucher=IDSourceDoc", SQLExecuteEnum.Normal)
         ok = mData.Delete()
-        ' The collected source documents are passed to SetStateToEmpty whether or not mData.Delete
+        ' The collected source documents are passed to SetStateToEmpty only when mData.Delete
         ' returned True. Nothing is sent when no row referred to another document.
-        If (SAFServFunctions.ParamsCount(mParams, New String() {"ID"}) > 0) Then
+        If ok AndAlso (SAFServFunctions.ParamsCount(mParams, New String() {"ID"}) > 0) Then
             doc = mSAFConnect.Parent.NewObject("GDocument")
             Call doc.Execute("SetStateToEmpty", mParams)
             doc = Nothing

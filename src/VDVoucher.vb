@@ -72,9 +72,9 @@ Partial Public Class VDVoucher
 		mSAFConnect.ExecuteSQL("UPDATE VDVoucherRow SET IDSourceDoc=NULL WHERE IDVDVoucher=" & CStr(mData.Field("ID")) & " AND IDVDVoucher=IDSourceDoc", SQLExecuteEnum.SQLSuppressErrors)
         ISAFObject_Delete = mData.Delete()
 		
-		' Source documents are reset to empty only after mData.Delete has run, whatever it
-		' returned, and only if some row named another document.
-		If ParamsCount(p, "ID") > 0 Then
+		' Source documents are reset to empty only once mData.Delete has deleted the voucher,
+		' and only if some row named another document.
+		If ISAFObject_Delete AndAlso ParamsCount(p, "ID") > 0 Then
             GDocNode = mSAFConnect.Parent.NewObject("GDocument")
 			GDocNode.Execute("SetStateToEmpty", p)
 			GDocNode = Nothing

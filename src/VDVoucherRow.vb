@@ -146,8 +146,8 @@ Public Class VDVoucherRow
             ISAFObject_Delete = .Delete
         End With
         If Not vParams Is Nothing Then
-            ' The reset is only sent when the params really carry an ID entry.
-            If SAFServFunctions.ParamsCount(vParams, "ID") > 0 Then
+            ' The reset is only sent when the row was deleted and the params carry an ID entry.
+            If ISAFObject_Delete AndAlso SAFServFunctions.ParamsCount(vParams, "ID") > 0 Then
                 Dim vDoc As ISAFObject
                 vDoc = mSAFConnect.Parent.NewObject("GDocument")
                 vDoc.Execute("SetStateToEmpty", vParams, )
