@@ -190,7 +190,7 @@ Public Class VPFlowRow
                 .FType = SAFDataType.saftInteger
                 .Attributes(ISAFFieldAttributeEnum.saffaWriteAcc) = True
                 .Attributes(ISAFFieldAttributeEnum.saffaWriteReq) = True
-                .IndexType = IndexTypeEnum.sfindUnique
+                .IndexType = IndexTypeEnum.Secondary
             End With
             .Add(fld)
 
@@ -200,7 +200,7 @@ Public Class VPFlowRow
                 .FType = SAFDataType.saftInteger
                 .Attributes(ISAFFieldAttributeEnum.saffaWriteAcc) = True
                 .Attributes(ISAFFieldAttributeEnum.saffaWriteReq) = True
-                .IndexType = IndexTypeEnum.sfindUnique
+                .IndexType = IndexTypeEnum.Secondary
             End With
             .Add(fld)
 
@@ -210,7 +210,7 @@ Public Class VPFlowRow
                 .FType = SAFDataType.saftInteger
                 .Attributes(ISAFFieldAttributeEnum.saffaWriteAcc) = True
                 .Attributes(ISAFFieldAttributeEnum.saffaWriteReq) = True
-                .IndexType = IndexTypeEnum.sfindUnique
+                .IndexType = IndexTypeEnum.Secondary
             End With
             .Add(fld)
 

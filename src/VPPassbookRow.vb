@@ -386,7 +386,7 @@ Imports Mellaria.SAF.ServFunctions
             Select Case index
                 ' These indices are answered here and never reach the engine. A set on them goes
                 ' to mData but does not change what this getter returns.
-                Case ISAFObjectAttributeEnum.SAFCurrentAccount
+                Case ISAFObjectAttributeEnum.SAF_OA_STRUCTURE_PARAMS
                     ' Each read builds a new params object. The index name
                     ' I_VPPassbookRow_IDVPPASSBOOK lists IDVPPASSBOOK as its first field, matching
                     ' the required index declared on that field.

@@ -373,7 +373,6 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         SAFDynamicClustered = 55
         SAFObjectAttributeClusteredPrimary = 55
         oaClusteredIndex = 55
-        SAFCurrentAccount = 55
         oatSORT = 55
         SAFDefaultProcessObject = 55
         enuSAFOACE_QueryParams = 55
@@ -623,7 +622,6 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         safIndexTypeInverted = 1
         sdIdxNormal = 1
         sdSingle = 1
-        sfindUnique = 1
         sldIndexDefault = 1
         ssIndYes = 1
         itPrimaryForeign = 1
